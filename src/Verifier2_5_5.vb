@@ -1,0 +1,29 @@
+Imports Zalrovan.Mos.Mos2016.Core
+Imports DocumentFormat.OpenXml.Wordprocessing
+
+''' <summary>
+''' $2_5_5 変更履歴の記録の承諾(記録をすべて承諾するマクロの記録未対応)
+''' </summary>
+''' <remarks>
+''' </remarks>
+Public Class Verifier2_5_5
+    Inherits AbstractWordprocessingDocumentVerifier
+
+    Protected Overrides Function VerifyInner() As Boolean
+        ' Any insertion or deletion still left in the body fails, because all of them must be
+        ' accepted.
+        Dim works = WorkDocument.Body.Descendants(Of InsertedRun)
+        If works.Count <> 0 Then Return False
+        Dim workd = WorkDocument.Body.Descendants(Of DeletedRun)
+        If workd.Count <> 0 Then Return False
+
+        Dim workrpcs = WorkDocument.Body.Descendants(Of RunPropertiesChange)
+        Dim ansrpcs = AnswerDocument.Body.Descendants(Of RunPropertiesChange)
+        ' Formatting changes do not have to be gone. Their count must match the answer's
+        ' count.
+        If workrpcs.Count <> ansrpcs.Count Then Return False
+
+        Return True
+    End Function
+
+End Class

@@ -1,0 +1,161 @@
+Imports DocumentFormat.OpenXml
+Imports DocumentFormat.OpenXml.Wordprocessing
+Imports Zalrovan.Mos.Mos2016.Core
+
+''' <summary>
+''' 問題3.4.3の検証
+''' </summary>
+''' <remarks></remarks>
+Public Class Verifier3_4_3
+    Inherits AbstractWordprocessingDocumentVerifier
+
+    ''' <summary>
+    ''' 見出しの字列
+    ''' </summary>
+    ''' <remarks></remarks>
+    Const MokujiText = "内容"
+
+    ''' <summary>
+    ''' 検証の実施
+    ''' </summary>
+    ''' <returns></returns>
+    ''' <remarks></remarks>
+    Protected Overrides Function VerifyInner() As Boolean
+
+        ' Entries start at the paragraph after the "内容" heading, so the heading itself is never
+        ' compared.
+        Dim sampleMokujiTitle As Paragraph = WorkDocument.GetParagraph(MokujiText, False, False, True).NextSibling(Of Paragraph)()
+        Dim answerMokujiTitle As Paragraph = AnswerDocument.GetParagraph(MokujiText, False, False, True).NextSibling(Of Paragraph)()
+
+        ' A candidate document with no paragraph after the heading fails here, before any entry is
+        ' walked.
+        If sampleMokujiTitle Is Nothing Then
+            Return False
+        End If
+
+        Dim sampleMokujiParaList As IEnumerable(Of Paragraph) = GetMokujiParagraphs(sampleMokujiTitle)
+        Dim answerMokujiParaList As IEnumerable(Of Paragraph) = GetMokujiParagraphs(answerMokujiTitle)
+
+        ' Entry counts must match before the loop, so indexing both lists by the same position
+        ' stays in range.
+        If sampleMokujiParaList.Count() <> answerMokujiParaList.Count() Then
+            Return False
+        End If
+
+        ' Entries are compared by position: the i-th candidate entry against the i-th model entry,
+        ' so their order matters.
+        For i As Integer = 0 To sampleMokujiParaList.Count() - 1
+            Dim parapara As Paragraph = sampleMokujiParaList(i)
+            Dim parapprPr As ParagraphProperties = parapara.ParagraphProperties
+            Dim parapprMarkRPr As ParagraphMarkRunProperties = parapprPr.ParagraphMarkRunProperties
+
+            Dim paraansp As Paragraph = answerMokujiParaList(i)
+            Dim paraansPr As ParagraphProperties = paraansp.ParagraphProperties
+            Dim paraansMarkRPr As ParagraphMarkRunProperties = paraansPr.ParagraphMarkRunProperties
+
+            '変更前も変更後も変わっていないことをチェック
+            If Not IsSameVal_OpenXmlLeafElement(Of Bold)(parapprMarkRPr.GetFirstChild(Of Bold)(), paraansMarkRPr.GetFirstChild(Of Bold)()) Then
+                Return False
+            End If
+
+            If Not IsSameVal_OpenXmlLeafElement(Of BoldComplexScript)(parapprMarkRPr.GetFirstChild(Of BoldComplexScript)(), paraansMarkRPr.GetFirstChild(Of BoldComplexScript)()) Then
+                Return False
+            End If
+
+            If Not IsSameVal_OpenXmlLeafElement(Of Caps)(parapprMarkRPr.GetFirstChild(Of Caps)(), paraansMarkRPr.GetFirstChild(Of Caps)()) Then
+                Return False
+            End If
+
+            If Not IsSameVal_OpenXmlLeafElement(Of SmallCaps)(parapprMarkRPr.GetFirstChild(Of SmallCaps)(), paraansMarkRPr.GetFirstChild(Of SmallCaps)()) Then
+                Return False
+            End If
+
+
+            If Not IsSameVal_OpenXmlLeafElement(Of FontSize)(parapprMarkRPr.GetFirstChild(Of FontSize)(), paraansMarkRPr.GetFirstChild(Of FontSize)()) Then
+                Return False
+            End If
+
+            Dim sampleRunFonts As RunFonts = parapprMarkRPr.Elements(Of RunFonts)().FirstOrDefault()
+            Dim answerRunFonts As RunFonts = paraansMarkRPr.Elements(Of RunFonts)().FirstOrDefault()
+            'AsciiTheme
+            If sampleRunFonts.AsciiTheme IsNot Nothing Then
+                Return False
+            End If
+            'EastAsiaTheme
+            If Not IsSameVal_OpenXmlSimpleType(Of EnumValue(Of ThemeFontValues))(sampleRunFonts.EastAsiaTheme, answerRunFonts.EastAsiaTheme, Nothing) Then
+                Return False
+            End If
+            'HighAnsiTheme
+            If TestManager.Instance.CurrentTestContent.TestMode = TestMode.Med Then
+                If Not IsSameVal_OpenXmlSimpleType(Of EnumValue(Of ThemeFontValues))(sampleRunFonts.HighAnsiTheme, answerRunFonts.HighAnsiTheme, Nothing) Then
+                    Return False
+                End If
+            End If
+
+            ' Tab stops are compared by type and leader only, not by position.
+            If Not IsSameTabs(parapprPr.Tabs, paraansPr.Tabs) Then
+                Return False
+            End If
+
+            '段落ごとのハイパーリンクテキスト
+            Dim stbHyperLink As String = GetText(parapara.GetFirstChild(Of Hyperlink)())
+            Dim stbAnsHyperLink As String = GetText(paraansp.GetFirstChild(Of Hyperlink)())
+            'テキスト比較
+            If Not stbHyperLink.Equals(stbAnsHyperLink) Then
+                Return False
+            End If
+        Next
+
+        Return True
+    End Function
+
+    ''' <summary>
+    ''' 見出し段落（マーク・hyperlink・instrText・ページ番号）を列挙する
+    ''' </summary>
+    ''' <param name="startParagraph"></param>
+    ''' <returns></returns>
+    ''' <remarks></remarks>
+    Private Function GetMokujiParagraphs(ByVal startParagraph As Paragraph) As IEnumerable(Of Paragraph)
+        Dim babbaPraList As New List(Of Paragraph)
+
+        '目次段落列挙
+        Dim currentPar As Paragraph = startParagraph
+        ' Collection stops at the first paragraph without a direct hyperlink child, so entries
+        ' that are not hyperlinked give an empty list.
+        Do While currentPar.GetFirstChild(Of Hyperlink)() IsNot Nothing
+            babbaPraList.Add(currentPar)
+            currentPar = currentPar.NextSibling(Of Paragraph)()
+        Loop
+
+        Return babbaPraList
+    End Function
+
+    ''' <summary>
+    ''' 設定されたタブが一致するか
+    ''' </summary>
+    ''' <param name="work"></param>
+    ''' <param name="answer"></param>
+    ''' <returns></returns>
+    ''' <remarks></remarks>
+    Private Function IsSameTabs(ByVal work As Tabs, ByVal answer As Tabs) As Boolean
+        ' Neither side having tab definitions counts as a match.
+        If work Is Nothing AndAlso answer Is Nothing Then Return True
+
+        Dim babTabs As IEnumerable(Of TabStop) = work.Elements(Of TabStop)()
+        Dim ansTabs As IEnumerable(Of TabStop) = answer.Elements(Of TabStop)()
+
+        ' An extra or missing tab stop fails before the pairwise loop.
+        If babTabs.Count <> ansTabs.Count Then Return False
+
+        For i As Integer = 0 To babTabs.Count - 1
+            Dim babTab As TabStop = babTabs(i)
+            Dim ansTab As TabStop = ansTabs(i)
+
+            If Not IsSameVal_OpenXmlSimpleType(Of EnumValue(Of TabStopValues))(babTab.Val, ansTab.Val, Nothing) Then Return False
+            If Not IsSameVal_OpenXmlSimpleType(Of EnumValue(Of TabStopLeaderCharValues))(babTab.Leader, ansTab.Leader, Nothing) Then Return False
+        Next
+
+        Return True
+    End Function
+
+End Class

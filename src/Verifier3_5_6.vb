@@ -1,0 +1,161 @@
+Imports System.Linq
+Imports DocumentFormat.OpenXml
+Imports DocumentFormat.OpenXml.CustomProperties
+Imports DocumentFormat.OpenXml.Office.CustomUI
+Imports DocumentFormat.OpenXml.Packaging
+Imports DocumentFormat.OpenXml.Wordprocessing
+Imports Zalrovan.Mos.Mos2016.Core
+
+''' <summary>
+''' 特定の範囲の文書を保護できることを検証します
+''' </summary>
+Public Class Verifier3_5_6 : Inherits AbstractWordprocessingDocumentVerifier
+
+  Private Const TargetText As String = "手軽に始めるガーデニング"
+
+  ''' <summary>
+  ''' 検証の本体を実行します。
+  ''' </summary>
+  ''' <returns>検証結果がOKの場合に true、検証結果がNGの場合は false を返します。</returns>
+  Protected Overrides Function VerifyInner() As Boolean
+
+    Dim workProtection = WorkDocument.Settings.DocumentProtection
+    If workProtection Is Nothing Then
+      Return False
+    End If
+
+    Dim answerProtection = AnswerDocument.Settings.DocumentProtection
+
+    Dim styles = WorkDocument.StyleDefinitionsPart.Styles
+    Dim answerStyles = AnswerDocument.StyleDefinitionsPart.Styles
+    ' A latent-style exception in the learner's document is checked only when the answer has one
+    ' of the same name. All others are skipped.
+    Dim latents = styles.LatentStyles.Descendants(Of LatentStyleExceptionInfo)()
+    Dim answerLatents = answerStyles.LatentStyles.Descendants(Of LatentStyleExceptionInfo)()
+    For count = 0 To latents.Count - 1
+      Dim latentName As String = CStr(latents(count).Name)
+      Dim answerLatent = answerLatents.Where(Function(n) latentName.Equals(CStr(n.Name))).FirstOrDefault()
+      If answerLatent Is Nothing Then
+        Continue For
+      End If
+
+      ' Names in this list must carry a locked attribute with a value, and true or false both
+      ' pass. Any other name must have no locked attribute at all.
+      Select Case latentName
+        Case "Normal",
+          "heading 1",
+          "heading 2",
+          "index 1",
+          "index 2",
+          "index 3",
+          "index 4",
+          "index 5",
+          "index 6",
+          "index 7",
+          "index 8",
+          "index 9",
+          "header",
+          "footer",
+          "index heading",
+          "caption",
+          "table of figures",
+          "Default Paragraph Font",
+          "Hyperlink",
+          "HTML Top of Form",
+          "HTML Bottom of Form",
+          "Normal Table",
+          "No List",
+          "Table Grid",
+          "Revision",
+          "List Paragraph",
+          "Subtle Emphasis"
+          If latents(count).Locked Is Nothing OrElse Not latents(count).Locked.HasValue Then
+            Return False
+          End If
+        Case "Balloon Text"
+          ' Balloon Text needs a locked value only in test mode Ver_1000. In every other mode it
+          ' must have none, as in the default case.
+          If TestManager.Instance.CurrentTestContent.TestMode = TestMode.Ver_1000 Then
+            If latents(count).Locked Is Nothing OrElse Not latents(count).Locked.HasValue Then
+              Return False
+            End If
+          Else
+            If latents(count).Locked IsNot Nothing Then
+              Return False
+            End If
+          End If
+        Case Else
+          If latents(count).Locked IsNot Nothing Then
+            Return False
+          End If
+      End Select
+    Next
+
+    ' Both the enforcement flag and the formatting restriction must equal the answer's.
+    If Not workProtection.Enforcement.Value.Equals(answerProtection.Enforcement.Value) Then
+      Return False
+    End If
+
+    If Not workProtection.Formatting.Value.Equals(answerProtection.Formatting.Value) Then
+      Return False
+    End If
+
+    ' The learner's settings must not set AutoFormatOverride, StyleLockThemesPart or
+    ' StyleLockStylesPart. Protection must also set no edit type, so only formatting is
+    ' restricted.
+    Dim other1 = WorkDocument.Settings.AutoFormatOverride
+    If other1 IsNot Nothing Then
+      Return False
+    End If
+
+    Dim other2 = WorkDocument.Settings.StyleLockThemesPart
+    If other2 IsNot Nothing Then
+      Return False
+    End If
+
+    Dim other3 = WorkDocument.Settings.StyleLockStylesPart
+    If other3 IsNot Nothing Then
+      Return False
+    End If
+
+    Dim other4 = WorkDocument.Settings.DocumentProtection.Edit
+    If other4 IsNot Nothing Then
+      Return False
+    End If
+
+    Dim check As Paragraph = WorkDocument.GetParagraph(TargetText, True, False, True)
+    If check Is Nothing Then
+      Return False
+    End If
+
+    Dim answer As Paragraph = AnswerDocument.GetParagraph(TargetText, True, False, True)
+
+    ' The target paragraph must have as many runs as the answer's. Font size and complex-script
+    ' font size are then compared run by run.
+    Dim checkRuns = check.Elements(Of Run)()
+    If checkRuns Is Nothing Then
+      Return False
+    End If
+
+    Dim answerRuns = answer.Elements(Of Run)()
+
+    If checkRuns.Count <> answerRuns.Count Then
+      Return False
+    End If
+
+    For index = 0 To answerRuns.Count - 1
+      Dim checkRunProperty = checkRuns(index).RunProperties
+      Dim answerRunProperty = answerRuns(index).RunProperties
+
+      If Not IsSameVal_OpenXmlLeafElement(checkRunProperty.GetFirstChild(Of FontSize), answerRunProperty.GetFirstChild(Of FontSize)) Then
+        Return False
+      End If
+      If Not IsSameVal_OpenXmlLeafElement(checkRunProperty.GetFirstChild(Of FontSizeComplexScript), answerRunProperty.GetFirstChild(Of FontSizeComplexScript)) Then
+        Return False
+      End If
+    Next
+
+    Return True
+  End Function
+
+End Class

@@ -1,0 +1,81 @@
+Imports DocumentFormat.OpenXml
+Imports DocumentFormat.OpenXml.Office.Word
+Imports DocumentFormat.OpenXml.Office2010.Word.DrawingShape
+Imports DocumentFormat.OpenXml.Packaging
+Imports DocumentFormat.OpenXml.Vml
+Imports Zalrovan.Mos.Mos2016.Core
+Imports System.Linq
+Imports System.Text.RegularExpressions
+
+''' <summary>
+''' Checks the chain in both forms a shape is saved in: the drawing text box link ids and the
+''' VML mso-next-textbox reference.
+''' </summary>
+Public Class Verifier4_1_2
+    Inherits AbstractWordprocessingDocumentVerifier
+
+
+    ''' <summary>
+    ''' 2段落目以降のテキストボックスが連結テキストボックスになっていること
+    ''' </summary>
+    Protected Overrides Function VerifyInner() As Boolean
+
+        ' 図形の抽出
+        Dim alternateContents As IEnumerable(Of AlternateContent) = WorkDocument.Body.Descendants(Of AlternateContent)()
+
+        ' 図形の数が足りない場合、不正解
+        If alternateContents.Count() < 2 Then
+            Return False
+        End If
+
+        ' 1段落目のテキストボックス: linked-textbox
+        Dim firstLinkedTextBox As LinkedTextBox = _
+            alternateContents(0).Descendants(Of LinkedTextBox)().FirstOrDefault()
+
+        ' 2段落目のテキストボックス: textbox-info-2
+        Dim secondTextBoxInfo As TextBoxInfo2 = _
+            alternateContents(1).Descendants(Of TextBoxInfo2)().FirstOrDefault()
+
+        ' linked-textbox の Id と textbox-info-2 の Id が一致しない場合、不正解
+        If Not firstLinkedTextBox.Id.Value.Equals(secondTextBoxInfo.Id.Value) Then
+            Return False
+        End If
+
+        ' 1段落目の図形: roundRectangle
+        Dim roundRectangle1 As RoundRectangle = _
+            alternateContents(1).Descendants(Of RoundRectangle)().FirstOrDefault()
+
+        ' 2段落目の図形: roundRectangle
+        Dim roundRectangle2 As RoundRectangle = _
+            alternateContents(2).Descendants(Of RoundRectangle)().FirstOrDefault()
+
+        ' The VML fallback of the first box must name the second box's shape id as its next
+        ' text box.
+        Dim roundRectangle1ID As String = roundRectangle1.Id.Value
+
+        ' roundrect1のtextboxを取得する
+        Dim roundRectangle1TextBox As DocumentFormat.OpenXml.Vml.TextBox = _
+            roundRectangle1.Elements(Of DocumentFormat.OpenXml.Vml.TextBox)().FirstOrDefault()
+
+        ' roundrect1のtextboxが取得できない場合、不正解
+        If roundRectangle1TextBox Is Nothing Then
+            Return False
+        End If
+
+        Dim roundRectangle1TextBoxStyle As String = roundRectangle1TextBox.Style.Value
+
+        ' mso-next-textboxの値を取得する
+        Dim m As Match = Regex.Match(roundRectangle1TextBoxStyle, "mso-next-textbox:#(?<msonexttextbox>[^;]*)[;]?")
+        Dim nextTextBoxStyleID As String = m.Groups("msonexttextbox").Value
+
+        Dim roundRectangle2ID As String = roundRectangle2.Id.Value
+
+        ' Ordinal, case-sensitive comparison with the id of the shape that follows.
+        If Not nextTextBoxStyleID.Equals(roundRectangle2ID) Then
+            Return False
+        End If
+
+        Return True
+    End Function
+
+End Class
