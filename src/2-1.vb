@@ -83,7 +83,7 @@ Public Class Verifier1_1_2
         ElseIf (linenumbers.Restart Is Nothing) Then
             ' Line numbering without a restart setting fails.
             Return False
-        ElseIf (linenumbers.CountBy <> 1 _
+        ElseIf (linenumbers.CountBy.Value <> 1 _
             And linenumbers.Restart.Value <> W.LineNumberRestartValues.Continuous) Then
             ' This fails only when count-by is not 1 and restart is also not continuous.
             ' Either one being right passes.

@@ -162,7 +162,7 @@ Public Class Verifier1_2_2
     ''' </summary>
     ''' <returns></returns>
     Friend Shared Function GetBuildingBlocksInfo() As FileInfo
-        Return New FileInfo(Path.Combine(SettingsWorker1_2_2.GetRoamingBuildingBlocksPath("16").FullName, BuildingBlocksFileName))
+        Return New FileInfo(IO.Path.Combine(SettingsWorker1_2_2.GetRoamingBuildingBlocksPath("16").FullName, BuildingBlocksFileName))
     End Function
 
 End Class

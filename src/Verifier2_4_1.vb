@@ -127,7 +127,7 @@ Public Class Verifier2_4_1
 
     Private Function GetRunsText(Runs As IEnumerable(Of Run)) As String
 
-        Dim textBuilder As New Text.StringBuilder()
+        Dim textBuilder As New System.Text.StringBuilder()
 
         For Each targetRun In Runs
             Dim runText = targetRun.InnerText

@@ -59,7 +59,7 @@ Public Class Verifier5_5_3
          If WorkDocProp Is Nothing Then
             Return False
          End If
-         If WorkDocProp.Category.Gallery.Val.Value.Equals(DocPartGalleryValues.QuickParts) = False Then
+         If WorkDocProp.Category.Gallery.Val.Value.Equals(DocPartGalleryValues.DocumentPart) = False Then
             Return False
 
          End If
