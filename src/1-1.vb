@@ -171,10 +171,10 @@ Public Class StartupWorker4
             Dim projectId = practice.CurrentTask.ProjectId.ToString
             Dim categoryId = practice.CurrentTask.Number.ToString
             Dim taskId = practice.CurrentTaskId.ToString
-            ' In practice mode, the list is linked for project 12. The later tasks also switch
-            ' on the results preview. The exam branch links the list for project 12 without
+            ' In practice mode, the list is linked for project 17. The later tasks also switch
+            ' on the results preview. The exam branch links the list for project 17 without
             ' preview or filter.
-            If (projectId = "12" And categoryId >= 1) Then
+            If (projectId = "17" And categoryId >= 1) Then
                 SetDataDataSource()
 
                 OfficeManager.BringToFront()
@@ -182,14 +182,14 @@ Public Class StartupWorker4
 
                 ' Preview is switched on only after the data source is linked and Word is in
                 ' front, because the keys go to the foreground window.
-                If (projectId = "12" And categoryId >= 4) Then
+                If (projectId = "17" And categoryId >= 4) Then
                     Me.PreviewOn()
                 End If
             End If
         Else
             Dim test = CType(TestManager.Instance.CurrentTestContent, RealTestContent)
             Dim projectId = test.CurrentProjectId.ToString
-            If (projectId = "12") Then
+            If (projectId = "17") Then
                 SetDataDataSource()
 
                 OfficeManager.BringToFront()
@@ -234,10 +234,10 @@ Public Class StartupWorker4
             Dim projectId = practice.CurrentTask.ProjectId.ToString
             Dim categoryId = practice.CurrentTask.Number.ToString
             Dim taskId = practice.CurrentTaskId.ToString
-            ' The later project 12 practice tasks limit the records to rows whose 年度 is 第3期.
+            ' The later project 17 practice tasks limit the records to rows whose 年度 is 第3期.
             ' The query is set after OpenDataSource, so that a data source is already attached
             ' to the main document.
-            If (projectId = "12" And categoryId >= 4) Then
+            If (projectId = "17" And categoryId >= 4) Then
                 mainDocument.DataSource.QueryString = "SELECT * FROM `Office_Address_List`  WHERE `年度` = '第3期'"
             End If
         End If
