@@ -56,7 +56,8 @@ Public Class CodeModule
     End Property
 
     Public Sub AddFromString(code As String)
-        Console.WriteLine("Word: AddFromString {0} lines", code.Split({vbCrLf, vbLf}, StringSplitOptions.None).Length)
-        source.AddRange(code.Split({vbCrLf, vbLf}, StringSplitOptions.None))
+        Dim added = code.Split({vbCrLf, vbLf}, StringSplitOptions.None)
+        Console.WriteLine("Word: AddFromString {0} lines", added.Length)
+        source.AddRange(added)
     End Sub
 End Class
