@@ -14,7 +14,7 @@ Public Class Verifier3_2_1
             Return False
         End If
 
-        Dim wsetp = wtp.Descendants(Of SdtBlock).FirstOrDefault
+        Dim wsetp = wtp.Descendants(Of SdtRun).FirstOrDefault
         Dim wsp = wsetp.SdtProperties
         Dim wl = wsp.Elements(Of Lock).FirstOrDefault
 
