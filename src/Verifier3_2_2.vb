@@ -27,11 +27,11 @@ Public Class Verifier3_2_2
     End If
 
     Dim wrtiText2 As Integer
-    ' Both indexes come only from the field-code runs, so text absent from them yields the last
-    ' index.
-    wrtiText2 = Me.GetRunTextIndex(wru, TargetText2)
+    ' Both indexes are run positions in the whole paragraph, so the field must come after the
+    ' text 発行日.
+    wrtiText2 = Me.GetRunTextIndex(wtp.Descendants(Of Run)(), TargetText2)
     Dim wrtiText1 As Integer
-    wrtiText1 = Me.GetRunTextIndex(wru, TargetText1)
+    wrtiText1 = Me.GetRunTextIndex(wtp.Descendants(Of Run)(), TargetText1)
 
     If wrtiText2 < wrtiText1 Then
       Return False
