@@ -8,7 +8,7 @@ Public Class Verifier2_4_1
 
     Private Const FileName As String = "得意先リスト_bp.xlsx"
     Private Const TargetText As String = "　御中"
-    Private Const AnswerText As String = " MERGEFIELD 会社名 «会社名»"
+    Private Const AnswerText As String = " MERGEFIELD 会社名 "
 
     ''' <summary>
     ''' Checks for a form-letter merge whose data source is the bundled workbook and whose merge
