@@ -27,8 +27,9 @@ Public Class Verifier2_2_3
         Dim runs2 As IEnumerable(Of Run) = answerParagraph.Elements(Of Run)()
 
         ' GetRuns returns Nothing when the paragraph has no begin or no end field character, and
-        ' then the text comparison is skipped and the check passes.
+        ' then the check fails.
         Dim CorrectRuns = GetRuns(workParagraph)
+        If CorrectRuns Is Nothing Then Return False
 
         If CorrectRuns IsNot Nothing AndAlso Not CorrectRuns Is Nothing Then
 
