@@ -36,9 +36,10 @@ Public Class Exam2VerifierTests
                 "Animation = wdAnimationNone|DisableCharacterSpaceGrid = False|EmphasisMark = wdEmphasisMarkOverComma|Ligatures = wdLigaturesNone|" &
                 "NumberSpacing = wdNumberSpacingDefault|NumberForm = wdNumberFormDefault|StylisticSet = wdStylisticSetDefault|ContextualAlternates = 0").
                 Split("|"c).Select(Function(l) "        ." & l)).Concat({"    End With", "End Sub"}))
-        Dim work = Docx("<w:p><w:r><w:rPr><w:b/></w:rPr><w:t>キーワード</w:t></w:r></w:p>", more:=Sub(m) m.AddNewPart(Of CustomizationPart)().TemplateCommandGroup =
+        Dim keyword = Function(rPr As String) Docx("<w:p><w:r><w:rPr>" & rPr & "</w:rPr><w:t>キーワード</w:t></w:r></w:p>", more:=Sub(m) m.AddNewPart(Of CustomizationPart)().TemplateCommandGroup =
             New DocumentFormat.OpenXml.Office.Word.TemplateCommandGroup("<wne:tcg xmlns:wne=""http://schemas.microsoft.com/office/word/2006/wordml""><wne:keymaps>" &
                 "<wne:keymap wne:kcmPrimary=""0238""><wne:macro wne:macroName=""PROJECT.NEWMACROS.キーワード""/></wne:keymap></wne:keymaps></wne:tcg>"))
+        Dim work = keyword("<w:b/>")
         Dim manager As New Word16Manager()
         manager.OpenDocument(New FileInfo(work))
         manager.CloseDocument()
@@ -48,6 +49,7 @@ Public Class Exam2VerifierTests
         manager.CloseDocument()
         Assert.True(Verify(Of Verifier2_1_1)(work, manager:=manager))
         Assert.True(Verify(Of Verifier2_1_1)(work, mode:=TestMode.Test, manager:=manager))
+        Assert.False(Verify(Of Verifier2_1_1)(keyword("<w:b/><w:em w:val=""comma""/>"), manager:=manager))
     End Sub
 
     <Fact>
