@@ -14,7 +14,7 @@ Public Class Verifier4_1_5
         If Me.WorkDocument.GetParagraphs(TargetText, True, False, True).Count() > 0 Then
             Return False
         End If
-        If Not Me.WorkDocument.GetParagraphs(AnswerText, True, False, True).Count() = Me.WorkDocument.GetParagraphs(AnswerText, True, False, True).Count() Then
+        If Not Me.WorkDocument.GetParagraphs(AnswerText, True, False, True).Count() = Me.AnswerDocument.GetParagraphs(AnswerText, True, False, True).Count() Then
             Return False
         End If
 
