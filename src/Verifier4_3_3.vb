@@ -14,10 +14,9 @@ Public Class Verifier4_3_3
 
     Protected Overrides Function VerifyInner() As Boolean
         For Each targetText As String In TargetTexts
-            ' Only check box elements that are direct children of the found paragraph are
-            ' counted.
-            Dim ContentCheckBoxes As IEnumerable(Of SdtContentCheckBox) = Me.WorkDocument.GetParagraph(targetText, False, False, True).Elements(Of SdtContentCheckBox)
-            If ContentCheckBoxes Is Nothing And ContentCheckBoxes.Count <> 1 Then
+            ' The paragraph must hold exactly one check box content control.
+            Dim ContentCheckBoxes As IEnumerable(Of SdtContentCheckBox) = Me.WorkDocument.GetParagraph(targetText, False, False, True).Descendants(Of SdtContentCheckBox)
+            If ContentCheckBoxes Is Nothing OrElse ContentCheckBoxes.Count <> 1 Then
                 Return False
             End If
         Next
