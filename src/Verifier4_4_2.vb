@@ -44,8 +44,8 @@ Public Class Verifier4_4_2
                                              answerRunPropertiesBaseStyle.RunFonts.AsciiTheme) Then Return False
 
         'フォントのテーマ(日本語用)
-        If Not Me.IsSameVal_OpenXmlSimpleType(workRunPropertiesBaseStyle.RunFonts.EastAsia, _
-                                             answerRunPropertiesBaseStyle.RunFonts.EastAsia) Then Return False
+        If Not Me.IsSameVal_OpenXmlSimpleType(workRunPropertiesBaseStyle.RunFonts.EastAsiaTheme, _
+                                             answerRunPropertiesBaseStyle.RunFonts.EastAsiaTheme) Then Return False
 
         'フォントのテーマ書式(それ以外)
         If Not Me.IsSameVal_OpenXmlSimpleType(workRunPropertiesBaseStyle.RunFonts.HighAnsiTheme, _
