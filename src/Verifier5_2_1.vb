@@ -32,7 +32,7 @@ Public Class Verifier5_2_1
 		If Not w_rPr.GetFirstChild(Of Underline) Is Nothing Then Return False
 
 		Dim wPPr As ParagraphProperties = w.Descendants(Of ParagraphProperties).FirstOrDefault
-		Dim aPPr As ParagraphProperties = w.Descendants(Of ParagraphProperties).FirstOrDefault
+		Dim aPPr As ParagraphProperties = a.Descendants(Of ParagraphProperties).FirstOrDefault
 		If Not IsSameVal_OpenXmlLeafElement(Of Indentation)(wPPr.GetFirstChild(Of Indentation), aPPr.GetFirstChild(Of Indentation)) Then Return False
 		If Not IsSameVal_OpenXmlLeafElement(Of Justification)(wPPr.GetFirstChild(Of Justification), aPPr.GetFirstChild(Of Justification)) Then Return False
 
@@ -49,7 +49,7 @@ Public Class Verifier5_2_1
 		' ParagraphPropertiesExtended holds the paragraph formatting recorded before a tracked
 		' change.
 		Dim w_pPr_P As ParagraphPropertiesExtended = w.Descendants(Of ParagraphProperties).FirstOrDefault.Descendants(Of ParagraphPropertiesExtended).FirstOrDefault
-		Dim a_pPr_P As ParagraphPropertiesExtended = w.Descendants(Of ParagraphProperties).FirstOrDefault.Descendants(Of ParagraphPropertiesExtended).FirstOrDefault
+		Dim a_pPr_P As ParagraphPropertiesExtended = a.Descendants(Of ParagraphProperties).FirstOrDefault.Descendants(Of ParagraphPropertiesExtended).FirstOrDefault
 
 		If Not IsSameVal_OpenXmlLeafElement(Of Indentation)(w_pPr_P.GetFirstChild(Of Indentation), a_pPr_P.GetFirstChild(Of Indentation)) Then Return False
 		If Not IsSameVal_OpenXmlLeafElement(Of Justification)(w_pPr_P.GetFirstChild(Of Justification), a_pPr_P.GetFirstChild(Of Justification)) Then Return False
