@@ -119,9 +119,9 @@ Public Class Verifier5_4_4
     End Function
     ''' <summary>
     ''' Walks forward from the paragraph after startParagraph; startParagraph itself is never
-    ''' included. A paragraph is taken while it has no Text or while its first field character
-    ''' ends a field. The first paragraph with text that does not open with a field end stops
-    ''' the walk and is left out.
+    ''' included. A paragraph is taken while it has Text and its first field character does not
+    ''' end a field. The first paragraph without text, or opening with a field end, stops the
+    ''' walk and is left out.
     ''' </summary>
     Private Function GetSakuinParagraphs(startParagraph As Paragraph) As IEnumerable(Of Paragraph)
         '2017/10/6目次以降の内容に応じて、対象とする段落を変化するようにする
@@ -130,8 +130,8 @@ Public Class Verifier5_4_4
         Dim work As Paragraph = startParagraph
 
         work = work.NextSibling(Of Paragraph)
-        While (work.Descendants(Of Text).FirstOrDefault Is Nothing) OrElse
-                (work.Descendants(Of FieldChar).FirstOrDefault IsNot Nothing AndAlso work.Descendants(Of FieldChar).FirstOrDefault.FieldCharType.Value = FieldCharValues.[End])
+        While Not ((work.Descendants(Of Text).FirstOrDefault Is Nothing) OrElse
+                (work.Descendants(Of FieldChar).FirstOrDefault IsNot Nothing AndAlso work.Descendants(Of FieldChar).FirstOrDefault.FieldCharType.Value = FieldCharValues.[End]))
             result.Add(work)
             work = work.NextSibling(Of Paragraph)
         End While

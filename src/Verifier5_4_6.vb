@@ -91,8 +91,8 @@ Public Class Verifier5_4_6
 
     ''' <summary>
     ''' Walks forward from the paragraph after startParagraph and never includes startParagraph.
-    ''' A paragraph is taken while it has no Text or its first field character ends a field. The
-    ''' first other paragraph stops the walk and is left out.
+    ''' A paragraph is taken while it has Text and its first field character does not end a
+    ''' field. The first other paragraph stops the walk and is left out.
     ''' </summary>
     Private Function GetSakuinParagraphs(startParagraph As Paragraph) As IEnumerable(Of Paragraph)
         '2017/10/6目次以降の内容に応じて、対象とする段落を変化するようにする
@@ -101,8 +101,8 @@ Public Class Verifier5_4_6
         Dim work As Paragraph = startParagraph
 
         work = work.NextSibling(Of Paragraph)
-        While (work.Descendants(Of Text).FirstOrDefault Is Nothing) OrElse
-                (work.Descendants(Of FieldChar).FirstOrDefault IsNot Nothing AndAlso work.Descendants(Of FieldChar).FirstOrDefault.FieldCharType.Value = FieldCharValues.[End])
+        While Not ((work.Descendants(Of Text).FirstOrDefault Is Nothing) OrElse
+                (work.Descendants(Of FieldChar).FirstOrDefault IsNot Nothing AndAlso work.Descendants(Of FieldChar).FirstOrDefault.FieldCharType.Value = FieldCharValues.[End]))
             result.Add(work)
             work = work.NextSibling(Of Paragraph)
         End While
