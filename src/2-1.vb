@@ -34,14 +34,11 @@ Public Class Verifier1_1_1
                 Select Case index
                     Case 0
                         ' The first item is the placeholder. With no display text, its value
-                        ' must be the prompt. If it has display text, the loop ends and the
-                        ' remaining items are not checked.
+                        ' must be the prompt.
                         If (listItem.DisplayText Is Nothing) Then
                             If (listItem.Value <> "アイテムを選択してください。") Then
                                 Return False
                             End If
-                        Else
-                            Exit For
                         End If
                     Case 1
                         ' Both display text and value must match exactly.
