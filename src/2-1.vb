@@ -81,9 +81,8 @@ Public Class Verifier1_1_2
             ' Line numbering without a restart setting fails.
             Return False
         ElseIf (linenumbers.CountBy.Value <> 1 _
-            And linenumbers.Restart.Value <> W.LineNumberRestartValues.Continuous) Then
-            ' This fails only when count-by is not 1 and restart is also not continuous.
-            ' Either one being right passes.
+            Or linenumbers.Restart.Value <> W.LineNumberRestartValues.Continuous) Then
+            ' This fails when count-by is not 1 or restart is not continuous.
             Return False
         Else
             Return True
