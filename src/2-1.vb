@@ -99,8 +99,8 @@ Public Class Verifier1_1_3
 
     Private Const DrawingName As String = "学校.jpg"
     ''' <summary>
-    ''' The paragraph after the image's paragraph passes when its inner text is contained in
-    ''' this string, so the field code text and the shown number may both appear.
+    ''' The paragraph after the image's paragraph passes when its inner text contains this
+    ''' string, the field code text and the shown number included.
     ''' </summary>
     Private Const TargetText As String =
         "イメージ  SEQ イメージ \* ARABIC 1：使用可能なイラスト"
@@ -123,7 +123,7 @@ Public Class Verifier1_1_3
         ' caption.
         If (workTarget Is Nothing) Then
             Return False
-        ElseIf (Not TargetText.Contains(workTarget.InnerText)) Then
+        ElseIf (Not workTarget.InnerText.Contains(TargetText)) Then
             Return False
         End If
 
