@@ -45,7 +45,7 @@ Public Class Verifier1_3_5
     ''' </summary>
     Private Function IsSameStyle(targetText As String) As Boolean
 
-        Dim wPg = WorkDocument.GetParagraph(targetText, True, True, True)
+        Dim wPg = WorkDocument.GetParagraph(targetText, False, True, True)
         Dim wPgPos = WorkDocument.Body.Elements(Of Paragraph)().IndexOf(wPg)
         Dim aPg = AnswerDocument.GetParagraph(targetText, False, True, True)
         Dim aPgPos = AnswerDocument.Body.Elements(Of Paragraph)().IndexOf(aPg)
