@@ -34,14 +34,11 @@ Public Class Verifier1_1_1
                 Select Case index
                     Case 0
                         ' The first item is the placeholder. With no display text, its value
-                        ' must be the prompt. If it has display text, the loop ends and the
-                        ' remaining items are not checked.
+                        ' must be the prompt.
                         If (listItem.DisplayText Is Nothing) Then
                             If (listItem.Value <> "アイテムを選択してください。") Then
                                 Return False
                             End If
-                        Else
-                            Exit For
                         End If
                     Case 1
                         ' Both display text and value must match exactly.
@@ -84,9 +81,8 @@ Public Class Verifier1_1_2
             ' Line numbering without a restart setting fails.
             Return False
         ElseIf (linenumbers.CountBy.Value <> 1 _
-            And linenumbers.Restart.Value <> W.LineNumberRestartValues.Continuous) Then
-            ' This fails only when count-by is not 1 and restart is also not continuous.
-            ' Either one being right passes.
+            Or linenumbers.Restart.Value <> W.LineNumberRestartValues.Continuous) Then
+            ' This fails when count-by is not 1 or restart is not continuous.
             Return False
         Else
             Return True
@@ -103,8 +99,8 @@ Public Class Verifier1_1_3
 
     Private Const DrawingName As String = "学校.jpg"
     ''' <summary>
-    ''' The paragraph after the image's paragraph passes when its inner text is contained in
-    ''' this string, so the field code text and the shown number may both appear.
+    ''' The paragraph after the image's paragraph passes when its inner text contains this
+    ''' string, the field code text and the shown number included.
     ''' </summary>
     Private Const TargetText As String =
         "イメージ  SEQ イメージ \* ARABIC 1：使用可能なイラスト"
@@ -127,7 +123,7 @@ Public Class Verifier1_1_3
         ' caption.
         If (workTarget Is Nothing) Then
             Return False
-        ElseIf (Not TargetText.Contains(workTarget.InnerText)) Then
+        ElseIf (Not workTarget.InnerText.Contains(TargetText)) Then
             Return False
         End If
 
