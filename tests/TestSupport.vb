@@ -69,6 +69,13 @@ Public Module TestSupport
         End Using
     End Function
 
+    ''' <summary>Opens the work document in the word processor, lets the user change it, and closes it, keeping its status.</summary>
+    Public Sub WorkInWord(manager As Word16Manager, work As String, Optional userAction As Action(Of Microsoft.Office.Interop.Word.Application) = Nothing)
+        manager.OpenDocument(New FileInfo(work))
+        If userAction IsNot Nothing Then userAction(manager.Application)
+        manager.CloseDocument()
+    End Sub
+
     ''' <summary>Makes an SQLite database, which the OleDb stand-in reads as a .mdb.</summary>
     Public Sub Database(file As String, ParamArray statements As String())
         Using connection As New SqliteConnection("Data Source=" & file)
