@@ -121,6 +121,22 @@ Public Class SettingsWorkerTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub ExamAndTaskWorkersTogetherPutTheUsersBuildingBlocksBack()
+        Using New SavedUserState()
+            Prepare()
+            Dim workers = {Worker("SettingsWorker1"), Worker("SettingsWorker1_2_5")}
+            For Each settingsWorker In workers
+                settingsWorker.BackupSettings(RestoreMode.User)
+                settingsWorker.RemoveSettings()
+            Next
+            Assert.False(File.Exists(BuildingBlockFile))
+            Array.ForEach(workers, Sub(w) w.RestoreSettings(RestoreMode.User))
+            Array.ForEach(workers, Sub(w) w.RemoveBackupSettings(RestoreMode.User))
+            Assert.True(File.Exists(BuildingBlockFile))
+        End Using
+    End Sub
+
     <Theory>
     <InlineData("SettingsWorker1_2_3", TestMode.Test)>
     <InlineData("SettingsWorker1_2_5", TestMode.EvaluateTool)>

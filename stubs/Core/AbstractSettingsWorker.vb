@@ -23,7 +23,7 @@ Public MustInherit Class AbstractSettingsWorker
         RestoreSettingsInner(mode)
     End Sub
 
-    ''' <summary>Lets the worker drop what it keeps, then deletes the backup folder of the mode.</summary>
+    ''' <summary>Lets the worker drop what it keeps, then deletes its own backup folder of the mode.</summary>
     Public Sub RemoveBackupSettings(mode As RestoreMode)
         RemoveBackupSettingsInner(mode)
         Dim folder = GetBackupFolder(mode)
@@ -45,9 +45,10 @@ Public MustInherit Class AbstractSettingsWorker
         Return Directory.CreateDirectory(GetBackupFolder(RestoreMode.Work).FullName)
     End Function
 
-    Private Shared Function GetBackupFolder(mode As RestoreMode) As DirectoryInfo
+    ''' <summary>Each worker has a folder of its own, so that removing one backup leaves the others.</summary>
+    Private Function GetBackupFolder(mode As RestoreMode) As DirectoryInfo
         Return New DirectoryInfo(Path.Combine(
             Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData),
-            "Zalrovan", "Mos2016", "Backup", If(mode = RestoreMode.Work, "Work", "User")))
+            "Zalrovan", "Mos2016", "Backup", If(mode = RestoreMode.Work, "Work", "User"), Me.GetType().Name))
     End Function
 End Class
