@@ -69,6 +69,20 @@ Public Module TestSupport
         End Using
     End Function
 
+    ''' <summary>Verify, failing the test when a check threw (the entry logs it and counts it as NG).</summary>
+    Public Function VerifyWithoutError(Of T As {AbstractWordprocessingDocumentVerifier, New})(work As String, Optional answer As String = Nothing) As Boolean
+        Using log As New StringWriter(), listener As New TextWriterTraceListener(log)
+            Trace.Listeners.Add(listener)
+            Try
+                Return Verify(Of T)(work, answer)
+            Finally
+                Trace.Listeners.Remove(listener)
+                listener.Flush()
+                Xunit.Assert.DoesNotContain("Exception", log.ToString())
+            End Try
+        End Using
+    End Function
+
     ''' <summary>Opens the work document in the word processor, lets the user change it, and closes it, keeping its status.</summary>
     Public Sub WorkInWord(manager As Word16Manager, work As String, Optional userAction As Action(Of Microsoft.Office.Interop.Word.Application) = Nothing)
         manager.OpenDocument(New FileInfo(work))
