@@ -451,10 +451,13 @@ Public Class SettingsWorker5_5_3
     End Sub
 
     Private Sub RestoreDirectory(ByVal backUp As IO.DirectoryInfo, ByVal restoreTo As IO.DirectoryInfo, ByVal ignoreFileName As String)
-        ' Every top-level file is removed first, including ignoreFileName.
+        ' Every top-level file but ignoreFileName is removed first.
         If restoreTo.Exists Then
 
             For Each restoreToFile In restoreTo.GetFiles
+                If restoreToFile.Name.Equals(ignoreFileName) Then
+                    Continue For
+                End If
                 Try
                     restoreToFile.Delete()
                 Catch ex As IO.IOException

@@ -128,13 +128,16 @@ Public Class SettingsWorker1_2_2
     End Sub
 
     ''' <summary>
-    ''' Every top-level file is deleted, including the ignored one, so files added during the task
-    ''' do not survive the restore.
+    ''' Every top-level file but the ignored one is deleted, so files added during the task do not
+    ''' survive the restore.
     ''' </summary>
     Private Sub RestoreDirectory(ByVal backUp As DirectoryInfo, ByVal restoreTo As DirectoryInfo, ByVal ignoreFileName As String)
         'フォルダを復元するときは、一旦空にする
         If restoreTo.Exists Then
             For Each fi As FileInfo In restoreTo.GetFiles()
+                If fi.Name.Equals(ignoreFileName) Then
+                    Continue For
+                End If
                 Try
                     fi.Delete()
                 Catch ex As IOException
@@ -144,8 +147,7 @@ Public Class SettingsWorker1_2_2
 
         If backUp.Exists Then
             For Each fi As FileInfo In backUp.GetFiles()
-                ' The ignored name is never copied back, so after a restore it is present only if
-                ' its delete failed.
+                ' The ignored name is never copied back: the live one was left in place.
                 If ignoreFileName.Equals(fi.Name) Then
                     Continue For
                 End If

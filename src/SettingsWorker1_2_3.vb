@@ -162,6 +162,9 @@ Public Class SettingsWorker1_2_3
 		'Theme Font消える問題を修正(2018.9.20)
 		If restoreTo.Exists Then
 			For Each fi As FileInfo In restoreTo.GetFiles
+				If fi.Name.Equals(ignoreFileName) Then
+					Continue For
+				End If
 				Try
 					fi.Delete()
 				Catch ex As IOException

@@ -196,10 +196,12 @@ Public Class SettingsWorker1_2_5
     End Sub
 
     Private Sub RestoreDirectory(ByVal backUp As DirectoryInfo, ByVal restoreTo As DirectoryInfo, ByVal ignoreFileName As String)
-        ' Every top-level file is deleted, the ignored one included, before the backup is copied
-        ' in.
+        ' Every top-level file but the ignored one is deleted before the backup is copied in.
         If restoreTo.Exists Then
             For Each fi As FileInfo In restoreTo.GetFiles()
+                If fi.Name.Equals(ignoreFileName) Then
+                    Continue For
+                End If
                 Try
                     fi.Delete()
                 Catch ex As IOException

@@ -374,6 +374,9 @@ Public Class SettingsWorker3_1_4
         ' its copy then fails with a caught IOException.
         If restoreTo.Exists Then
             For Each file As FileInfo In restoreTo.GetFiles
+                If file.Name.Equals(ignoreFileName) Then
+                    Continue For
+                End If
                 Try
                     file.Delete()
                 Catch ex As IOException

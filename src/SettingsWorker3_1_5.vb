@@ -168,6 +168,9 @@ Public Class SettingsWorker3_1_5
         ' swallowed.
         If restoreTo.Exists Then
             For Each file As FileInfo In restoreTo.GetFiles
+                If file.Name.Equals(ignoreFileName) Then
+                    Continue For
+                End If
                 Try
                     file.Delete()
                 Catch ex As IOException

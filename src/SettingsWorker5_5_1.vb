@@ -200,8 +200,11 @@ Public Class SettingsWorker5_5_1
         If restoreTo.Exists Then
             ' 復元先のデータを初期化します。
             For Each file As System.IO.FileInfo In restoreTo.GetFiles
-                ' The destination is emptied first so that files made during the exercise do not
-                ' survive the restore.
+                ' The destination is emptied first, but for the built-in file, so that files made
+                ' during the exercise do not survive the restore.
+                If file.Name.Equals(ignoreFileName) Then
+                    Continue For
+                End If
                 Try
                     file.Delete()
                 Catch ex As IOException

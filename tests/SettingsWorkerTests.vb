@@ -89,6 +89,7 @@ Public Class SettingsWorkerTests
             settingsWorker.RemoveBackupSettings(RestoreMode.User)
             Assert.Equal(before, RegistryValues())
             Assert.All(moved, Sub(f) Assert.True(File.Exists(f), f))
+            Assert.True(File.Exists(BuiltInBuildingBlocks))
             If theme <> "" Then Assert.All(themes, Sub(f) Assert.False(File.Exists(f), f))
         End Using
     End Sub
