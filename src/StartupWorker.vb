@@ -152,6 +152,10 @@ Public MustInherit Class AbstractWordStartupWorker
 
                 ' ダイアログを前面にして
                 If Not SetForegroundWindow(handleWork) Then
+                    ' Dropped from dialogHandles so a later poll can retry it.
+                    SyncLock lockObject
+                        dialogHandles.Remove(handleWork)
+                    End SyncLock
                     Continue While
                 End If
 
