@@ -47,6 +47,9 @@ Public Class Verifier3_4_3
         For i As Integer = 0 To sampleMokujiParaList.Count() - 1
             Dim parapara As Paragraph = sampleMokujiParaList(i)
             Dim parapprPr As ParagraphProperties = parapara.ParagraphProperties
+            If parapprPr Is Nothing OrElse parapprPr.ParagraphMarkRunProperties Is Nothing Then
+                Return False
+            End If
             Dim parapprMarkRPr As ParagraphMarkRunProperties = parapprPr.ParagraphMarkRunProperties
 
             Dim paraansp As Paragraph = answerMokujiParaList(i)
@@ -77,6 +80,9 @@ Public Class Verifier3_4_3
 
             Dim sampleRunFonts As RunFonts = parapprMarkRPr.Elements(Of RunFonts)().FirstOrDefault()
             Dim answerRunFonts As RunFonts = paraansMarkRPr.Elements(Of RunFonts)().FirstOrDefault()
+            If sampleRunFonts Is Nothing Then
+                Return False
+            End If
             'AsciiTheme
             If sampleRunFonts.AsciiTheme IsNot Nothing Then
                 Return False
@@ -120,9 +126,9 @@ Public Class Verifier3_4_3
 
         '目次段落列挙
         Dim currentPar As Paragraph = startParagraph
-        ' Collection stops at the first paragraph without a direct hyperlink child, so entries
-        ' that are not hyperlinked give an empty list.
-        Do While currentPar.GetFirstChild(Of Hyperlink)() IsNot Nothing
+        ' Collection stops at the first paragraph without a direct hyperlink child, or after the
+        ' last paragraph of the container, so entries that are not hyperlinked give an empty list.
+        Do While currentPar IsNot Nothing AndAlso currentPar.GetFirstChild(Of Hyperlink)() IsNot Nothing
             babbaPraList.Add(currentPar)
             currentPar = currentPar.NextSibling(Of Paragraph)()
         Loop
@@ -140,6 +146,7 @@ Public Class Verifier3_4_3
     Private Function IsSameTabs(ByVal work As Tabs, ByVal answer As Tabs) As Boolean
         ' Neither side having tab definitions counts as a match.
         If work Is Nothing AndAlso answer Is Nothing Then Return True
+        If work Is Nothing OrElse answer Is Nothing Then Return False
 
         Dim babTabs As IEnumerable(Of TabStop) = work.Elements(Of TabStop)()
         Dim ansTabs As IEnumerable(Of TabStop) = answer.Elements(Of TabStop)()

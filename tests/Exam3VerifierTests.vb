@@ -193,6 +193,12 @@ Public Class Exam3VerifierTests
         Assert.True(Verify(Of Verifier3_4_3)(work, answer))
         Assert.False(Verify(Of Verifier3_4_3)(work, answer, TestMode.Med))
         Assert.False(Verify(Of Verifier3_4_3)(toc("w:asciiTheme=""minorHAnsi"" w:eastAsiaTheme=""minorEastAsia"""), answer))
+        Dim eastAsia = "<w:rFonts w:eastAsiaTheme=""minorEastAsia""/>"
+        Assert.True(VerifyWithoutError(Of Verifier3_4_3)(Docx(P("内容") & Entry("はじめに", eastAsia)), answer))
+        Assert.False(VerifyWithoutError(Of Verifier3_4_3)(Docx(P("内容") & "<w:p><w:hyperlink>" & R("はじめに") & "</w:hyperlink></w:p><w:p/>"), answer))
+        Assert.False(VerifyWithoutError(Of Verifier3_4_3)(Docx(P("内容") & Entry("はじめに").Replace("<w:rPr></w:rPr>", "") & "<w:p/>"), answer))
+        Assert.False(VerifyWithoutError(Of Verifier3_4_3)(Docx(P("内容") & Entry("はじめに") & "<w:p/>"), answer))
+        Assert.False(VerifyWithoutError(Of Verifier3_4_3)(Docx(P("内容") & "<w:p><w:pPr><w:rPr>" & eastAsia & "</w:rPr></w:pPr><w:hyperlink>" & R("はじめに") & "</w:hyperlink></w:p><w:p/>"), answer))
     End Sub
 
     <Fact>
