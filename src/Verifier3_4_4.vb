@@ -105,6 +105,9 @@ Public Class Verifier3_4_4
         For i As Integer = 0 To sampleMokujiParaList.Count() - 1
             Dim parapara As Paragraph = sampleMokujiParaList(i)
             Dim parapprPr As ParagraphProperties = parapara.ParagraphProperties
+            If parapprPr Is Nothing OrElse parapprPr.ParagraphMarkRunProperties Is Nothing Then
+                Return False
+            End If
             Dim parapprMarkRPr As ParagraphMarkRunProperties = parapprPr.ParagraphMarkRunProperties
 
             Dim paraansp As Paragraph = answerMokujiParaList(i)
@@ -136,8 +139,12 @@ Public Class Verifier3_4_4
             Dim sampleRunFonts As DocumentFormat.OpenXml.Wordprocessing.RunFonts = parapprMarkRPr.GetFirstChild(Of DocumentFormat.OpenXml.Wordprocessing.RunFonts)()
             Dim answerRunFonts As DocumentFormat.OpenXml.Wordprocessing.RunFonts = paraansMarkRPr.GetFirstChild(Of DocumentFormat.OpenXml.Wordprocessing.RunFonts)()
 
-            ' Font names and theme fonts are checked whenever either side has run fonts.
+            ' Font names and theme fonts are checked whenever either side has run fonts, and run
+            ' fonts on one side only are a mismatch.
             If sampleRunFonts IsNot Nothing OrElse answerRunFonts IsNot Nothing Then
+                If sampleRunFonts Is Nothing OrElse answerRunFonts Is Nothing Then
+                    Return False
+                End If
                 'フォント名の検証追加
                 If Not IsSameVal_OpenXmlSimpleType(Of StringValue)(sampleRunFonts.Ascii, answerRunFonts.Ascii, Nothing) Then
                     Return False
@@ -174,11 +181,18 @@ Public Class Verifier3_4_4
 
         '目次の終わりが分析時のカテゴリーの一覧で終わること
         Dim sampleMokujiEndParagraph As Paragraph = WorkDocument.GetParagraph(MokujiEndText, True, False, True).NextSibling(Of Paragraph)()
+        If sampleMokujiEndParagraph Is Nothing Then
+            Return False
+        End If
 
 
         ' The paragraph after the one holding "分析時のカテゴリーの一覧" must begin with a field end, so the
         ' TOC closes right after that entry.
-        Dim fieldCharType As FieldCharValues = sampleMokujiEndParagraph.Descendants(Of FieldChar)().FirstOrDefault().FieldCharType.Value
+        Dim sampleFieldChar As FieldChar = sampleMokujiEndParagraph.Descendants(Of FieldChar)().FirstOrDefault()
+        If sampleFieldChar Is Nothing Then
+            Return False
+        End If
+        Dim fieldCharType As FieldCharValues = sampleFieldChar.FieldCharType.Value
 
         If Not FieldCharValues.End = fieldCharType Then
             Return False
@@ -186,7 +200,11 @@ Public Class Verifier3_4_4
 
 
         '次ページから
-        Dim breakValue As BreakValues = sampleMokujiEndParagraph.Descendants(Of Break)().FirstOrDefault().Type.Value
+        Dim sampleBreak As Break = sampleMokujiEndParagraph.Descendants(Of Break)().FirstOrDefault()
+        If sampleBreak Is Nothing OrElse sampleBreak.Type Is Nothing Then
+            Return False
+        End If
+        Dim breakValue As BreakValues = sampleBreak.Type.Value
 
         ' The first break in that same paragraph must be a page break, so the following content
         ' starts on a new page.
@@ -228,8 +246,9 @@ Public Class Verifier3_4_4
 
         '目次段落列挙
         Dim currentPar As Paragraph = startParagraph
-        ' Collection stops at the first paragraph without a direct hyperlink child.
-        Do While currentPar.GetFirstChild(Of Hyperlink)() IsNot Nothing
+        ' Collection stops at the first paragraph without a direct hyperlink child, or after the
+        ' last paragraph of the container.
+        Do While currentPar IsNot Nothing AndAlso currentPar.GetFirstChild(Of Hyperlink)() IsNot Nothing
             babbaPraList.Add(currentPar)
             currentPar = currentPar.NextSibling(Of Paragraph)()
         Loop
@@ -247,6 +266,7 @@ Public Class Verifier3_4_4
     Private Function IsSameTabs(ByVal work As Tabs, ByVal answer As Tabs) As Boolean
         ' Neither side having tab definitions counts as a match.
         If work Is Nothing AndAlso answer Is Nothing Then Return True
+        If work Is Nothing OrElse answer Is Nothing Then Return False
 
         Dim babTabs As IEnumerable(Of TabStop) = work.Elements(Of TabStop)()
         Dim ansTabs As IEnumerable(Of TabStop) = answer.Elements(Of TabStop)()

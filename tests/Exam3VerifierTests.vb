@@ -203,11 +203,20 @@ Public Class Exam3VerifierTests
 
     <Fact>
     Public Sub Verifier3_4_4_TableCaptionAndTableList()
-        Dim list = Function(keepNext As String) Docx(P("参考資料") & Entry("表 4：分析時のカテゴリーの一覧", field:=String.Format(Field, " TOC \h \z \c ""表"" ", "")) &
-            "<w:p><w:r><w:fldChar w:fldCharType=""end""/></w:r><w:r><w:br w:type=""page""/></w:r></w:p><w:tbl/><w:tbl/><w:tbl/><w:p><w:pPr>" & keepNext & "</w:pPr>" & R("表 ") &
-            "<w:fldSimple w:instr="" SEQ 表 \* ARABIC "">" & R("4") & "</w:fldSimple>" & R("：分析時のカテゴリーの一覧") & "</w:p><w:tbl/>")
-        Assert.True(Verify(Of Verifier3_4_4)(list("<w:keepNext/>")))
-        Assert.False(Verify(Of Verifier3_4_4)(list("")))
+        Dim toc = P("参考資料") & Entry("表 4：分析時のカテゴリーの一覧", field:=String.Format(Field, " TOC \h \z \c ""表"" ", ""))
+        Dim closing = "<w:p><w:r><w:fldChar w:fldCharType=""end""/></w:r><w:r><w:br w:type=""page""/></w:r></w:p>"
+        Dim caption = "<w:tbl/><w:tbl/><w:tbl/><w:p><w:pPr><w:keepNext/></w:pPr>" & R("表 ") &
+            "<w:fldSimple w:instr="" SEQ 表 \* ARABIC "">" & R("4") & "</w:fldSimple>" & R("：分析時のカテゴリーの一覧") & "</w:p><w:tbl/>"
+        Dim answer = Docx(toc & closing & caption)
+        Assert.True(Verify(Of Verifier3_4_4)(answer))
+        Assert.False(Verify(Of Verifier3_4_4)(Docx(toc & closing & caption.Replace("<w:keepNext/>", ""))))
+        Assert.False(VerifyWithoutError(Of Verifier3_4_4)(Docx(toc & closing.Replace("<w:br w:type=""page""/>", "") & caption)))
+        Assert.False(VerifyWithoutError(Of Verifier3_4_4)(Docx(toc & closing.Replace("<w:fldChar w:fldCharType=""end""/>", "") & caption)))
+        Assert.False(VerifyWithoutError(Of Verifier3_4_4)(Docx(toc.Replace("分析時", "調査時") & closing & caption)))
+        Assert.False(VerifyWithoutError(Of Verifier3_4_4)(Docx(caption & toc)))
+        Assert.False(VerifyWithoutError(Of Verifier3_4_4)(Docx(toc.Replace("<w:rPr></w:rPr>", "<w:rPr><w:rFonts w:ascii=""Arial""/></w:rPr>") & closing & caption), answer))
+        Assert.False(VerifyWithoutError(Of Verifier3_4_4)(Docx(toc.Replace("<w:rPr></w:rPr>", "") & closing & caption), answer))
+        Assert.False(VerifyWithoutError(Of Verifier3_4_4)(Docx(toc.Replace("<w:tabs><w:tab w:val=""right"" w:leader=""dot"" w:pos=""8494""/></w:tabs>", "") & closing & caption), answer))
     End Sub
 
     <Fact>
