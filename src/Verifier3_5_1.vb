@@ -21,6 +21,7 @@ Public Class Verifier3_5_1
     ''' <remarks></remarks>
     Protected Overrides Function VerifyInner() As Boolean
         Dim targetParagraphs As IEnumerable(Of Paragraph) = WorkDocument.GetParagraphs(TargetRunText, True, False, True)
+        If Not targetParagraphs.Any() Then Return False
 
         ' Only the first paragraph containing the word is checked, and later occurrences are
         ' ignored.
@@ -38,7 +39,7 @@ Public Class Verifier3_5_1
         If lang Is Nothing Then Return False
 
         ' The language value must equal "it-IT" exactly, case included.
-        If Not lang.Val.Value.Equals("it-IT") Then Return False
+        If lang.Val Is Nothing OrElse Not lang.Val.Value.Equals("it-IT") Then Return False
 
         Return True
     End Function

@@ -242,6 +242,8 @@ Public Class Exam3VerifierTests
         Dim word = Function(language As String) Docx("<w:p>" & R("made of ") & R("terra-cotta", "<w:lang w:val=""" & language & """/>") & "</w:p>")
         Assert.True(Verify(Of Verifier3_5_1)(word("it-IT")))
         Assert.False(Verify(Of Verifier3_5_1)(word("en-US")))
+        Assert.False(VerifyWithoutError(Of Verifier3_5_1)(Docx(P("made of clay"))))
+        Assert.False(VerifyWithoutError(Of Verifier3_5_1)(Docx("<w:p>" & R("terra-cotta", "<w:lang w:eastAsia=""ja-JP""/>") & "</w:p>")))
     End Sub
 
     <Fact>
