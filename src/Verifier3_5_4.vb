@@ -37,13 +37,13 @@ Public Class Verifier3_5_4 : Inherits AbstractWordprocessingDocumentVerifier
       Return False
     End If
 
-    ' The learner's style must not set unhideWhenUsed or its own run formatting. Its qFormat
-    ' must carry no val.
+    ' The learner's style must not set unhideWhenUsed or its own run formatting. It must have a
+    ' qFormat, and one without val.
     If style.UnhideWhenUsed IsNot Nothing Then
       Return False
     End If
 
-    If style.PrimaryStyle.Val IsNot Nothing Then
+    If style.PrimaryStyle Is Nothing OrElse style.PrimaryStyle.Val IsNot Nothing Then
       Return False
     End If
 
@@ -53,7 +53,7 @@ Public Class Verifier3_5_4 : Inherits AbstractWordprocessingDocumentVerifier
 
     ' Paragraph properties are compared as raw XML strings. Different attribute order or an
     ' extra default value makes them differ.
-    If Not style.StyleParagraphProperties.OuterXml.Equals(answer.StyleParagraphProperties.OuterXml) Then
+    If style.StyleParagraphProperties Is Nothing OrElse Not style.StyleParagraphProperties.OuterXml.Equals(answer.StyleParagraphProperties.OuterXml) Then
       Return False
     End If
 

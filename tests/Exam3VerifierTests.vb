@@ -262,9 +262,14 @@ Public Class Exam3VerifierTests
 
     <Fact>
     Public Sub Verifier3_5_4_HighlightStyleCreatedNotApplied()
-        Dim styles = Style("paragraph", "H", "ハイライト", "<w:basedOn w:val=""a""/><w:qFormat/><w:pPr><w:shd w:val=""clear"" w:color=""auto"" w:fill=""FFFF00""/></w:pPr>")
-        Assert.True(Verify(Of Verifier3_5_4)(Docx("<w:p/>", styles)))
+        Dim highlight = Function(content As String) Style("paragraph", "H", "ハイライト", "<w:basedOn w:val=""a""/>" & content)
+        Dim shading = "<w:pPr><w:shd w:val=""clear"" w:color=""auto"" w:fill=""FFFF00""/></w:pPr>"
+        Dim styles = highlight("<w:qFormat/>" & shading)
+        Dim answer = Docx("<w:p/>", styles)
+        Assert.True(Verify(Of Verifier3_5_4)(answer))
         Assert.False(Verify(Of Verifier3_5_4)(Docx(P("土作り", "<w:pStyle w:val=""H""/>"), styles)))
+        Assert.False(VerifyWithoutError(Of Verifier3_5_4)(Docx("<w:p/>", highlight(shading)), answer))
+        Assert.False(VerifyWithoutError(Of Verifier3_5_4)(Docx("<w:p/>", highlight("<w:qFormat/>")), answer))
     End Sub
 
     <Fact>
