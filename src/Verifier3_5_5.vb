@@ -39,6 +39,9 @@ Public Class Verifier3_5_5 : Inherits AbstractWordprocessingDocumentVerifier
     For index = 0 To workMokujiParagraphs.Count - 1
       Dim para = workMokujiParagraphs(index)
       Dim paraProperty = para.ParagraphProperties
+      If paraProperty Is Nothing OrElse paraProperty.ParagraphMarkRunProperties Is Nothing Then
+        Return False
+      End If
       ' Formatting is read from the paragraph mark's run properties, not from the runs that make
       ' up the entry.
       Dim runProperty = paraProperty.ParagraphMarkRunProperties
@@ -80,14 +83,15 @@ Public Class Verifier3_5_5 : Inherits AbstractWordprocessingDocumentVerifier
   End Function
 
   ''' <summary>
-  ''' Collects consecutive sibling paragraphs until the first one without a Hyperlink child.
+  ''' Collects consecutive sibling paragraphs until the first one without a Hyperlink child, or
+  ''' until the last paragraph of the container.
   ''' Returns an empty list when the start paragraph has none.
   ''' </summary>
   Private Function GetMokujiParagraphs(startParagraph As DocumentFormat.OpenXml.Wordprocessing.Paragraph) As IEnumerable(Of DocumentFormat.OpenXml.Wordprocessing.Paragraph)
     Dim detectParas As New List(Of DocumentFormat.OpenXml.Wordprocessing.Paragraph)
 
     Dim paragraph = startParagraph
-    Do While paragraph.GetFirstChild(Of Hyperlink) IsNot Nothing
+    Do While paragraph IsNot Nothing AndAlso paragraph.GetFirstChild(Of Hyperlink) IsNot Nothing
       detectParas.Add(paragraph)
       paragraph = paragraph.NextSibling(Of Paragraph)()
     Loop
@@ -103,6 +107,9 @@ Public Class Verifier3_5_5 : Inherits AbstractWordprocessingDocumentVerifier
   Private Function IsSameTabs(work As Tabs, answer As Tabs) As Boolean
     If work Is Nothing AndAlso answer Is Nothing Then
       Return True
+    End If
+    If work Is Nothing OrElse answer Is Nothing Then
+      Return False
     End If
 
     Dim workTabStops = work.Elements(Of TabStop)()

@@ -277,6 +277,9 @@ Public Class Exam3VerifierTests
         Dim answer = Docx(P("文書内の表と写真") & Entry("表 1 用土の種類") & "<w:p/>")
         Assert.True(Verify(Of Verifier3_5_5)(answer))
         Assert.False(Verify(Of Verifier3_5_5)(Docx(P("文書内の表と写真") & "<w:p/>"), answer))
+        Assert.True(VerifyWithoutError(Of Verifier3_5_5)(Docx(P("文書内の表と写真") & Entry("表 1 用土の種類")), answer))
+        Assert.False(VerifyWithoutError(Of Verifier3_5_5)(Docx(P("文書内の表と写真") & Entry("表 1 用土の種類").Replace("<w:rPr></w:rPr>", "") & "<w:p/>"), answer))
+        Assert.False(VerifyWithoutError(Of Verifier3_5_5)(Docx(P("文書内の表と写真") & "<w:p><w:pPr><w:rPr/></w:pPr><w:hyperlink>" & R("表 1 用土の種類") & "</w:hyperlink></w:p><w:p/>"), answer))
     End Sub
 
     <Fact>
