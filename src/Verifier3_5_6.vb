@@ -92,11 +92,11 @@ Public Class Verifier3_5_6 : Inherits AbstractWordprocessingDocumentVerifier
     Next
 
     ' Both the enforcement flag and the formatting restriction must equal the answer's.
-    If Not workProtection.Enforcement.Value.Equals(answerProtection.Enforcement.Value) Then
+    If workProtection.Enforcement Is Nothing OrElse Not workProtection.Enforcement.Value.Equals(answerProtection.Enforcement.Value) Then
       Return False
     End If
 
-    If Not workProtection.Formatting.Value.Equals(answerProtection.Formatting.Value) Then
+    If workProtection.Formatting Is Nothing OrElse Not workProtection.Formatting.Value.Equals(answerProtection.Formatting.Value) Then
       Return False
     End If
 
@@ -146,6 +146,9 @@ Public Class Verifier3_5_6 : Inherits AbstractWordprocessingDocumentVerifier
     For index = 0 To answerRuns.Count - 1
       Dim checkRunProperty = checkRuns(index).RunProperties
       Dim answerRunProperty = answerRuns(index).RunProperties
+      If checkRunProperty Is Nothing Then
+        Return False
+      End If
 
       If Not IsSameVal_OpenXmlLeafElement(checkRunProperty.GetFirstChild(Of FontSize), answerRunProperty.GetFirstChild(Of FontSize)) Then
         Return False

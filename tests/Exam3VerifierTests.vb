@@ -290,5 +290,10 @@ Public Class Exam3VerifierTests
         Dim answer = protect(" w:locked=""0""")
         Assert.True(Verify(Of Verifier3_5_6)(answer))
         Assert.False(Verify(Of Verifier3_5_6)(protect(""), answer))
+        Dim other = Function(rPr As String, protection As String) Docx("<w:p>" & R("手軽に始めるガーデニング", rPr) & "</w:p>",
+            "<w:latentStyles><w:lsdException w:name=""Normal"" w:locked=""0""/></w:latentStyles>", "<w:documentProtection " & protection & "/>")
+        Assert.False(VerifyWithoutError(Of Verifier3_5_6)(other("<w:sz w:val=""36""/>", "w:formatting=""1"""), answer))
+        Assert.False(VerifyWithoutError(Of Verifier3_5_6)(other("<w:sz w:val=""36""/>", "w:enforcement=""1"""), answer))
+        Assert.False(VerifyWithoutError(Of Verifier3_5_6)(other("", "w:formatting=""1"" w:enforcement=""1"""), answer))
     End Sub
 End Class
