@@ -193,15 +193,30 @@ Public Class Exam3VerifierTests
         Assert.True(Verify(Of Verifier3_4_3)(work, answer))
         Assert.False(Verify(Of Verifier3_4_3)(work, answer, TestMode.Med))
         Assert.False(Verify(Of Verifier3_4_3)(toc("w:asciiTheme=""minorHAnsi"" w:eastAsiaTheme=""minorEastAsia"""), answer))
+        Dim eastAsia = "<w:rFonts w:eastAsiaTheme=""minorEastAsia""/>"
+        Assert.True(VerifyWithoutError(Of Verifier3_4_3)(Docx(P("内容") & Entry("はじめに", eastAsia)), answer))
+        Assert.False(VerifyWithoutError(Of Verifier3_4_3)(Docx(P("内容") & "<w:p><w:hyperlink>" & R("はじめに") & "</w:hyperlink></w:p><w:p/>"), answer))
+        Assert.False(VerifyWithoutError(Of Verifier3_4_3)(Docx(P("内容") & Entry("はじめに").Replace("<w:rPr></w:rPr>", "") & "<w:p/>"), answer))
+        Assert.False(VerifyWithoutError(Of Verifier3_4_3)(Docx(P("内容") & Entry("はじめに") & "<w:p/>"), answer))
+        Assert.False(VerifyWithoutError(Of Verifier3_4_3)(Docx(P("内容") & "<w:p><w:pPr><w:rPr>" & eastAsia & "</w:rPr></w:pPr><w:hyperlink>" & R("はじめに") & "</w:hyperlink></w:p><w:p/>"), answer))
     End Sub
 
     <Fact>
     Public Sub Verifier3_4_4_TableCaptionAndTableList()
-        Dim list = Function(keepNext As String) Docx(P("参考資料") & Entry("表 4：分析時のカテゴリーの一覧", field:=String.Format(Field, " TOC \h \z \c ""表"" ", "")) &
-            "<w:p><w:r><w:fldChar w:fldCharType=""end""/></w:r><w:r><w:br w:type=""page""/></w:r></w:p><w:tbl/><w:tbl/><w:tbl/><w:p><w:pPr>" & keepNext & "</w:pPr>" & R("表 ") &
-            "<w:fldSimple w:instr="" SEQ 表 \* ARABIC "">" & R("4") & "</w:fldSimple>" & R("：分析時のカテゴリーの一覧") & "</w:p><w:tbl/>")
-        Assert.True(Verify(Of Verifier3_4_4)(list("<w:keepNext/>")))
-        Assert.False(Verify(Of Verifier3_4_4)(list("")))
+        Dim toc = P("参考資料") & Entry("表 4：分析時のカテゴリーの一覧", field:=String.Format(Field, " TOC \h \z \c ""表"" ", ""))
+        Dim closing = "<w:p><w:r><w:fldChar w:fldCharType=""end""/></w:r><w:r><w:br w:type=""page""/></w:r></w:p>"
+        Dim caption = "<w:tbl/><w:tbl/><w:tbl/><w:p><w:pPr><w:keepNext/></w:pPr>" & R("表 ") &
+            "<w:fldSimple w:instr="" SEQ 表 \* ARABIC "">" & R("4") & "</w:fldSimple>" & R("：分析時のカテゴリーの一覧") & "</w:p><w:tbl/>"
+        Dim answer = Docx(toc & closing & caption)
+        Assert.True(Verify(Of Verifier3_4_4)(answer))
+        Assert.False(Verify(Of Verifier3_4_4)(Docx(toc & closing & caption.Replace("<w:keepNext/>", ""))))
+        Assert.False(VerifyWithoutError(Of Verifier3_4_4)(Docx(toc & closing.Replace("<w:br w:type=""page""/>", "") & caption)))
+        Assert.False(VerifyWithoutError(Of Verifier3_4_4)(Docx(toc & closing.Replace("<w:fldChar w:fldCharType=""end""/>", "") & caption)))
+        Assert.False(VerifyWithoutError(Of Verifier3_4_4)(Docx(toc.Replace("分析時", "調査時") & closing & caption)))
+        Assert.False(VerifyWithoutError(Of Verifier3_4_4)(Docx(caption & toc)))
+        Assert.False(VerifyWithoutError(Of Verifier3_4_4)(Docx(toc.Replace("<w:rPr></w:rPr>", "<w:rPr><w:rFonts w:ascii=""Arial""/></w:rPr>") & closing & caption), answer))
+        Assert.False(VerifyWithoutError(Of Verifier3_4_4)(Docx(toc.Replace("<w:rPr></w:rPr>", "") & closing & caption), answer))
+        Assert.False(VerifyWithoutError(Of Verifier3_4_4)(Docx(toc.Replace("<w:tabs><w:tab w:val=""right"" w:leader=""dot"" w:pos=""8494""/></w:tabs>", "") & closing & caption), answer))
     End Sub
 
     <Fact>
@@ -227,6 +242,8 @@ Public Class Exam3VerifierTests
         Dim word = Function(language As String) Docx("<w:p>" & R("made of ") & R("terra-cotta", "<w:lang w:val=""" & language & """/>") & "</w:p>")
         Assert.True(Verify(Of Verifier3_5_1)(word("it-IT")))
         Assert.False(Verify(Of Verifier3_5_1)(word("en-US")))
+        Assert.False(VerifyWithoutError(Of Verifier3_5_1)(Docx(P("made of clay"))))
+        Assert.False(VerifyWithoutError(Of Verifier3_5_1)(Docx("<w:p>" & R("terra-cotta", "<w:lang w:eastAsia=""ja-JP""/>") & "</w:p>")))
     End Sub
 
     <Fact>
@@ -245,9 +262,14 @@ Public Class Exam3VerifierTests
 
     <Fact>
     Public Sub Verifier3_5_4_HighlightStyleCreatedNotApplied()
-        Dim styles = Style("paragraph", "H", "ハイライト", "<w:basedOn w:val=""a""/><w:qFormat/><w:pPr><w:shd w:val=""clear"" w:color=""auto"" w:fill=""FFFF00""/></w:pPr>")
-        Assert.True(Verify(Of Verifier3_5_4)(Docx("<w:p/>", styles)))
+        Dim highlight = Function(content As String) Style("paragraph", "H", "ハイライト", "<w:basedOn w:val=""a""/>" & content)
+        Dim shading = "<w:pPr><w:shd w:val=""clear"" w:color=""auto"" w:fill=""FFFF00""/></w:pPr>"
+        Dim styles = highlight("<w:qFormat/>" & shading)
+        Dim answer = Docx("<w:p/>", styles)
+        Assert.True(Verify(Of Verifier3_5_4)(answer))
         Assert.False(Verify(Of Verifier3_5_4)(Docx(P("土作り", "<w:pStyle w:val=""H""/>"), styles)))
+        Assert.False(VerifyWithoutError(Of Verifier3_5_4)(Docx("<w:p/>", highlight(shading)), answer))
+        Assert.False(VerifyWithoutError(Of Verifier3_5_4)(Docx("<w:p/>", highlight("<w:qFormat/>")), answer))
     End Sub
 
     <Fact>
@@ -255,6 +277,9 @@ Public Class Exam3VerifierTests
         Dim answer = Docx(P("文書内の表と写真") & Entry("表 1 用土の種類") & "<w:p/>")
         Assert.True(Verify(Of Verifier3_5_5)(answer))
         Assert.False(Verify(Of Verifier3_5_5)(Docx(P("文書内の表と写真") & "<w:p/>"), answer))
+        Assert.True(VerifyWithoutError(Of Verifier3_5_5)(Docx(P("文書内の表と写真") & Entry("表 1 用土の種類")), answer))
+        Assert.False(VerifyWithoutError(Of Verifier3_5_5)(Docx(P("文書内の表と写真") & Entry("表 1 用土の種類").Replace("<w:rPr></w:rPr>", "") & "<w:p/>"), answer))
+        Assert.False(VerifyWithoutError(Of Verifier3_5_5)(Docx(P("文書内の表と写真") & "<w:p><w:pPr><w:rPr/></w:pPr><w:hyperlink>" & R("表 1 用土の種類") & "</w:hyperlink></w:p><w:p/>"), answer))
     End Sub
 
     <Fact>
@@ -265,5 +290,10 @@ Public Class Exam3VerifierTests
         Dim answer = protect(" w:locked=""0""")
         Assert.True(Verify(Of Verifier3_5_6)(answer))
         Assert.False(Verify(Of Verifier3_5_6)(protect(""), answer))
+        Dim other = Function(rPr As String, protection As String) Docx("<w:p>" & R("手軽に始めるガーデニング", rPr) & "</w:p>",
+            "<w:latentStyles><w:lsdException w:name=""Normal"" w:locked=""0""/></w:latentStyles>", "<w:documentProtection " & protection & "/>")
+        Assert.False(VerifyWithoutError(Of Verifier3_5_6)(other("<w:sz w:val=""36""/>", "w:formatting=""1"""), answer))
+        Assert.False(VerifyWithoutError(Of Verifier3_5_6)(other("<w:sz w:val=""36""/>", "w:enforcement=""1"""), answer))
+        Assert.False(VerifyWithoutError(Of Verifier3_5_6)(other("", "w:formatting=""1"" w:enforcement=""1"""), answer))
     End Sub
 End Class
