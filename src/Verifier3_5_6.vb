@@ -146,14 +146,11 @@ Public Class Verifier3_5_6 : Inherits AbstractWordprocessingDocumentVerifier
     For index = 0 To answerRuns.Count - 1
       Dim checkRunProperty = checkRuns(index).RunProperties
       Dim answerRunProperty = answerRuns(index).RunProperties
-      If checkRunProperty Is Nothing Then
-        Return False
-      End If
 
-      If Not IsSameVal_OpenXmlLeafElement(checkRunProperty.GetFirstChild(Of FontSize), answerRunProperty.GetFirstChild(Of FontSize)) Then
+      If Not IsSameVal_OpenXmlLeafElement(checkRunProperty?.GetFirstChild(Of FontSize), answerRunProperty.GetFirstChild(Of FontSize)) Then
         Return False
       End If
-      If Not IsSameVal_OpenXmlLeafElement(checkRunProperty.GetFirstChild(Of FontSizeComplexScript), answerRunProperty.GetFirstChild(Of FontSizeComplexScript)) Then
+      If Not IsSameVal_OpenXmlLeafElement(checkRunProperty?.GetFirstChild(Of FontSizeComplexScript), answerRunProperty.GetFirstChild(Of FontSizeComplexScript)) Then
         Return False
       End If
     Next
