@@ -93,6 +93,7 @@ Public Class Verifier5_4_5
 
         'ショートカットキー
         Dim KeyMapCustomizations As KeyMapCustomizations = tcg.Elements(Of KeyMapCustomizations)().FirstOrDefault
+        Dim shortcutAssigned As Boolean = False
         For Each KeyMapEntry As KeyMapEntry In KeyMapCustomizations.Elements(Of KeyMapEntry)()
             If Not ShortcutKeyCode.Equals(KeyMapEntry.KeyCodePrimary.InnerText) Then
                 Continue For
@@ -106,7 +107,11 @@ Public Class Verifier5_4_5
             If Not MacroName.Equals(MacroKeyboardCustomization.MacroName.InnerText) Then
                 Continue For
             End If
+            shortcutAssigned = True
         Next
+        If Not shortcutAssigned Then
+            Return False
+        End If
 
         Dim LastStatus As Word16Manager.Word15Status = WorkOfficeManager.LastStatus
         ' The macro must equal one of the two listings. And evaluates both comparisons, so
@@ -145,6 +150,7 @@ Public Class Verifier5_4_5
 
         'ショートカットキー
         Dim KeyMapCustomizations As KeyMapCustomizations = tcg.Elements(Of KeyMapCustomizations)().FirstOrDefault
+        Dim shortcutAssigned As Boolean = False
         For Each KeyMapEntry As KeyMapEntry In KeyMapCustomizations.Elements(Of KeyMapEntry)()
             If Not ShortcutKeyCode.Equals(KeyMapEntry.KeyCodePrimary.InnerText) Then
                 Continue For
@@ -158,7 +164,11 @@ Public Class Verifier5_4_5
             If Not MacroName.Equals(MacroKeyboardCustomization.MacroName.InnerText) Then
                 Continue For
             End If
+            shortcutAssigned = True
         Next
+        If Not shortcutAssigned Then
+            Return False
+        End If
 
         Dim testContent As Mos2016.Core.RealTestContent = TestManager.Instance.CurrentTestContent
         Dim LastStatus As Word16Manager.Word15Status = testContent.LastStatuses(TaskRow.ProjectRow)
@@ -215,6 +225,9 @@ Public Class Verifier5_4_5
 
         Dim MacroNamesAndBody As Dictionary(Of String, String) = LastStatus.MacroNamesAndBody
         Dim SplitByMacroName() As String
+        If Not MacroNamesAndBody.ContainsKey(MacroName) Then
+            Return False
+        End If
         SplitByMacroName = Split(MacroNamesAndBody.Item(MacroName), vbCrLf, , vbBinaryCompare)
 
         If SplitByMacroName Is Nothing Then

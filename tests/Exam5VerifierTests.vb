@@ -24,9 +24,23 @@ Public Class Exam5VerifierTests
             New W.Comments(Wrap("comments", "<w:comment w:id=""0"" w:author=""a""><w:p><w:r><w:t>" & text & "</w:t></w:r></w:p></w:comment>"))
     End Function
 
-    ''' <summary>A heading, the paragraph that opens the field, two entries with a tab of that leader, and the field's end.</summary>
-    Private Shared Function Entries(heading As String, code As String, leader As String) As String
-        Dim entry = "<w:p><w:pPr><w:tabs><w:tab w:val=""right"" w:leader=""" & leader & """ w:pos=""4000""/></w:tabs><w:rPr><w:b/></w:rPr></w:pPr>" &
+    ''' <summary>Runs a verification, failing the test when one of its checks threw (for a mode or manager VerifyWithoutError doesn't take).</summary>
+    Private Shared Function WithoutError(verification As Func(Of Boolean)) As Boolean
+        Using log As New StringWriter(), listener As New TextWriterTraceListener(log)
+            Trace.Listeners.Add(listener)
+            Try
+                Return verification()
+            Finally
+                Trace.Listeners.Remove(listener)
+                listener.Flush()
+                Assert.DoesNotContain("Exception", log.ToString())
+            End Try
+        End Using
+    End Function
+
+    ''' <summary>A heading, the paragraph that opens the field, two entries with a tab of that leader (none without one) and that mark, and the field's end.</summary>
+    Private Shared Function Entries(heading As String, code As String, leader As String, Optional mark As String = "<w:rPr><w:b/></w:rPr>") As String
+        Dim entry = "<w:p><w:pPr>" & If(leader = "", "", "<w:tabs><w:tab w:val=""right"" w:leader=""" & leader & """ w:pos=""4000""/></w:tabs>") & mark & "</w:pPr>" &
             "<w:r><w:t>{0}</w:t></w:r><w:r><w:tab/><w:t>2</w:t></w:r></w:p>"
         Return Docx(P(heading) & "<w:p>" & String.Format(Field, code, "あ") & "</w:p>" & String.Format(entry, "株価") & String.Format(entry, "出来高") &
             "<w:p>" & FieldEnd & "</w:p>")
@@ -231,16 +245,20 @@ Public Class Exam5VerifierTests
             "    Selection.Font.Underline = wdUnderlineSingle", "    With Selection.Font.Shading", "        If .Texture = wdTextureNone Then",
             "            .Texture = wdTexture15Percent", "            .ForegroundPatternColor = wdColorBlack", "            .BackgroundPatternColor = wdColorWhite",
             "        Else", "            .Texture = wdTextureNone", "        End If", "    End With", "End Sub"})
-        Dim doc = Function(rPr As String) Docx(P("会員", rPr:=rPr), more:=Sub(m) m.AddNewPart(Of CustomizationPart)().TemplateCommandGroup =
-            New DocumentFormat.OpenXml.Office.Word.TemplateCommandGroup(New DocumentFormat.OpenXml.Office.Word.KeyMapCustomizations()))
-        Dim work = doc("<w:u w:val=""single""/>")
+        Dim doc = Function(rPr As String, key As String) Docx(P("会員", rPr:=rPr), more:=Sub(m) m.AddNewPart(Of CustomizationPart)().TemplateCommandGroup =
+            New DocumentFormat.OpenXml.Office.Word.TemplateCommandGroup(New DocumentFormat.OpenXml.Office.Word.KeyMapCustomizations(New DocumentFormat.OpenXml.Office.Word.KeyMapEntry(
+            New DocumentFormat.OpenXml.Office.Word.MacroKeyboardCustomization() With {.MacroName = "PROJECT.NEWMACROS.下線と網かけ"}) With {.KeyCodePrimary = key})))
+        Dim work = doc("<w:u w:val=""single""/>", "0269")
         Dim manager As New Word16Manager()
         WorkInWord(manager, work)
-        Assert.False(Verify(Of Verifier5_4_5)(work, manager:=manager))
+        Assert.False(WithoutError(Function() Verify(Of Verifier5_4_5)(work, manager:=manager)))
         WorkInWord(manager, work, Sub(word) word.NormalTemplate.VBProject.VBComponents("NewMacros").CodeModule.AddFromString(macro))
         Assert.True(Verify(Of Verifier5_4_5)(work, manager:=manager))
         Assert.True(Verify(Of Verifier5_4_5)(work, mode:=TestMode.Test, manager:=manager))
-        Assert.False(Verify(Of Verifier5_4_5)(doc("<w:u w:val=""single""/><w:shd w:val=""pct15"" w:color=""auto"" w:fill=""FFFFFF""/>"), manager:=manager))
+        Assert.False(Verify(Of Verifier5_4_5)(doc("<w:u w:val=""single""/><w:shd w:val=""pct15"" w:color=""auto"" w:fill=""FFFFFF""/>", "0269"), manager:=manager))
+        Dim otherKey = doc("<w:u w:val=""single""/>", "0268")
+        Assert.False(Verify(Of Verifier5_4_5)(otherKey, manager:=manager))
+        Assert.False(Verify(Of Verifier5_4_5)(otherKey, mode:=TestMode.Test, manager:=manager))
     End Sub
 
     <Fact>
