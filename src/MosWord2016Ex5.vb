@@ -287,12 +287,12 @@ Public Class Verifier5_1_3
                 Return False
             End If
             If nomalDefBaseStyle.FontSize IsNot Nothing Then
-                If nomalDefBaseStyle.FontSize.Val.Value.Equals(21) Then
+                If nomalDefBaseStyle.FontSize.Val.Value.Equals("21") Then
                     Return False
                 End If
             End If
             If nomalDefBaseStyle.FontSizeComplexScript IsNot Nothing Then
-                If nomalDefBaseStyle.FontSizeComplexScript.Val.Value.Equals(22) Then
+                If nomalDefBaseStyle.FontSizeComplexScript.Val.Value.Equals("22") Then
                     Return False
                 End If
             End If

@@ -87,6 +87,10 @@ Public Class Exam5VerifierTests
             Assert.False(Verify(Of Verifier5_1_3)(work))
             File.Copy(Docx("<w:p/>", defaults("<w:sz w:val=""24""/>")), normal, True)
             Assert.True(Verify(Of Verifier5_1_3)(work))
+            File.Copy(Docx("<w:p/>", defaults("<w:sz w:val=""21""/>")), normal, True)
+            Assert.False(Verify(Of Verifier5_1_3)(work))
+            File.Copy(Docx("<w:p/>", defaults("<w:sz w:val=""24""/><w:szCs w:val=""22""/>")), normal, True)
+            Assert.False(Verify(Of Verifier5_1_3)(work))
         End Using
     End Sub
 
