@@ -52,30 +52,30 @@ Public Class Verifier5_4_6
         For i = 0 To targetSakuinParagraphs.Count - 1
             Dim tp = targetSakuinParagraphs(i)
             Dim tpp = tp.ParagraphProperties
-            Dim tpmrpp = tpp.ParagraphMarkRunProperties
+            Dim tpmrpp = tpp?.ParagraphMarkRunProperties
 
             Dim ap = answerSakuinParagraphs(i)
             Dim app = ap.ParagraphProperties
-            Dim apmrpp = app.ParagraphMarkRunProperties
+            Dim apmrpp = app?.ParagraphMarkRunProperties
 
-            If Not IsSameVal_OpenXmlLeafElement(tpmrpp.GetFirstChild(Of Bold), apmrpp.GetFirstChild(Of Bold)) Then
+            If Not IsSameVal_OpenXmlLeafElement(tpmrpp?.GetFirstChild(Of Bold), apmrpp?.GetFirstChild(Of Bold)) Then
                 Return False
             End If
-            If Not IsSameVal_OpenXmlLeafElement(tpmrpp.GetFirstChild(Of BoldComplexScript), apmrpp.GetFirstChild(Of BoldComplexScript)) Then
+            If Not IsSameVal_OpenXmlLeafElement(tpmrpp?.GetFirstChild(Of BoldComplexScript), apmrpp?.GetFirstChild(Of BoldComplexScript)) Then
                 Return False
             End If
-            If Not IsSameVal_OpenXmlLeafElement(tpmrpp.GetFirstChild(Of Caps), apmrpp.GetFirstChild(Of Caps)) Then
+            If Not IsSameVal_OpenXmlLeafElement(tpmrpp?.GetFirstChild(Of Caps), apmrpp?.GetFirstChild(Of Caps)) Then
                 Return False
             End If
-            If Not IsSameVal_OpenXmlLeafElement(tpmrpp.GetFirstChild(Of SmallCaps), apmrpp.GetFirstChild(Of SmallCaps)) Then
+            If Not IsSameVal_OpenXmlLeafElement(tpmrpp?.GetFirstChild(Of SmallCaps), apmrpp?.GetFirstChild(Of SmallCaps)) Then
                 Return False
             End If
-            If Not IsSameVal_OpenXmlLeafElement(tpmrpp.GetFirstChild(Of FontSize), apmrpp.GetFirstChild(Of FontSize)) Then
+            If Not IsSameVal_OpenXmlLeafElement(tpmrpp?.GetFirstChild(Of FontSize), apmrpp?.GetFirstChild(Of FontSize)) Then
                 Return False
             End If
 
             'タブ
-            If Not IsSameTabs(tpp.Tabs, app.Tabs) Then
+            If Not IsSameTabs(tpp?.Tabs, app?.Tabs) Then
                 Return False
             End If
 
@@ -101,7 +101,7 @@ Public Class Verifier5_4_6
         Dim work As Paragraph = startParagraph
 
         work = work.NextSibling(Of Paragraph)
-        While Not ((work.Descendants(Of Text).FirstOrDefault Is Nothing) OrElse
+        While work IsNot Nothing AndAlso Not ((work.Descendants(Of Text).FirstOrDefault Is Nothing) OrElse
                 (work.Descendants(Of FieldChar).FirstOrDefault IsNot Nothing AndAlso work.Descendants(Of FieldChar).FirstOrDefault.FieldCharType.Value = FieldCharValues.[End]))
             result.Add(work)
             work = work.NextSibling(Of Paragraph)
@@ -114,11 +114,14 @@ Public Class Verifier5_4_6
 
 #Region "other method"
     ''' <summary>
-    ''' Two absent Tabs pass. Otherwise the counts, alignments and leaders must all equal the
-    ''' answer's, position by position. Tab positions are never compared.
+    ''' Two absent Tabs pass and one absent fails. Otherwise the counts, alignments and leaders
+    ''' must all equal the answer's, position by position. Tab positions are never compared.
     ''' </summary>
     Private Function IsSameTabs(work As Tabs, answer As Tabs) As Boolean
         If Not (work Is Nothing AndAlso answer Is Nothing) Then
+            If work Is Nothing OrElse answer Is Nothing Then
+                Return False
+            End If
 
             Dim workTabStops = work.Elements(Of TabStop)
             Dim answerTabStops = answer.Elements(Of TabStop)

@@ -238,9 +238,13 @@ Public Class Exam5VerifierTests
 
     <Fact>
     Public Sub Verifier5_4_4_IndexAfterItsHeading()
-        Dim answer = Entries("索引", " INDEX \c ""2"" \z ""1041"" ", "dot")
+        Const Index As String = " INDEX \c ""2"" \z ""1041"" "
+        Dim answer = Entries("索引", Index, "dot")
         Assert.True(Verify(Of Verifier5_4_4)(answer))
-        Assert.False(Verify(Of Verifier5_4_4)(Entries("索引", " INDEX \c ""2"" \z ""1041"" ", "underscore"), answer))
+        Assert.False(Verify(Of Verifier5_4_4)(Entries("索引", Index, "underscore"), answer))
+        Assert.False(VerifyWithoutError(Of Verifier5_4_4)(Docx(P("索引") & "<w:p>" & String.Format(Field, Index, "あ") & FieldEnd & "</w:p>"), answer))
+        Assert.False(VerifyWithoutError(Of Verifier5_4_4)(Entries("索引", Index, "dot", ""), answer))
+        Assert.False(VerifyWithoutError(Of Verifier5_4_4)(Entries("索引", Index, ""), answer))
     End Sub
 
     <Fact>
@@ -267,9 +271,13 @@ Public Class Exam5VerifierTests
 
     <Fact>
     Public Sub Verifier5_4_6_TableOfContentsAfterItsHeading()
-        Dim answer = Entries("目次", " TOC \o ""1-3"" \h \z \u ", "dot")
+        Const Toc As String = " TOC \o ""1-3"" \h \z \u "
+        Dim answer = Entries("目次", Toc, "dot")
         Assert.True(Verify(Of Verifier5_4_6)(answer))
-        Assert.False(Verify(Of Verifier5_4_6)(Entries("目次", " TOC \o ""1-3"" \h \z \u ", "hyphen"), answer))
+        Assert.False(Verify(Of Verifier5_4_6)(Entries("目次", Toc, "hyphen"), answer))
+        Assert.False(VerifyWithoutError(Of Verifier5_4_6)(Docx(P("目次") & "<w:p>" & String.Format(Field, Toc, "あ") & FieldEnd & "</w:p>"), answer))
+        Assert.False(VerifyWithoutError(Of Verifier5_4_6)(Entries("目次", Toc, "dot", ""), answer))
+        Assert.False(VerifyWithoutError(Of Verifier5_4_6)(Entries("目次", Toc, ""), answer))
     End Sub
 
     <Fact>
