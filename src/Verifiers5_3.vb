@@ -54,24 +54,24 @@ Public Class Verifier5_3_3
             Dim workParagraphProperties As ParagraphProperties = workParagraph.ParagraphProperties
             ' Only the paragraph mark's run properties are compared, not the formatting of the
             ' runs inside the entry.
-            Dim workParagraphMarkRunProperties As ParagraphMarkRunProperties = workParagraphProperties.ParagraphMarkRunProperties
+            Dim workParagraphMarkRunProperties As ParagraphMarkRunProperties = workParagraphProperties?.ParagraphMarkRunProperties
 
             Dim answerParagraph As Paragraph = answerMokujiParagraphs(i)
             Dim answerParagraphProperties As ParagraphProperties = answerParagraph.ParagraphProperties
-            Dim answerParagraphMarkRunProperties As ParagraphMarkRunProperties = answerParagraphProperties.ParagraphMarkRunProperties
+            Dim answerParagraphMarkRunProperties As ParagraphMarkRunProperties = answerParagraphProperties?.ParagraphMarkRunProperties
 
             '太字
-            If Not IsSameVal_OpenXmlLeafElement(Of Bold)(workParagraphMarkRunProperties.GetFirstChild(Of Bold), answerParagraphMarkRunProperties.GetFirstChild(Of Bold)) Then Return False
+            If Not IsSameVal_OpenXmlLeafElement(Of Bold)(workParagraphMarkRunProperties?.GetFirstChild(Of Bold), answerParagraphMarkRunProperties?.GetFirstChild(Of Bold)) Then Return False
             'すべて太字
-            If Not IsSameVal_OpenXmlLeafElement(Of BoldComplexScript)(workParagraphMarkRunProperties.GetFirstChild(Of BoldComplexScript), answerParagraphMarkRunProperties.GetFirstChild(Of BoldComplexScript)) Then Return False
+            If Not IsSameVal_OpenXmlLeafElement(Of BoldComplexScript)(workParagraphMarkRunProperties?.GetFirstChild(Of BoldComplexScript), answerParagraphMarkRunProperties?.GetFirstChild(Of BoldComplexScript)) Then Return False
             '大文字
-            If Not IsSameVal_OpenXmlLeafElement(Of Caps)(workParagraphMarkRunProperties.GetFirstChild(Of Caps), answerParagraphMarkRunProperties.GetFirstChild(Of Caps)) Then Return False
+            If Not IsSameVal_OpenXmlLeafElement(Of Caps)(workParagraphMarkRunProperties?.GetFirstChild(Of Caps), answerParagraphMarkRunProperties?.GetFirstChild(Of Caps)) Then Return False
             '小文字
-            If Not IsSameVal_OpenXmlLeafElement(Of SmallCaps)(workParagraphMarkRunProperties.GetFirstChild(Of SmallCaps), answerParagraphMarkRunProperties.GetFirstChild(Of SmallCaps)) Then Return False
+            If Not IsSameVal_OpenXmlLeafElement(Of SmallCaps)(workParagraphMarkRunProperties?.GetFirstChild(Of SmallCaps), answerParagraphMarkRunProperties?.GetFirstChild(Of SmallCaps)) Then Return False
             'サイズ
-            If Not IsSameVal_OpenXmlLeafElement(Of FontSize)(workParagraphMarkRunProperties.GetFirstChild(Of FontSize), answerParagraphMarkRunProperties.GetFirstChild(Of FontSize)) Then Return False
+            If Not IsSameVal_OpenXmlLeafElement(Of FontSize)(workParagraphMarkRunProperties?.GetFirstChild(Of FontSize), answerParagraphMarkRunProperties?.GetFirstChild(Of FontSize)) Then Return False
 
-            If Not IsSameTabs(workParagraphProperties.Tabs, answerParagraphProperties.Tabs) Then Return False
+            If Not IsSameTabs(workParagraphProperties?.Tabs, answerParagraphProperties?.Tabs) Then Return False
 
             Dim workString As String = workParagraph.InnerText
             Dim answerString As String = answerParagraph.InnerText
@@ -99,7 +99,8 @@ Public Class Verifier5_3_3
         For i As Integer = 0 To workMokujiParagraphs.Count - 1
             Dim workParagraph As Paragraph = workMokujiParagraphs(i)
             Dim workParagraphProperties As ParagraphProperties = workParagraph.ParagraphProperties
-            Dim workParagraphMarkRunProperties As ParagraphMarkRunProperties = workParagraphProperties.ParagraphMarkRunProperties
+            Dim workParagraphMarkRunProperties As ParagraphMarkRunProperties = workParagraphProperties?.ParagraphMarkRunProperties
+            If workParagraphMarkRunProperties Is Nothing Then Return False
 
             Dim BoldRPr As Bold = workParagraphMarkRunProperties.Descendants(Of Bold).FirstOrDefault
             Dim ComplexScriptRPr As BoldComplexScript = workParagraphMarkRunProperties.Descendants(Of BoldComplexScript).FirstOrDefault
@@ -117,7 +118,7 @@ Public Class Verifier5_3_3
             '小文字
             If smallCapsRPr IsNot Nothing Then Return False
             'フォントサイズ「10.5pt」
-            If Not "21".Equals(fontsizeRPr.Val.Value) Then Return False
+            If fontsizeRPr Is Nothing OrElse Not "21".Equals(fontsizeRPr.Val.Value) Then Return False
 
             If Not IsSameTabs(workParagraphProperties.Tabs, workParagraphProperties.Tabs) Then Return False
 
@@ -143,7 +144,7 @@ Public Class Verifier5_3_3
         Dim results As New List(Of Paragraph)
 
         Dim currentParagraph As Paragraph = startParagraph
-        While currentParagraph.GetFirstChild(Of Hyperlink) IsNot Nothing
+        While currentParagraph IsNot Nothing AndAlso currentParagraph.GetFirstChild(Of Hyperlink) IsNot Nothing
             results.Add(currentParagraph)
             currentParagraph = currentParagraph.NextSibling(Of Paragraph)
         End While
@@ -159,7 +160,7 @@ Public Class Verifier5_3_3
         Dim results As New List(Of Paragraph)
 
         Dim currentParagraph As Paragraph = startParagraph
-        While currentParagraph.InnerText.Contains("HYPERLINK \l ")
+        While currentParagraph IsNot Nothing AndAlso currentParagraph.InnerText.Contains("HYPERLINK \l ")
             results.Add(currentParagraph)
             currentParagraph = currentParagraph.NextSibling(Of Paragraph)
         End While
@@ -170,6 +171,7 @@ Public Class Verifier5_3_3
     Private Function IsSameTabs(work As Tabs, answer As Tabs) As Boolean
         ' Two absent tab lists count as equal.
         If work Is Nothing AndAlso answer Is Nothing Then Return True
+        If work Is Nothing OrElse answer Is Nothing Then Return False
 
         Dim tabStop_work = work.Elements(Of TabStop)
         Dim tabStop_answer = answer.Elements(Of TabStop)

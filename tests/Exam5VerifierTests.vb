@@ -178,14 +178,23 @@ Public Class Exam5VerifierTests
 
     <Fact>
     Public Sub Verifier5_3_3_TableOfFiguresAfterItsHeading()
-        Dim entry = "<w:p><w:pPr><w:rPr><w:b/><w:bCs/><w:sz w:val=""21""/></w:rPr></w:pPr><w:hyperlink w:anchor=""_Toc{0}""><w:r><w:instrText> HYPERLINK \l </w:instrText></w:r>" &
+        Const Mark As String = "<w:rPr><w:b/><w:bCs/><w:sz w:val=""21""/></w:rPr>"
+        Dim entry = "<w:p><w:pPr>{2}</w:pPr><w:hyperlink w:anchor=""_Toc{0}""><w:r><w:instrText> HYPERLINK \l </w:instrText></w:r>" &
             "<w:r><w:t>表 {0}{1}</w:t></w:r><w:r><w:instrText> PAGEREF _Toc{0} \h </w:instrText></w:r></w:hyperlink></w:p>"
-        Dim doc = Function(n As Integer, settings As String) Docx(P("表の一覧") & String.Concat(
-            {"海外のおもな株式市場", "国内株の取引手数料の例"}.Take(n).Select(Function(t, i) String.Format(entry, i + 1, t))) & "<w:p/>", settings:=settings)
+        Dim list = Function(n As Integer, pPr As String) P("表の一覧") & String.Concat(
+            {"海外のおもな株式市場", "国内株の取引手数料の例"}.Take(n).Select(Function(t, i) String.Format(entry, i + 1, t, pPr)))
+        Dim doc = Function(n As Integer, settings As String) Docx(list(n, Mark) & "<w:p/>", settings:=settings)
         Assert.True(Verify(Of Verifier5_3_3)(doc(2, "")))
         Assert.False(Verify(Of Verifier5_3_3)(doc(1, "")))
         Assert.True(Verify(Of Verifier5_3_3)(doc(2, Track), mode:=TestMode.DoNotTrack))
         Assert.False(Verify(Of Verifier5_3_3)(doc(2, ""), mode:=TestMode.DoNotTrack))
+        Assert.False(VerifyWithoutError(Of Verifier5_3_3)(Docx(list(2, "<w:rPr><w:b/><w:bCs/></w:rPr>") & "<w:p/>", settings:="")))
+        Assert.False(VerifyWithoutError(Of Verifier5_3_3)(Docx(list(2, "") & "<w:p/>", settings:="")))
+        Assert.True(VerifyWithoutError(Of Verifier5_3_3)(Docx(list(2, Mark), settings:="")))
+        Dim tabbed = Docx(list(2, "<w:tabs><w:tab w:val=""right"" w:leader=""dot"" w:pos=""4000""/></w:tabs>" & Mark) & "<w:p/>", settings:=Track)
+        Assert.False(WithoutError(Function() Verify(Of Verifier5_3_3)(doc(2, Track), tabbed, mode:=TestMode.DoNotTrack)))
+        Assert.False(WithoutError(Function() Verify(Of Verifier5_3_3)(Docx(list(2, "") & "<w:p/>", settings:=Track), doc(2, Track), mode:=TestMode.DoNotTrack)))
+        Assert.True(WithoutError(Function() Verify(Of Verifier5_3_3)(Docx(list(2, Mark), settings:=Track), mode:=TestMode.DoNotTrack)))
     End Sub
 
     <Fact>
