@@ -23,7 +23,7 @@ Public Class Verifier4_5_5
         Dim commentsPart As WordprocessingCommentsPart = Me.WorkDocument.Document.MainDocumentPart.WordprocessingCommentsPart
 
         ' Exactly one comment must exist. An extra or leftover comment fails the task.
-        If commentsPart.Comments.Count <> 1 Then Return False
+        If commentsPart Is Nothing OrElse commentsPart.Comments.Count <> 1 Then Return False
 
         ' Only the first paragraph of each comment body is compared, so a multi-paragraph
         ' comment passes if its first paragraph matches the answer.

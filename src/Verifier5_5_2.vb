@@ -20,7 +20,7 @@ Public Class Verifier5_5_2
       Dim WorkWordprocessingCommentsPart As WordprocessingCommentsPart = WorkDocument.Document.MainDocumentPart.WordprocessingCommentsPart
 
       ' コメントパートにコメントが挿入されているか。
-      If WorkWordprocessingCommentsPart.Comments.Count <> 1 Then
+      If WorkWordprocessingCommentsPart Is Nothing OrElse WorkWordprocessingCommentsPart.Comments.Count <> 1 Then
          Return False
       End If
       ' Only the first paragraph of the comment is compared. Any later paragraphs are ignored.
@@ -67,7 +67,7 @@ Public Class Verifier5_5_2
 
       ' The tenth run (index 9) must hold exactly this text, which also fixes how the paragraph
       ' is split into runs.
-      If workRuns.ElementAtOrDefault(9).InnerText.Equals("までに出欠をお知らせください。") = False Then
+      If String.Equals(workRuns.ElementAtOrDefault(9)?.InnerText, "までに出欠をお知らせください。") = False Then
          Return False
       End If
 

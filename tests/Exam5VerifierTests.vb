@@ -50,6 +50,7 @@ Public Class Exam5VerifierTests
     Public Sub Verifier4_5_5_CommentOnTheDate()
         Dim dated = String.Format(Marked, "平成ｘｘ年５月３０日", "")
         Assert.True(Verify(Of Verifier4_5_5)(Docx(P("証券コード：ｘｘｘｘ") & "<w:p>" & dated & "</w:p>", more:=Comment())))
+        Assert.False(VerifyWithoutError(Of Verifier4_5_5)(Docx(P("証券コード：ｘｘｘｘ") & "<w:p>" & dated & "</w:p>")))
         Dim onCode = Docx("<w:p>" & String.Format(Marked, "証券コード：ｘｘｘｘ", "") & "</w:p>" & P("平成ｘｘ年５月３０日"), more:=Comment())
         Assert.False(Verify(Of Verifier4_5_5)(onCode))
     End Sub
@@ -301,11 +302,13 @@ Public Class Exam5VerifierTests
 
     <Fact>
     Public Sub Verifier5_5_2_CommentOnTheReplyDate()
-        Dim doc = Function(text As String) Docx(P("以上") & "<w:p>" & String.Concat(Enumerable.Repeat("<w:r><w:t>x</w:t></w:r>", 8)) &
-            String.Format(Marked, "新年１月９日 ", "<w:r><w:t>までに出欠をお知らせください。</w:t></w:r>") & "</w:p>", more:=Comment(text))
-        Dim answer = doc("プレゼン資料完成後")
+        Dim doc = Function(lead As Integer, more As Action(Of MainDocumentPart)) Docx(P("以上") & "<w:p>" & String.Concat(Enumerable.Repeat("<w:r><w:t>x</w:t></w:r>", lead)) &
+            String.Format(Marked, "新年１月９日 ", "<w:r><w:t>までに出欠をお知らせください。</w:t></w:r>") & "</w:p>", more:=more)
+        Dim answer = doc(8, Comment("プレゼン資料完成後"))
         Assert.True(Verify(Of Verifier5_5_2)(answer))
-        Assert.False(Verify(Of Verifier5_5_2)(doc("確認"), answer))
+        Assert.False(Verify(Of Verifier5_5_2)(doc(8, Comment("確認")), answer))
+        Assert.False(VerifyWithoutError(Of Verifier5_5_2)(doc(8, Nothing), answer))
+        Assert.False(VerifyWithoutError(Of Verifier5_5_2)(doc(0, Comment("プレゼン資料完成後"))))
     End Sub
 
     <Fact>
