@@ -38,7 +38,8 @@ Public Class Verifier5_2_1
 
 
 		'未書式设置のデータを用意する
-		Dim w_rPr_P As PreviousRunProperties = w_rPr.Descendants(Of RunPropertiesChange).FirstOrDefault.Descendants(Of PreviousRunProperties).FirstOrDefault
+		Dim w_rPr_P As PreviousRunProperties = w_rPr.Descendants(Of RunPropertiesChange).FirstOrDefault?.Descendants(Of PreviousRunProperties).FirstOrDefault
+		If w_rPr_P Is Nothing Then Return False
 		Dim a_rPr_P As PreviousRunProperties = a_rPr.Descendants(Of RunPropertiesChange).FirstOrDefault.Descendants(Of PreviousRunProperties).FirstOrDefault
 
 		' PreviousRunProperties holds the formatting before the tracked change, so this compares
@@ -49,6 +50,7 @@ Public Class Verifier5_2_1
 		' ParagraphPropertiesExtended holds the paragraph formatting recorded before a tracked
 		' change.
 		Dim w_pPr_P As ParagraphPropertiesExtended = w.Descendants(Of ParagraphProperties).FirstOrDefault.Descendants(Of ParagraphPropertiesExtended).FirstOrDefault
+		If w_pPr_P Is Nothing Then Return False
 		Dim a_pPr_P As ParagraphPropertiesExtended = a.Descendants(Of ParagraphProperties).FirstOrDefault.Descendants(Of ParagraphPropertiesExtended).FirstOrDefault
 
 		If Not IsSameVal_OpenXmlLeafElement(Of Indentation)(w_pPr_P.GetFirstChild(Of Indentation), a_pPr_P.GetFirstChild(Of Indentation)) Then Return False

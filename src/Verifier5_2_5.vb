@@ -23,8 +23,8 @@ Public Class Verifier5_2_5
 		Dim aDocP = aDraw.Descendants(Of doc.DocProperties).FirstOrDefault
 
 		' Comparison is ordinal and case-sensitive, so any edit, even to spacing, fails.
-		If Not wDocP.Title.Value.Equals(CStr(aDocP.Title)) Then Return False
-		If Not wDocP.Description.Value.Equals(CStr(aDocP.Description)) Then Return False
+		If Not String.Equals(CStr(wDocP.Title), CStr(aDocP.Title)) Then Return False
+		If Not String.Equals(CStr(wDocP.Description), CStr(aDocP.Description)) Then Return False
 
 
 		'取り消し証跡が残っていないことを確認する

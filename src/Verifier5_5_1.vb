@@ -60,11 +60,11 @@ Public Class Verifier5_5_1
       Dim workdefaultSpacing As SpacingBetweenLines = WorkDocDefaults.ParagraphPropertiesDefault.Descendants(Of SpacingBetweenLines)().FirstOrDefault()
       Dim answerdefaultSpacing As SpacingBetweenLines = AnswerDocDefaults.ParagraphPropertiesDefault.Descendants(Of SpacingBetweenLines)().FirstOrDefault()
       ' Under the Auto rule, Line is in 240ths of a line, so 1.5 lines is stored as 360.
-      If Not IsSameVal_OpenXmlSimpleType(Of StringValue)(workdefaultSpacing.Line, answerdefaultSpacing.Line) Then
+      If Not IsSameVal_OpenXmlSimpleType(Of StringValue)(workdefaultSpacing?.Line, answerdefaultSpacing.Line) Then
          Return False
       End If
       ' 段落間隔＝１行 
-      If Not IsSameVal_OpenXmlSimpleType(Of EnumValue(Of LineSpacingRuleValues))(workdefaultSpacing.LineRule, answerdefaultSpacing.LineRule) Then
+      If Not IsSameVal_OpenXmlSimpleType(Of EnumValue(Of LineSpacingRuleValues))(workdefaultSpacing?.LineRule, answerdefaultSpacing.LineRule) Then
          Return False
       End If
       Return True

@@ -121,6 +121,9 @@ Public Class Exam5VerifierTests
         Assert.True(Verify(Of Verifier5_2_1)(answer))
         Assert.False(Verify(Of Verifier5_2_1)(doc("right", "left"), answer))
         Assert.False(Verify(Of Verifier5_2_1)(doc("center", "both"), answer))
+        Dim untracked = Function(rPr As String) Docx(P("※タオル、持ち帰り容器はご用意ください。", "<w:jc w:val=""center""/>", "<w:b/><w:sz w:val=""28""/>" & rPr), settings:=Track)
+        Assert.False(VerifyWithoutError(Of Verifier5_2_1)(untracked(""), answer))
+        Assert.False(VerifyWithoutError(Of Verifier5_2_1)(untracked("<w:rPrChange w:id=""2"" w:author=""a""><w:rPr><w:sz w:val=""21""/></w:rPr></w:rPrChange>"), answer))
     End Sub
 
     <Fact>
@@ -152,11 +155,13 @@ Public Class Exam5VerifierTests
 
     <Fact>
     Public Sub Verifier5_2_5_AltTextAsTheAnswers()
-        Dim doc = Function(descr As String) Docx("<w:p><w:r><w:drawing><wp:inline><wp:extent cx=""1"" cy=""1""/><wp:docPr id=""1"" name=""図表 5"" title=""行事"" descr=""" &
-            descr & """/></wp:inline></w:drawing></w:r></w:p>", settings:=Track)
-        Dim answer = doc("日程")
+        Dim doc = Function(altText As String) Docx("<w:p><w:r><w:drawing><wp:inline><wp:extent cx=""1"" cy=""1""/><wp:docPr id=""1"" name=""図表 5"" " &
+            altText & "/></wp:inline></w:drawing></w:r></w:p>", settings:=Track)
+        Dim answer = doc("title=""行事"" descr=""日程""")
         Assert.True(Verify(Of Verifier5_2_5)(answer))
-        Assert.False(Verify(Of Verifier5_2_5)(doc("予定"), answer))
+        Assert.False(Verify(Of Verifier5_2_5)(doc("title=""行事"" descr=""予定"""), answer))
+        Assert.False(VerifyWithoutError(Of Verifier5_2_5)(doc("descr=""日程"""), answer))
+        Assert.False(VerifyWithoutError(Of Verifier5_2_5)(doc("title=""行事"""), answer))
     End Sub
 
     <Fact>
@@ -293,11 +298,12 @@ Public Class Exam5VerifierTests
     <Fact>
     Public Sub Verifier5_5_1_DefaultFontAndLineSpacingAsTheAnswers()
         Dim doc = Function(line As String) Docx("<w:p/>", "<w:docDefaults><w:rPrDefault><w:rPr><w:rFonts w:ascii=""Meiryo UI"" w:eastAsia=""Meiryo UI"" " &
-            "w:hAnsiTheme=""minorHAnsi"" w:cstheme=""minorBidi""/></w:rPr></w:rPrDefault><w:pPrDefault><w:pPr><w:spacing w:line=""" & line &
-            """ w:lineRule=""auto""/></w:pPr></w:pPrDefault></w:docDefaults>")
+            "w:hAnsiTheme=""minorHAnsi"" w:cstheme=""minorBidi""/></w:rPr></w:rPrDefault><w:pPrDefault><w:pPr>" & If(line = "", "", "<w:spacing w:line=""" & line &
+            """ w:lineRule=""auto""/>") & "</w:pPr></w:pPrDefault></w:docDefaults>")
         Dim answer = doc("360")
         Assert.True(Verify(Of Verifier5_5_1)(answer))
         Assert.False(Verify(Of Verifier5_5_1)(doc("240"), answer))
+        Assert.False(VerifyWithoutError(Of Verifier5_5_1)(doc(""), answer))
     End Sub
 
     <Fact>
