@@ -165,7 +165,7 @@ Public Class Verifier5_1_2
             Return False
         End If
         Dim ObjListSkip As LinkType = Skipobj.Descendants(Of LinkType).LastOrDefault
-        If objList.Equals(DataFormats.EnhancedMetafile) Then
+        If objList.Text.Equals(DataFormats.EnhancedMetafile) Then
             Return False
         End If
 
@@ -174,7 +174,7 @@ Public Class Verifier5_1_2
             Return False
         End If
         Dim objdSkip As LockedField = Skipobj.Descendants(Of LockedField).LastOrDefault
-        If objd.Equals(objdSkip) Then
+        If Not objd.Text.Equals(objdSkip.Text) Then
             Return False
         End If
 
@@ -183,7 +183,7 @@ Public Class Verifier5_1_2
             Return False
         End If
         Dim objfSkip As FieldCodes = Skipobj.Descendants(Of FieldCodes).LastOrDefault
-        If objf.Equals(objfSkip) Then
+        If Not objf.Text.Equals(objfSkip.Text) Then
             Return False
         End If
 

@@ -67,12 +67,18 @@ Public Class Exam5VerifierTests
 
     <Fact>
     Public Sub Verifier5_1_2_LinkedObjectUnderTheHeading()
-        Dim doc = Function(heading As String, linkType As String) Docx(P(heading) & "<w:p><w:r><w:object><v:shape><v:formulas><v:f eqn=""sum @0 1 0""/></v:formulas></v:shape>" &
-            "<o:OLEObject Type=""Link"">" & linkType & "<o:LockedField>false</o:LockedField><o:FieldCodes>\f 0</o:FieldCodes></o:OLEObject></w:object></w:r></w:p>")
+        Dim doc = Function(heading As String, ole As String) Docx(P(heading) & "<w:p><w:r><w:object><v:shape><v:formulas><v:f eqn=""sum @0 1 0""/></v:formulas></v:shape>" &
+            "<o:OLEObject Type=""Link"">" & ole & "</o:OLEObject></w:object></w:r></w:p>")
         Const Link As String = "<o:LinkType>EnhancedMetaFile</o:LinkType>"
-        Assert.True(Verify(Of Verifier5_1_2)(doc("●カロリー値", Link)))
-        Assert.True(Verify(Of Verifier5_1_2)(doc("● カロリー値", Link), mode:=TestMode.Test))
-        Assert.False(Verify(Of Verifier5_1_2)(doc("●カロリー値", "")))
+        Const Locked As String = "<o:LockedField>false</o:LockedField>"
+        Const Codes As String = "<o:FieldCodes>\f 0</o:FieldCodes>"
+        Dim answer = doc("●カロリー値", Link & Locked & Codes)
+        Assert.True(Verify(Of Verifier5_1_2)(answer))
+        Assert.True(Verify(Of Verifier5_1_2)(doc("● カロリー値", Link & Locked & Codes), mode:=TestMode.Test))
+        Assert.False(Verify(Of Verifier5_1_2)(doc("●カロリー値", Locked & Codes)))
+        Assert.False(Verify(Of Verifier5_1_2)(doc("●カロリー値", "<o:LinkType>EnhancedMetafile</o:LinkType>" & Locked & Codes)))
+        Assert.False(Verify(Of Verifier5_1_2)(doc("●カロリー値", Link & "<o:LockedField>true</o:LockedField>" & Codes), answer))
+        Assert.False(Verify(Of Verifier5_1_2)(doc("●カロリー値", Link & Locked & "<o:FieldCodes>\a \f 0</o:FieldCodes>"), answer))
     End Sub
 
     <Fact>
