@@ -351,7 +351,7 @@ Public Class Verifier5_1_4
             Return False
         ElseIf target.UnhideWhenUsed IsNot Nothing Then
             Return False
-        ElseIf target.PrimaryStyle.Val IsNot Nothing Then
+        ElseIf target.PrimaryStyle Is Nothing OrElse target.PrimaryStyle.Val IsNot Nothing Then
             Return False
         ElseIf target.StyleRunProperties.OuterXml.Equals(answer.StyleRunProperties.OuterXml) = False Then
             Return False
@@ -368,7 +368,7 @@ Public Class Verifier5_1_4
 
             If r.InnerText.Equals(TargetText) Then
                 Dim rStyle = r.Descendants(Of RunStyle).FirstOrDefault
-                rtn = Me.IsSameVal_OpenXmlSimpleType(rStyle.Val, target.StyleId)
+                rtn = Me.IsSameVal_OpenXmlSimpleType(rStyle?.Val, target.StyleId)
                 Exit For
             End If
 

@@ -103,11 +103,12 @@ Public Class Exam5VerifierTests
 
     <Fact>
     Public Sub Verifier5_1_4_CharacterStyleOnThePhrase()
-        Dim doc = Function(rStyle As String) Docx("<w:p><w:r><w:t>体の</w:t></w:r><w:r><w:rPr>" & rStyle & "</w:rPr><w:t>3つの大きな働き</w:t></w:r></w:p>",
+        Dim doc = Function(rStyle As String, qFormat As String) Docx("<w:p><w:r><w:t>体の</w:t></w:r><w:r><w:rPr>" & rStyle & "</w:rPr><w:t>3つの大きな働き</w:t></w:r></w:p>",
             "<w:style w:type=""character"" w:customStyle=""1"" w:styleId=""a1""><w:name w:val=""重要フレーズ""/><w:basedOn w:val=""a0""/>" &
-            "<w:uiPriority w:val=""1""/><w:qFormat/><w:rPr><w:b/></w:rPr></w:style>")
-        Assert.True(Verify(Of Verifier5_1_4)(doc("<w:rStyle w:val=""a1""/>")))
-        Assert.False(Verify(Of Verifier5_1_4)(doc("")))
+            "<w:uiPriority w:val=""1""/>" & qFormat & "<w:rPr><w:b/></w:rPr></w:style>")
+        Assert.True(Verify(Of Verifier5_1_4)(doc("<w:rStyle w:val=""a1""/>", "<w:qFormat/>")))
+        Assert.False(VerifyWithoutError(Of Verifier5_1_4)(doc("", "<w:qFormat/>")))
+        Assert.False(VerifyWithoutError(Of Verifier5_1_4)(doc("<w:rStyle w:val=""a1""/>", "")))
     End Sub
 
     <Fact>
