@@ -23,7 +23,7 @@ Public Class Verifier4_5_5
         Dim commentsPart As WordprocessingCommentsPart = Me.WorkDocument.Document.MainDocumentPart.WordprocessingCommentsPart
 
         ' Exactly one comment must exist. An extra or leftover comment fails the task.
-        If commentsPart.Comments.Count <> 1 Then Return False
+        If commentsPart Is Nothing OrElse commentsPart.Comments.Count <> 1 Then Return False
 
         ' Only the first paragraph of each comment body is compared, so a multi-paragraph
         ' comment passes if its first paragraph matches the answer.
@@ -165,7 +165,7 @@ Public Class Verifier5_1_2
             Return False
         End If
         Dim ObjListSkip As LinkType = Skipobj.Descendants(Of LinkType).LastOrDefault
-        If objList.Equals(DataFormats.EnhancedMetafile) Then
+        If objList.Text.Equals(DataFormats.EnhancedMetafile) Then
             Return False
         End If
 
@@ -174,7 +174,7 @@ Public Class Verifier5_1_2
             Return False
         End If
         Dim objdSkip As LockedField = Skipobj.Descendants(Of LockedField).LastOrDefault
-        If objd.Equals(objdSkip) Then
+        If Not objd.Text.Equals(objdSkip.Text) Then
             Return False
         End If
 
@@ -183,7 +183,7 @@ Public Class Verifier5_1_2
             Return False
         End If
         Dim objfSkip As FieldCodes = Skipobj.Descendants(Of FieldCodes).LastOrDefault
-        If objf.Equals(objfSkip) Then
+        If Not objf.Text.Equals(objfSkip.Text) Then
             Return False
         End If
 
@@ -287,12 +287,12 @@ Public Class Verifier5_1_3
                 Return False
             End If
             If nomalDefBaseStyle.FontSize IsNot Nothing Then
-                If nomalDefBaseStyle.FontSize.Val.Value.Equals(21) Then
+                If nomalDefBaseStyle.FontSize.Val.Value.Equals("21") Then
                     Return False
                 End If
             End If
             If nomalDefBaseStyle.FontSizeComplexScript IsNot Nothing Then
-                If nomalDefBaseStyle.FontSizeComplexScript.Val.Value.Equals(22) Then
+                If nomalDefBaseStyle.FontSizeComplexScript.Val.Value.Equals("22") Then
                     Return False
                 End If
             End If
@@ -351,7 +351,7 @@ Public Class Verifier5_1_4
             Return False
         ElseIf target.UnhideWhenUsed IsNot Nothing Then
             Return False
-        ElseIf target.PrimaryStyle.Val IsNot Nothing Then
+        ElseIf target.PrimaryStyle Is Nothing OrElse target.PrimaryStyle.Val IsNot Nothing Then
             Return False
         ElseIf target.StyleRunProperties.OuterXml.Equals(answer.StyleRunProperties.OuterXml) = False Then
             Return False
@@ -368,7 +368,7 @@ Public Class Verifier5_1_4
 
             If r.InnerText.Equals(TargetText) Then
                 Dim rStyle = r.Descendants(Of RunStyle).FirstOrDefault
-                rtn = Me.IsSameVal_OpenXmlSimpleType(rStyle.Val, target.StyleId)
+                rtn = Me.IsSameVal_OpenXmlSimpleType(rStyle?.Val, target.StyleId)
                 Exit For
             End If
 

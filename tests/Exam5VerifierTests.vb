@@ -24,9 +24,23 @@ Public Class Exam5VerifierTests
             New W.Comments(Wrap("comments", "<w:comment w:id=""0"" w:author=""a""><w:p><w:r><w:t>" & text & "</w:t></w:r></w:p></w:comment>"))
     End Function
 
-    ''' <summary>A heading, the paragraph that opens the field, two entries with a tab of that leader, and the field's end.</summary>
-    Private Shared Function Entries(heading As String, code As String, leader As String) As String
-        Dim entry = "<w:p><w:pPr><w:tabs><w:tab w:val=""right"" w:leader=""" & leader & """ w:pos=""4000""/></w:tabs><w:rPr><w:b/></w:rPr></w:pPr>" &
+    ''' <summary>Runs a verification, failing the test when one of its checks threw (for a mode or manager VerifyWithoutError doesn't take).</summary>
+    Private Shared Function WithoutError(verification As Func(Of Boolean)) As Boolean
+        Using log As New StringWriter(), listener As New TextWriterTraceListener(log)
+            Trace.Listeners.Add(listener)
+            Try
+                Return verification()
+            Finally
+                Trace.Listeners.Remove(listener)
+                listener.Flush()
+                Assert.DoesNotContain("Exception", log.ToString())
+            End Try
+        End Using
+    End Function
+
+    ''' <summary>A heading, the paragraph that opens the field, two entries with a tab of that leader (none without one) and that mark, and the field's end.</summary>
+    Private Shared Function Entries(heading As String, code As String, leader As String, Optional mark As String = "<w:rPr><w:b/></w:rPr>") As String
+        Dim entry = "<w:p><w:pPr>" & If(leader = "", "", "<w:tabs><w:tab w:val=""right"" w:leader=""" & leader & """ w:pos=""4000""/></w:tabs>") & mark & "</w:pPr>" &
             "<w:r><w:t>{0}</w:t></w:r><w:r><w:tab/><w:t>2</w:t></w:r></w:p>"
         Return Docx(P(heading) & "<w:p>" & String.Format(Field, code, "あ") & "</w:p>" & String.Format(entry, "株価") & String.Format(entry, "出来高") &
             "<w:p>" & FieldEnd & "</w:p>")
@@ -36,6 +50,7 @@ Public Class Exam5VerifierTests
     Public Sub Verifier4_5_5_CommentOnTheDate()
         Dim dated = String.Format(Marked, "平成ｘｘ年５月３０日", "")
         Assert.True(Verify(Of Verifier4_5_5)(Docx(P("証券コード：ｘｘｘｘ") & "<w:p>" & dated & "</w:p>", more:=Comment())))
+        Assert.False(VerifyWithoutError(Of Verifier4_5_5)(Docx(P("証券コード：ｘｘｘｘ") & "<w:p>" & dated & "</w:p>")))
         Dim onCode = Docx("<w:p>" & String.Format(Marked, "証券コード：ｘｘｘｘ", "") & "</w:p>" & P("平成ｘｘ年５月３０日"), more:=Comment())
         Assert.False(Verify(Of Verifier4_5_5)(onCode))
     End Sub
@@ -52,12 +67,18 @@ Public Class Exam5VerifierTests
 
     <Fact>
     Public Sub Verifier5_1_2_LinkedObjectUnderTheHeading()
-        Dim doc = Function(heading As String, linkType As String) Docx(P(heading) & "<w:p><w:r><w:object><v:shape><v:formulas><v:f eqn=""sum @0 1 0""/></v:formulas></v:shape>" &
-            "<o:OLEObject Type=""Link"">" & linkType & "<o:LockedField>false</o:LockedField><o:FieldCodes>\f 0</o:FieldCodes></o:OLEObject></w:object></w:r></w:p>")
+        Dim doc = Function(heading As String, ole As String) Docx(P(heading) & "<w:p><w:r><w:object><v:shape><v:formulas><v:f eqn=""sum @0 1 0""/></v:formulas></v:shape>" &
+            "<o:OLEObject Type=""Link"">" & ole & "</o:OLEObject></w:object></w:r></w:p>")
         Const Link As String = "<o:LinkType>EnhancedMetaFile</o:LinkType>"
-        Assert.True(Verify(Of Verifier5_1_2)(doc("●カロリー値", Link)))
-        Assert.True(Verify(Of Verifier5_1_2)(doc("● カロリー値", Link), mode:=TestMode.Test))
-        Assert.False(Verify(Of Verifier5_1_2)(doc("●カロリー値", "")))
+        Const Locked As String = "<o:LockedField>false</o:LockedField>"
+        Const Codes As String = "<o:FieldCodes>\f 0</o:FieldCodes>"
+        Dim answer = doc("●カロリー値", Link & Locked & Codes)
+        Assert.True(Verify(Of Verifier5_1_2)(answer))
+        Assert.True(Verify(Of Verifier5_1_2)(doc("● カロリー値", Link & Locked & Codes), mode:=TestMode.Test))
+        Assert.False(Verify(Of Verifier5_1_2)(doc("●カロリー値", Locked & Codes)))
+        Assert.False(Verify(Of Verifier5_1_2)(doc("●カロリー値", "<o:LinkType>EnhancedMetafile</o:LinkType>" & Locked & Codes)))
+        Assert.False(Verify(Of Verifier5_1_2)(doc("●カロリー値", Link & "<o:LockedField>true</o:LockedField>" & Codes), answer))
+        Assert.False(Verify(Of Verifier5_1_2)(doc("●カロリー値", Link & Locked & "<o:FieldCodes>\a \f 0</o:FieldCodes>"), answer))
     End Sub
 
     <Fact>
@@ -73,16 +94,21 @@ Public Class Exam5VerifierTests
             Assert.False(Verify(Of Verifier5_1_3)(work))
             File.Copy(Docx("<w:p/>", defaults("<w:sz w:val=""24""/>")), normal, True)
             Assert.True(Verify(Of Verifier5_1_3)(work))
+            File.Copy(Docx("<w:p/>", defaults("<w:sz w:val=""21""/>")), normal, True)
+            Assert.False(Verify(Of Verifier5_1_3)(work))
+            File.Copy(Docx("<w:p/>", defaults("<w:sz w:val=""24""/><w:szCs w:val=""22""/>")), normal, True)
+            Assert.False(Verify(Of Verifier5_1_3)(work))
         End Using
     End Sub
 
     <Fact>
     Public Sub Verifier5_1_4_CharacterStyleOnThePhrase()
-        Dim doc = Function(rStyle As String) Docx("<w:p><w:r><w:t>体の</w:t></w:r><w:r><w:rPr>" & rStyle & "</w:rPr><w:t>3つの大きな働き</w:t></w:r></w:p>",
+        Dim doc = Function(rStyle As String, qFormat As String) Docx("<w:p><w:r><w:t>体の</w:t></w:r><w:r><w:rPr>" & rStyle & "</w:rPr><w:t>3つの大きな働き</w:t></w:r></w:p>",
             "<w:style w:type=""character"" w:customStyle=""1"" w:styleId=""a1""><w:name w:val=""重要フレーズ""/><w:basedOn w:val=""a0""/>" &
-            "<w:uiPriority w:val=""1""/><w:qFormat/><w:rPr><w:b/></w:rPr></w:style>")
-        Assert.True(Verify(Of Verifier5_1_4)(doc("<w:rStyle w:val=""a1""/>")))
-        Assert.False(Verify(Of Verifier5_1_4)(doc("")))
+            "<w:uiPriority w:val=""1""/>" & qFormat & "<w:rPr><w:b/></w:rPr></w:style>")
+        Assert.True(Verify(Of Verifier5_1_4)(doc("<w:rStyle w:val=""a1""/>", "<w:qFormat/>")))
+        Assert.False(VerifyWithoutError(Of Verifier5_1_4)(doc("", "<w:qFormat/>")))
+        Assert.False(VerifyWithoutError(Of Verifier5_1_4)(doc("<w:rStyle w:val=""a1""/>", "")))
     End Sub
 
     <Fact>
@@ -102,6 +128,9 @@ Public Class Exam5VerifierTests
         Assert.True(Verify(Of Verifier5_2_1)(answer))
         Assert.False(Verify(Of Verifier5_2_1)(doc("right", "left"), answer))
         Assert.False(Verify(Of Verifier5_2_1)(doc("center", "both"), answer))
+        Dim untracked = Function(rPr As String) Docx(P("※タオル、持ち帰り容器はご用意ください。", "<w:jc w:val=""center""/>", "<w:b/><w:sz w:val=""28""/>" & rPr), settings:=Track)
+        Assert.False(VerifyWithoutError(Of Verifier5_2_1)(untracked(""), answer))
+        Assert.False(VerifyWithoutError(Of Verifier5_2_1)(untracked("<w:rPrChange w:id=""2"" w:author=""a""><w:rPr><w:sz w:val=""21""/></w:rPr></w:rPrChange>"), answer))
     End Sub
 
     <Fact>
@@ -133,11 +162,13 @@ Public Class Exam5VerifierTests
 
     <Fact>
     Public Sub Verifier5_2_5_AltTextAsTheAnswers()
-        Dim doc = Function(descr As String) Docx("<w:p><w:r><w:drawing><wp:inline><wp:extent cx=""1"" cy=""1""/><wp:docPr id=""1"" name=""図表 5"" title=""行事"" descr=""" &
-            descr & """/></wp:inline></w:drawing></w:r></w:p>", settings:=Track)
-        Dim answer = doc("日程")
+        Dim doc = Function(altText As String) Docx("<w:p><w:r><w:drawing><wp:inline><wp:extent cx=""1"" cy=""1""/><wp:docPr id=""1"" name=""図表 5"" " &
+            altText & "/></wp:inline></w:drawing></w:r></w:p>", settings:=Track)
+        Dim answer = doc("title=""行事"" descr=""日程""")
         Assert.True(Verify(Of Verifier5_2_5)(answer))
-        Assert.False(Verify(Of Verifier5_2_5)(doc("予定"), answer))
+        Assert.False(Verify(Of Verifier5_2_5)(doc("title=""行事"" descr=""予定"""), answer))
+        Assert.False(VerifyWithoutError(Of Verifier5_2_5)(doc("descr=""日程"""), answer))
+        Assert.False(VerifyWithoutError(Of Verifier5_2_5)(doc("title=""行事"""), answer))
     End Sub
 
     <Fact>
@@ -160,14 +191,23 @@ Public Class Exam5VerifierTests
 
     <Fact>
     Public Sub Verifier5_3_3_TableOfFiguresAfterItsHeading()
-        Dim entry = "<w:p><w:pPr><w:rPr><w:b/><w:bCs/><w:sz w:val=""21""/></w:rPr></w:pPr><w:hyperlink w:anchor=""_Toc{0}""><w:r><w:instrText> HYPERLINK \l </w:instrText></w:r>" &
+        Const Mark As String = "<w:rPr><w:b/><w:bCs/><w:sz w:val=""21""/></w:rPr>"
+        Dim entry = "<w:p><w:pPr>{2}</w:pPr><w:hyperlink w:anchor=""_Toc{0}""><w:r><w:instrText> HYPERLINK \l </w:instrText></w:r>" &
             "<w:r><w:t>表 {0}{1}</w:t></w:r><w:r><w:instrText> PAGEREF _Toc{0} \h </w:instrText></w:r></w:hyperlink></w:p>"
-        Dim doc = Function(n As Integer, settings As String) Docx(P("表の一覧") & String.Concat(
-            {"海外のおもな株式市場", "国内株の取引手数料の例"}.Take(n).Select(Function(t, i) String.Format(entry, i + 1, t))) & "<w:p/>", settings:=settings)
+        Dim list = Function(n As Integer, pPr As String) P("表の一覧") & String.Concat(
+            {"海外のおもな株式市場", "国内株の取引手数料の例"}.Take(n).Select(Function(t, i) String.Format(entry, i + 1, t, pPr)))
+        Dim doc = Function(n As Integer, settings As String) Docx(list(n, Mark) & "<w:p/>", settings:=settings)
         Assert.True(Verify(Of Verifier5_3_3)(doc(2, "")))
         Assert.False(Verify(Of Verifier5_3_3)(doc(1, "")))
         Assert.True(Verify(Of Verifier5_3_3)(doc(2, Track), mode:=TestMode.DoNotTrack))
         Assert.False(Verify(Of Verifier5_3_3)(doc(2, ""), mode:=TestMode.DoNotTrack))
+        Assert.False(VerifyWithoutError(Of Verifier5_3_3)(Docx(list(2, "<w:rPr><w:b/><w:bCs/></w:rPr>") & "<w:p/>", settings:="")))
+        Assert.False(VerifyWithoutError(Of Verifier5_3_3)(Docx(list(2, "") & "<w:p/>", settings:="")))
+        Assert.True(VerifyWithoutError(Of Verifier5_3_3)(Docx(list(2, Mark), settings:="")))
+        Dim tabbed = Docx(list(2, "<w:tabs><w:tab w:val=""right"" w:leader=""dot"" w:pos=""4000""/></w:tabs>" & Mark) & "<w:p/>", settings:=Track)
+        Assert.False(WithoutError(Function() Verify(Of Verifier5_3_3)(doc(2, Track), tabbed, mode:=TestMode.DoNotTrack)))
+        Assert.False(WithoutError(Function() Verify(Of Verifier5_3_3)(Docx(list(2, "") & "<w:p/>", settings:=Track), doc(2, Track), mode:=TestMode.DoNotTrack)))
+        Assert.True(WithoutError(Function() Verify(Of Verifier5_3_3)(Docx(list(2, Mark), settings:=Track), mode:=TestMode.DoNotTrack)))
     End Sub
 
     <Fact>
@@ -220,9 +260,13 @@ Public Class Exam5VerifierTests
 
     <Fact>
     Public Sub Verifier5_4_4_IndexAfterItsHeading()
-        Dim answer = Entries("索引", " INDEX \c ""2"" \z ""1041"" ", "dot")
+        Const Index As String = " INDEX \c ""2"" \z ""1041"" "
+        Dim answer = Entries("索引", Index, "dot")
         Assert.True(Verify(Of Verifier5_4_4)(answer))
-        Assert.False(Verify(Of Verifier5_4_4)(Entries("索引", " INDEX \c ""2"" \z ""1041"" ", "underscore"), answer))
+        Assert.False(Verify(Of Verifier5_4_4)(Entries("索引", Index, "underscore"), answer))
+        Assert.False(VerifyWithoutError(Of Verifier5_4_4)(Docx(P("索引") & "<w:p>" & String.Format(Field, Index, "あ") & FieldEnd & "</w:p>"), answer))
+        Assert.False(VerifyWithoutError(Of Verifier5_4_4)(Entries("索引", Index, "dot", ""), answer))
+        Assert.False(VerifyWithoutError(Of Verifier5_4_4)(Entries("索引", Index, ""), answer))
     End Sub
 
     <Fact>
@@ -231,42 +275,53 @@ Public Class Exam5VerifierTests
             "    Selection.Font.Underline = wdUnderlineSingle", "    With Selection.Font.Shading", "        If .Texture = wdTextureNone Then",
             "            .Texture = wdTexture15Percent", "            .ForegroundPatternColor = wdColorBlack", "            .BackgroundPatternColor = wdColorWhite",
             "        Else", "            .Texture = wdTextureNone", "        End If", "    End With", "End Sub"})
-        Dim doc = Function(rPr As String) Docx(P("会員", rPr:=rPr), more:=Sub(m) m.AddNewPart(Of CustomizationPart)().TemplateCommandGroup =
-            New DocumentFormat.OpenXml.Office.Word.TemplateCommandGroup(New DocumentFormat.OpenXml.Office.Word.KeyMapCustomizations()))
-        Dim work = doc("<w:u w:val=""single""/>")
+        Dim doc = Function(rPr As String, key As String) Docx(P("会員", rPr:=rPr), more:=Sub(m) m.AddNewPart(Of CustomizationPart)().TemplateCommandGroup =
+            New DocumentFormat.OpenXml.Office.Word.TemplateCommandGroup(New DocumentFormat.OpenXml.Office.Word.KeyMapCustomizations(New DocumentFormat.OpenXml.Office.Word.KeyMapEntry(
+            New DocumentFormat.OpenXml.Office.Word.MacroKeyboardCustomization() With {.MacroName = "PROJECT.NEWMACROS.下線と網かけ"}) With {.KeyCodePrimary = key})))
+        Dim work = doc("<w:u w:val=""single""/>", "0269")
         Dim manager As New Word16Manager()
         WorkInWord(manager, work)
-        Assert.False(Verify(Of Verifier5_4_5)(work, manager:=manager))
+        Assert.False(WithoutError(Function() Verify(Of Verifier5_4_5)(work, manager:=manager)))
         WorkInWord(manager, work, Sub(word) word.NormalTemplate.VBProject.VBComponents("NewMacros").CodeModule.AddFromString(macro))
         Assert.True(Verify(Of Verifier5_4_5)(work, manager:=manager))
         Assert.True(Verify(Of Verifier5_4_5)(work, mode:=TestMode.Test, manager:=manager))
-        Assert.False(Verify(Of Verifier5_4_5)(doc("<w:u w:val=""single""/><w:shd w:val=""pct15"" w:color=""auto"" w:fill=""FFFFFF""/>"), manager:=manager))
+        Assert.False(Verify(Of Verifier5_4_5)(doc("<w:u w:val=""single""/><w:shd w:val=""pct15"" w:color=""auto"" w:fill=""FFFFFF""/>", "0269"), manager:=manager))
+        Dim otherKey = doc("<w:u w:val=""single""/>", "0268")
+        Assert.False(Verify(Of Verifier5_4_5)(otherKey, manager:=manager))
+        Assert.False(Verify(Of Verifier5_4_5)(otherKey, mode:=TestMode.Test, manager:=manager))
     End Sub
 
     <Fact>
     Public Sub Verifier5_4_6_TableOfContentsAfterItsHeading()
-        Dim answer = Entries("目次", " TOC \o ""1-3"" \h \z \u ", "dot")
+        Const Toc As String = " TOC \o ""1-3"" \h \z \u "
+        Dim answer = Entries("目次", Toc, "dot")
         Assert.True(Verify(Of Verifier5_4_6)(answer))
-        Assert.False(Verify(Of Verifier5_4_6)(Entries("目次", " TOC \o ""1-3"" \h \z \u ", "hyphen"), answer))
+        Assert.False(Verify(Of Verifier5_4_6)(Entries("目次", Toc, "hyphen"), answer))
+        Assert.False(VerifyWithoutError(Of Verifier5_4_6)(Docx(P("目次") & "<w:p>" & String.Format(Field, Toc, "あ") & FieldEnd & "</w:p>"), answer))
+        Assert.False(VerifyWithoutError(Of Verifier5_4_6)(Entries("目次", Toc, "dot", ""), answer))
+        Assert.False(VerifyWithoutError(Of Verifier5_4_6)(Entries("目次", Toc, ""), answer))
     End Sub
 
     <Fact>
     Public Sub Verifier5_5_1_DefaultFontAndLineSpacingAsTheAnswers()
         Dim doc = Function(line As String) Docx("<w:p/>", "<w:docDefaults><w:rPrDefault><w:rPr><w:rFonts w:ascii=""Meiryo UI"" w:eastAsia=""Meiryo UI"" " &
-            "w:hAnsiTheme=""minorHAnsi"" w:cstheme=""minorBidi""/></w:rPr></w:rPrDefault><w:pPrDefault><w:pPr><w:spacing w:line=""" & line &
-            """ w:lineRule=""auto""/></w:pPr></w:pPrDefault></w:docDefaults>")
+            "w:hAnsiTheme=""minorHAnsi"" w:cstheme=""minorBidi""/></w:rPr></w:rPrDefault><w:pPrDefault><w:pPr>" & If(line = "", "", "<w:spacing w:line=""" & line &
+            """ w:lineRule=""auto""/>") & "</w:pPr></w:pPrDefault></w:docDefaults>")
         Dim answer = doc("360")
         Assert.True(Verify(Of Verifier5_5_1)(answer))
         Assert.False(Verify(Of Verifier5_5_1)(doc("240"), answer))
+        Assert.False(VerifyWithoutError(Of Verifier5_5_1)(doc(""), answer))
     End Sub
 
     <Fact>
     Public Sub Verifier5_5_2_CommentOnTheReplyDate()
-        Dim doc = Function(text As String) Docx(P("以上") & "<w:p>" & String.Concat(Enumerable.Repeat("<w:r><w:t>x</w:t></w:r>", 8)) &
-            String.Format(Marked, "新年１月９日 ", "<w:r><w:t>までに出欠をお知らせください。</w:t></w:r>") & "</w:p>", more:=Comment(text))
-        Dim answer = doc("プレゼン資料完成後")
+        Dim doc = Function(lead As Integer, more As Action(Of MainDocumentPart)) Docx(P("以上") & "<w:p>" & String.Concat(Enumerable.Repeat("<w:r><w:t>x</w:t></w:r>", lead)) &
+            String.Format(Marked, "新年１月９日 ", "<w:r><w:t>までに出欠をお知らせください。</w:t></w:r>") & "</w:p>", more:=more)
+        Dim answer = doc(8, Comment("プレゼン資料完成後"))
         Assert.True(Verify(Of Verifier5_5_2)(answer))
-        Assert.False(Verify(Of Verifier5_5_2)(doc("確認"), answer))
+        Assert.False(Verify(Of Verifier5_5_2)(doc(8, Comment("確認")), answer))
+        Assert.False(VerifyWithoutError(Of Verifier5_5_2)(doc(8, Nothing), answer))
+        Assert.False(VerifyWithoutError(Of Verifier5_5_2)(doc(0, Comment("プレゼン資料完成後"))))
     End Sub
 
     <Fact>
