@@ -24,20 +24,6 @@ Public Class Exam5VerifierTests
             New W.Comments(Wrap("comments", "<w:comment w:id=""0"" w:author=""a""><w:p><w:r><w:t>" & text & "</w:t></w:r></w:p></w:comment>"))
     End Function
 
-    ''' <summary>Runs a verification, failing the test when one of its checks threw (for a mode or manager VerifyWithoutError doesn't take).</summary>
-    Private Shared Function WithoutError(verification As Func(Of Boolean)) As Boolean
-        Using log As New StringWriter(), listener As New TextWriterTraceListener(log)
-            Trace.Listeners.Add(listener)
-            Try
-                Return verification()
-            Finally
-                Trace.Listeners.Remove(listener)
-                listener.Flush()
-                Assert.DoesNotContain("Exception", log.ToString())
-            End Try
-        End Using
-    End Function
-
     ''' <summary>A heading, the paragraph that opens the field, two entries with a tab of that leader (none without one) and that mark, and the field's end.</summary>
     Private Shared Function Entries(heading As String, code As String, leader As String, Optional mark As String = "<w:rPr><w:b/></w:rPr>") As String
         Dim entry = "<w:p><w:pPr>" & If(leader = "", "", "<w:tabs><w:tab w:val=""right"" w:leader=""" & leader & """ w:pos=""4000""/></w:tabs>") & mark & "</w:pPr>" &
@@ -205,9 +191,9 @@ Public Class Exam5VerifierTests
         Assert.False(VerifyWithoutError(Of Verifier5_3_3)(Docx(list(2, "") & "<w:p/>", settings:="")))
         Assert.True(VerifyWithoutError(Of Verifier5_3_3)(Docx(list(2, Mark), settings:="")))
         Dim tabbed = Docx(list(2, "<w:tabs><w:tab w:val=""right"" w:leader=""dot"" w:pos=""4000""/></w:tabs>" & Mark) & "<w:p/>", settings:=Track)
-        Assert.False(WithoutError(Function() Verify(Of Verifier5_3_3)(doc(2, Track), tabbed, mode:=TestMode.DoNotTrack)))
-        Assert.False(WithoutError(Function() Verify(Of Verifier5_3_3)(Docx(list(2, "") & "<w:p/>", settings:=Track), doc(2, Track), mode:=TestMode.DoNotTrack)))
-        Assert.True(WithoutError(Function() Verify(Of Verifier5_3_3)(Docx(list(2, Mark), settings:=Track), mode:=TestMode.DoNotTrack)))
+        Assert.False(VerifyWithoutError(Of Verifier5_3_3)(doc(2, Track), tabbed, mode:=TestMode.DoNotTrack))
+        Assert.False(VerifyWithoutError(Of Verifier5_3_3)(Docx(list(2, "") & "<w:p/>", settings:=Track), doc(2, Track), mode:=TestMode.DoNotTrack))
+        Assert.True(VerifyWithoutError(Of Verifier5_3_3)(Docx(list(2, Mark), settings:=Track), mode:=TestMode.DoNotTrack))
     End Sub
 
     <Fact>
@@ -281,7 +267,7 @@ Public Class Exam5VerifierTests
         Dim work = doc("<w:u w:val=""single""/>", "0269")
         Dim manager As New Word16Manager()
         WorkInWord(manager, work)
-        Assert.False(WithoutError(Function() Verify(Of Verifier5_4_5)(work, manager:=manager)))
+        Assert.False(VerifyWithoutError(Of Verifier5_4_5)(work, manager:=manager))
         WorkInWord(manager, work, Sub(word) word.NormalTemplate.VBProject.VBComponents("NewMacros").CodeModule.AddFromString(macro))
         Assert.True(Verify(Of Verifier5_4_5)(work, manager:=manager))
         Assert.True(Verify(Of Verifier5_4_5)(work, mode:=TestMode.Test, manager:=manager))

@@ -70,11 +70,12 @@ Public Module TestSupport
     End Function
 
     ''' <summary>Verify, failing the test when a check threw (the entry logs it and counts it as NG).</summary>
-    Public Function VerifyWithoutError(Of T As {AbstractWordprocessingDocumentVerifier, New})(work As String, Optional answer As String = Nothing) As Boolean
+    Public Function VerifyWithoutError(Of T As {AbstractWordprocessingDocumentVerifier, New})(work As String, Optional answer As String = Nothing,
+            Optional mode As TestMode = TestMode.Practice, Optional manager As Word16Manager = Nothing) As Boolean
         Using log As New StringWriter(), listener As New TextWriterTraceListener(log)
             Trace.Listeners.Add(listener)
             Try
-                Return Verify(Of T)(work, answer)
+                Return Verify(Of T)(work, answer, mode, manager)
             Finally
                 Trace.Listeners.Remove(listener)
                 listener.Flush()
