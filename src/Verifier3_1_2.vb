@@ -44,14 +44,18 @@ Public Class Verifier3_1_2
 
         ' スタイル段落書式の上罫線、下罫線両方とも二重罫線であること
         ' (ここでは値覚は行わず、罫線が存在していることの検証と色の一致検証を行う)
+        If WorkStyle.StyleParagraphProperties?.ParagraphBorders?.TopBorder Is Nothing OrElse _
+                WorkStyle.StyleParagraphProperties.ParagraphBorders.BottomBorder Is Nothing Then
+            Return False
+        End If
         If IsSameVal_OpenXmlSimpleType( _
                         CType(WorkStyle.StyleParagraphProperties.ParagraphBorders.TopBorder, BorderType).Color, _
                         CType(AnswerStyle.StyleParagraphProperties.ParagraphBorders.TopBorder, BorderType).Color, _
                         Nothing) = False Then
             Return False
         End If
-        ' Both the top and bottom border elements, and the paragraph properties holding them,
-        ' must exist in both documents for these casts and Color reads.
+        ' The answer's top and bottom border elements, and the paragraph properties holding them,
+        ' must exist for these casts and Color reads.
         If IsSameVal_OpenXmlSimpleType( _
                         CType(WorkStyle.StyleParagraphProperties.ParagraphBorders.BottomBorder, BorderType).Color, _
                         CType(AnswerStyle.StyleParagraphProperties.ParagraphBorders.BottomBorder, BorderType).Color, _
@@ -73,8 +77,7 @@ Public Class Verifier3_1_2
         End If
 
         ' スタイルの「クイックスタイルに表示する」がオフになっていること
-        If CType(WorkStyle.PrimaryStyle, OnOffOnlyType).Val IsNot Nothing Then
-            ' The element must be present, but with no explicit val attribute, to pass here.
+        If WorkStyle.PrimaryStyle IsNot Nothing Then
             Return False
         End If
 

@@ -40,9 +40,11 @@ Public Class Exam3VerifierTests
 
     <Fact>
     Public Sub Verifier3_1_2_TitleStyleWithTopAndBottomBordersApplied()
-        Dim styles = Style("paragraph", "T", "タイトル", "<w:qFormat/><w:pPr><w:pBdr>" & Borders & "</w:pBdr></w:pPr><w:rPr><w:b/></w:rPr>")
+        Dim styles = Style("paragraph", "T", "タイトル", "<w:pPr><w:pBdr>" & Borders & "</w:pBdr></w:pPr><w:rPr><w:b/></w:rPr>")
         Assert.True(Verify(Of Verifier3_1_2)(Docx(P("桜まつり", "<w:pStyle w:val=""T""/>"), styles)))
         Assert.False(Verify(Of Verifier3_1_2)(Docx(P("桜まつり"), styles)))
+        Assert.False(Verify(Of Verifier3_1_2)(Docx(P("桜まつり", "<w:pStyle w:val=""T""/>"), styles.Replace("<w:pPr>", "<w:qFormat/><w:pPr>"))))
+        Assert.False(VerifyWithoutError(Of Verifier3_1_2)(Docx(P("桜まつり", "<w:pStyle w:val=""T""/>"), Style("paragraph", "T", "タイトル", "<w:rPr><w:b/></w:rPr>"))))
     End Sub
 
     <Fact>
