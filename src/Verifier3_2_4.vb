@@ -65,7 +65,7 @@ Public Class Verifier3_2_4
             Return False
         End If
         Dim aLinkType = aEmbeddedObject.Descendants(Of LinkType)().LastOrDefault()
-        If wLinkType.Equals(DataFormats.EnhancedMetafile) Then
+        If wLinkType.Text.Equals(DataFormats.EnhancedMetafile) Then
             Return False
         End If
 
@@ -75,7 +75,7 @@ Public Class Verifier3_2_4
         End If
         Dim aLockedField = aEmbeddedObject.Descendants(Of LockedField)().LastOrDefault()
 
-        If wLockedField.Equals(aLockedField) Then
+        If Not wLockedField.Text.Equals(aLockedField.Text) Then
             Return False
         End If
 
@@ -85,7 +85,7 @@ Public Class Verifier3_2_4
         End If
         Dim aFieldCodes = aEmbeddedObject.Descendants(Of FieldCodes)().LastOrDefault()
 
-        If wFieldCodes.Equals(aFieldCodes) Then
+        If Not wFieldCodes.Text.Equals(aFieldCodes.Text) Then
             Return False
         End If
 

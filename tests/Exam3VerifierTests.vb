@@ -115,12 +115,16 @@ Public Class Exam3VerifierTests
 
     <Fact>
     Public Sub Verifier3_2_4_LinkedNoticeFileInserted()
-        Dim linked = Function(file As String) Docx(P("▶▷▶お知らせ") & "<w:p><w:r><w:object><o:OLEObject Type=""Link"" r:id=""rIdL""><o:LinkType>EnhancedMetaFile</o:LinkType>" &
-            "<o:LockedField>false</o:LockedField><o:FieldCodes>\f 0</o:FieldCodes></o:OLEObject></w:object></w:r></w:p>" & P("開館時間"),
+        Const Ole As String = "<o:LinkType>EnhancedMetaFile</o:LinkType><o:LockedField>false</o:LockedField><o:FieldCodes>\f 0</o:FieldCodes>"
+        Dim linked = Function(file As String, obj As String) Docx(P("▶▷▶お知らせ") & "<w:p><w:r><w:object><o:OLEObject Type=""Link"" r:id=""rIdL"">" & obj &
+            "</o:OLEObject></w:object></w:r></w:p>" & P("開館時間"),
             more:=Sub(m) m.AddExternalRelationship("http://schemas.openxmlformats.org/officeDocument/2006/relationships/oleObject", New Uri("file:///C:/bp/" & file), "rIdL"))
-        Dim answer = linked("今月のお知らせ_bp.docx")
+        Dim answer = linked("今月のお知らせ_bp.docx", Ole)
         Assert.True(Verify(Of Verifier3_2_4)(answer))
-        Assert.False(Verify(Of Verifier3_2_4)(linked("先月のお知らせ_bp.docx"), answer))
+        Assert.False(Verify(Of Verifier3_2_4)(linked("先月のお知らせ_bp.docx", Ole), answer))
+        Assert.False(Verify(Of Verifier3_2_4)(linked("今月のお知らせ_bp.docx", Ole.Replace("MetaFile", "Metafile")), answer))
+        Assert.False(Verify(Of Verifier3_2_4)(linked("今月のお知らせ_bp.docx", Ole.Replace("false", "true")), answer))
+        Assert.False(Verify(Of Verifier3_2_4)(linked("今月のお知らせ_bp.docx", Ole.Replace("\f 0", "\f 1")), answer))
     End Sub
 
     <Fact>
