@@ -15,6 +15,9 @@ Public Class Verifier3_2_1
         End If
 
         Dim wsetp = wtp.Descendants(Of SdtRun).FirstOrDefault
+        If wsetp Is Nothing Then
+            Return False
+        End If
         Dim wsp = wsetp.SdtProperties
         Dim wl = wsp.Elements(Of Lock).FirstOrDefault
 

@@ -95,6 +95,7 @@ Public Class Exam3VerifierTests
                                                     R("アイテムを選択してください。") & "</w:sdtContent></w:sdt></w:p>")
         Assert.True(Verify(Of Verifier3_2_1)(control("sdtLocked")))
         Assert.False(Verify(Of Verifier3_2_1)(control("contentLocked")))
+        Assert.False(VerifyWithoutError(Of Verifier3_2_1)(Docx(P("参加区分：アイテムを選択してください。"))))
     End Sub
 
     <Fact>
