@@ -15,9 +15,15 @@ Public Class Verifier3_2_2
 
     Dim wtp = WorkDocument.GetParagraph(TargetText1, True, False, True)
     Dim atp = AnswerDocument.GetParagraph(TargetText1, True, False, True)
+    If wtp Is Nothing Then
+      Return False
+    End If
 
     ' The field needs both a begin and a separate character, or no runs are returned.
     Dim wru As IEnumerable(Of Run) = Me.GetRuns(wtp)
+    If wru Is Nothing Then
+      Return False
+    End If
     Dim wfc As String = Me.GetFieldCodeText(wru)
 
     ' Exact string comparison against the two accepted forms; any other spacing or format switch

@@ -104,6 +104,8 @@ Public Class Exam3VerifierTests
         Assert.True(Verify(Of Verifier3_2_2)(Docx("<w:p>" & R("発行日：") & created("yyyy年M月") & "</w:p>")))
         Assert.False(Verify(Of Verifier3_2_2)(Docx("<w:p>" & R("発行日：") & created("yyyy/M/d") & "</w:p>")))
         Assert.False(Verify(Of Verifier3_2_2)(Docx("<w:p>" & created("yyyy年M月") & R("発行日：") & "</w:p>")))
+        Assert.False(VerifyWithoutError(Of Verifier3_2_2)(Docx(P("発行日：2017年4月"))))
+        Assert.False(VerifyWithoutError(Of Verifier3_2_2)(Docx("<w:p/>")))
     End Sub
 
     <Fact>
