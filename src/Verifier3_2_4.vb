@@ -119,6 +119,9 @@ Public Class Verifier3_2_5
         Dim aPrp = aTargetStyle.StyleParagraphProperties
 
         Dim wSpacingBetweenLines = wPrp.SpacingBetweenLines
+        If wSpacingBetweenLines Is Nothing Then
+            Return False
+        End If
         Dim aSpacingBetweenLines = aPrp.SpacingBetweenLines
         If IsSameVal_OpenXmlSimpleType(wSpacingBetweenLines.Line, aSpacingBetweenLines.Line, Nothing) = False Then
             Return False

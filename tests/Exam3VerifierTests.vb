@@ -137,6 +137,7 @@ Public Class Exam3VerifierTests
         Dim answer = heading(Borders)
         Assert.True(Verify(Of Verifier3_2_5)(answer))
         Assert.False(Verify(Of Verifier3_2_5)(heading(Borders.Replace("double", "single")), answer))
+        Assert.False(VerifyWithoutError(Of Verifier3_2_5)(Docx("<w:p/>", Style("paragraph", "1", "heading 1", "<w:pPr><w:pBdr>" & Borders & "</w:pBdr></w:pPr>")), answer))
     End Sub
 
     <Fact>
