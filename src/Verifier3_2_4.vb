@@ -324,7 +324,7 @@ Public Class Verifier3_3_3
         '1つであること
         Dim wWordprocessingCommentsPart = WorkDocument.Document.MainDocumentPart.WordprocessingCommentsPart
         ' There must be exactly one comment.
-        If wWordprocessingCommentsPart.Comments.Count <> 1 Then
+        If wWordprocessingCommentsPart Is Nothing OrElse wWordprocessingCommentsPart.Comments.Count <> 1 Then
             Return False
         End If
         'テキストが追加者テキストと一致しているか判定

@@ -164,6 +164,7 @@ Public Class Exam3VerifierTests
         Dim answer = commented("<w:r><w:drawing/></w:r>")
         Assert.True(Verify(Of Verifier3_3_3)(answer))
         Assert.False(Verify(Of Verifier3_3_3)(commented(R("特徴")), answer))
+        Assert.False(VerifyWithoutError(Of Verifier3_3_3)(Docx(P("当スクールの特徴")), answer))
     End Sub
 
     <Fact>
