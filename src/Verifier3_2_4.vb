@@ -65,7 +65,7 @@ Public Class Verifier3_2_4
             Return False
         End If
         Dim aLinkType = aEmbeddedObject.Descendants(Of LinkType)().LastOrDefault()
-        If wLinkType.Equals(DataFormats.EnhancedMetafile) Then
+        If wLinkType.Text.Equals(DataFormats.EnhancedMetafile) Then
             Return False
         End If
 
@@ -75,7 +75,7 @@ Public Class Verifier3_2_4
         End If
         Dim aLockedField = aEmbeddedObject.Descendants(Of LockedField)().LastOrDefault()
 
-        If wLockedField.Equals(aLockedField) Then
+        If Not wLockedField.Text.Equals(aLockedField.Text) Then
             Return False
         End If
 
@@ -85,7 +85,7 @@ Public Class Verifier3_2_4
         End If
         Dim aFieldCodes = aEmbeddedObject.Descendants(Of FieldCodes)().LastOrDefault()
 
-        If wFieldCodes.Equals(aFieldCodes) Then
+        If Not wFieldCodes.Text.Equals(aFieldCodes.Text) Then
             Return False
         End If
 
@@ -119,6 +119,9 @@ Public Class Verifier3_2_5
         Dim aPrp = aTargetStyle.StyleParagraphProperties
 
         Dim wSpacingBetweenLines = wPrp.SpacingBetweenLines
+        If wSpacingBetweenLines Is Nothing Then
+            Return False
+        End If
         Dim aSpacingBetweenLines = aPrp.SpacingBetweenLines
         If IsSameVal_OpenXmlSimpleType(wSpacingBetweenLines.Line, aSpacingBetweenLines.Line, Nothing) = False Then
             Return False
@@ -321,7 +324,7 @@ Public Class Verifier3_3_3
         '1つであること
         Dim wWordprocessingCommentsPart = WorkDocument.Document.MainDocumentPart.WordprocessingCommentsPart
         ' There must be exactly one comment.
-        If wWordprocessingCommentsPart.Comments.Count <> 1 Then
+        If wWordprocessingCommentsPart Is Nothing OrElse wWordprocessingCommentsPart.Comments.Count <> 1 Then
             Return False
         End If
         'テキストが追加者テキストと一致しているか判定

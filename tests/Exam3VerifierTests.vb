@@ -40,9 +40,11 @@ Public Class Exam3VerifierTests
 
     <Fact>
     Public Sub Verifier3_1_2_TitleStyleWithTopAndBottomBordersApplied()
-        Dim styles = Style("paragraph", "T", "タイトル", "<w:qFormat/><w:pPr><w:pBdr>" & Borders & "</w:pBdr></w:pPr><w:rPr><w:b/></w:rPr>")
+        Dim styles = Style("paragraph", "T", "タイトル", "<w:pPr><w:pBdr>" & Borders & "</w:pBdr></w:pPr><w:rPr><w:b/></w:rPr>")
         Assert.True(Verify(Of Verifier3_1_2)(Docx(P("桜まつり", "<w:pStyle w:val=""T""/>"), styles)))
         Assert.False(Verify(Of Verifier3_1_2)(Docx(P("桜まつり"), styles)))
+        Assert.False(Verify(Of Verifier3_1_2)(Docx(P("桜まつり", "<w:pStyle w:val=""T""/>"), styles.Replace("<w:pPr>", "<w:qFormat/><w:pPr>"))))
+        Assert.False(VerifyWithoutError(Of Verifier3_1_2)(Docx(P("桜まつり", "<w:pStyle w:val=""T""/>"), Style("paragraph", "T", "タイトル", "<w:rPr><w:b/></w:rPr>"))))
     End Sub
 
     <Fact>
@@ -93,6 +95,7 @@ Public Class Exam3VerifierTests
                                                     R("アイテムを選択してください。") & "</w:sdtContent></w:sdt></w:p>")
         Assert.True(Verify(Of Verifier3_2_1)(control("sdtLocked")))
         Assert.False(Verify(Of Verifier3_2_1)(control("contentLocked")))
+        Assert.False(VerifyWithoutError(Of Verifier3_2_1)(Docx(P("参加区分：アイテムを選択してください。"))))
     End Sub
 
     <Fact>
@@ -101,6 +104,8 @@ Public Class Exam3VerifierTests
         Assert.True(Verify(Of Verifier3_2_2)(Docx("<w:p>" & R("発行日：") & created("yyyy年M月") & "</w:p>")))
         Assert.False(Verify(Of Verifier3_2_2)(Docx("<w:p>" & R("発行日：") & created("yyyy/M/d") & "</w:p>")))
         Assert.False(Verify(Of Verifier3_2_2)(Docx("<w:p>" & created("yyyy年M月") & R("発行日：") & "</w:p>")))
+        Assert.False(VerifyWithoutError(Of Verifier3_2_2)(Docx(P("発行日：2017年4月"))))
+        Assert.False(VerifyWithoutError(Of Verifier3_2_2)(Docx("<w:p/>")))
     End Sub
 
     <Fact>
@@ -113,12 +118,16 @@ Public Class Exam3VerifierTests
 
     <Fact>
     Public Sub Verifier3_2_4_LinkedNoticeFileInserted()
-        Dim linked = Function(file As String) Docx(P("▶▷▶お知らせ") & "<w:p><w:r><w:object><o:OLEObject Type=""Link"" r:id=""rIdL""><o:LinkType>EnhancedMetaFile</o:LinkType>" &
-            "<o:LockedField>false</o:LockedField><o:FieldCodes>\f 0</o:FieldCodes></o:OLEObject></w:object></w:r></w:p>" & P("開館時間"),
+        Const Ole As String = "<o:LinkType>EnhancedMetaFile</o:LinkType><o:LockedField>false</o:LockedField><o:FieldCodes>\f 0</o:FieldCodes>"
+        Dim linked = Function(file As String, obj As String) Docx(P("▶▷▶お知らせ") & "<w:p><w:r><w:object><o:OLEObject Type=""Link"" r:id=""rIdL"">" & obj &
+            "</o:OLEObject></w:object></w:r></w:p>" & P("開館時間"),
             more:=Sub(m) m.AddExternalRelationship("http://schemas.openxmlformats.org/officeDocument/2006/relationships/oleObject", New Uri("file:///C:/bp/" & file), "rIdL"))
-        Dim answer = linked("今月のお知らせ_bp.docx")
+        Dim answer = linked("今月のお知らせ_bp.docx", Ole)
         Assert.True(Verify(Of Verifier3_2_4)(answer))
-        Assert.False(Verify(Of Verifier3_2_4)(linked("先月のお知らせ_bp.docx"), answer))
+        Assert.False(Verify(Of Verifier3_2_4)(linked("先月のお知らせ_bp.docx", Ole), answer))
+        Assert.False(Verify(Of Verifier3_2_4)(linked("今月のお知らせ_bp.docx", Ole.Replace("MetaFile", "Metafile")), answer))
+        Assert.False(Verify(Of Verifier3_2_4)(linked("今月のお知らせ_bp.docx", Ole.Replace("false", "true")), answer))
+        Assert.False(Verify(Of Verifier3_2_4)(linked("今月のお知らせ_bp.docx", Ole.Replace("\f 0", "\f 1")), answer))
     End Sub
 
     <Fact>
@@ -128,6 +137,7 @@ Public Class Exam3VerifierTests
         Dim answer = heading(Borders)
         Assert.True(Verify(Of Verifier3_2_5)(answer))
         Assert.False(Verify(Of Verifier3_2_5)(heading(Borders.Replace("double", "single")), answer))
+        Assert.False(VerifyWithoutError(Of Verifier3_2_5)(Docx("<w:p/>", Style("paragraph", "1", "heading 1", "<w:pPr><w:pBdr>" & Borders & "</w:pBdr></w:pPr>")), answer))
     End Sub
 
     <Fact>
@@ -154,6 +164,7 @@ Public Class Exam3VerifierTests
         Dim answer = commented("<w:r><w:drawing/></w:r>")
         Assert.True(Verify(Of Verifier3_3_3)(answer))
         Assert.False(Verify(Of Verifier3_3_3)(commented(R("特徴")), answer))
+        Assert.False(VerifyWithoutError(Of Verifier3_3_3)(Docx(P("当スクールの特徴")), answer))
     End Sub
 
     <Fact>
