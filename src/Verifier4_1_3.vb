@@ -40,9 +40,8 @@ Public Class Verifier4_1_3
 
         If (WorkDocument.Settings.AutoFormatOverride IsNot Nothing) Then Return False
 
-        ' The theme lock element must be present, the reverse of the other settings checked
-        ' here.
-        If WorkDocument.Settings.StyleLockThemesPart Is Nothing Then Return False
+        ' Neither the theme nor the style set may be locked.
+        If WorkDocument.Settings.StyleLockThemesPart IsNot Nothing Then Return False
         If WorkDocument.Settings.StyleLockStylesPart IsNot Nothing Then Return False
         If WorkDocument.Settings.DocumentProtection IsNot Nothing Then Return False
         Return True

@@ -62,7 +62,8 @@ Public Class Exam4VerifierTests
     <Fact>
     Public Sub Verifier4_1_3_NoRestrictions()
         Dim doc = Function(settings As String) Docx("<w:p/>", "<w:latentStyles><w:lsdException w:name=""Normal""/></w:latentStyles>", settings)
-        Assert.True(Verify(Of Verifier4_1_3)(doc("<w:styleLockTheme/>")))
+        Assert.True(Verify(Of Verifier4_1_3)(doc("")))
+        Assert.False(Verify(Of Verifier4_1_3)(doc("<w:styleLockTheme/>")))
         Assert.False(Verify(Of Verifier4_1_3)(doc("<w:documentProtection w:edit=""readOnly"" w:enforcement=""1""/><w:styleLockTheme/>")))
     End Sub
 
