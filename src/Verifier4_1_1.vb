@@ -30,8 +30,9 @@ Public Class Verifier4_1_1
         If Not IsSameStyle() Then
             Return False
         End If
-        ' Assumes the work document carries a VBA project with a data part.
-        Dim suppData As VbaSuppData = Me.WorkDocument.Document.MainDocumentPart.VbaProjectPart.VbaDataPart.VbaSuppData
+        ' A work document without a VBA project or its data part registers no macro.
+        Dim suppData As VbaSuppData = Me.WorkDocument.Document.MainDocumentPart.VbaProjectPart?.VbaDataPart?.VbaSuppData
+        If suppData Is Nothing Then Return False
 
         Dim isApplyMacro As Boolean = False
 
@@ -74,7 +75,7 @@ Public Class Verifier4_1_1
         If workStyle.StyleRunProperties.Color IsNot Nothing Then Return False
 
         ' Sizes are in half-points, so 14pt is stored as 28.
-        If Not IsSameVal_OpenXmlSimpleType(workStyle.StyleRunProperties.FontSize.Val, answerStyle.StyleRunProperties.FontSize.Val, Nothing) Then Return False
+        If Not IsSameVal_OpenXmlSimpleType(workStyle.StyleRunProperties.FontSize?.Val, answerStyle.StyleRunProperties.FontSize?.Val, Nothing) Then Return False
 
         '見出し 2 (文字)のスタイル
         Dim workHead2Style As Style = Me.WorkDocument.GetStyleByName("見出し 2 (文字)")
@@ -102,7 +103,7 @@ Public Class Verifier4_1_1
         Dim answerHead1Style As Style = Me.AnswerDocument.GetStyleByName("見出し 1 (文字)")
         Dim answerStyle1FontSize As FontSize = answerHead1Style.Descendants(Of FontSize)().FirstOrDefault()
 
-        If Not IsSameVal_OpenXmlSimpleType(style1FontSize.Val, answerStyle1FontSize.Val, Nothing) Then Return False
+        If Not IsSameVal_OpenXmlSimpleType(style1FontSize?.Val, answerStyle1FontSize?.Val, Nothing) Then Return False
 
         Return True
     End Function

@@ -32,16 +32,20 @@ Public Class Exam4VerifierTests
 
     <Fact>
     Public Sub Verifier4_1_1_NormalStyleAndMacro()
-        Dim doc = Function(size As String, macro As String) Docx("<w:p/>",
-            Style("Normal", "<w:qFormat/><w:pPr/><w:rPr><w:rFonts w:eastAsia=""ＭＳ 明朝""/><w:sz w:val=""" & size & """/></w:rPr>") &
+        Dim doc = Function(size As String, macro As String, head1Size As String) Docx("<w:p/>",
+            Style("Normal", "<w:qFormat/><w:pPr/><w:rPr><w:rFonts w:eastAsia=""ＭＳ 明朝""/>" & size & "</w:rPr>") &
             String.Concat({"見出し 2 (文字)", "ヘッダー (文字)", "フッター (文字)"}.Select(Function(n) Style(n, "", "character"))) &
-            Style("見出し 1 (文字)", "<w:rPr><w:sz w:val=""32""/></w:rPr>", "character"),
-            more:=Sub(m) m.AddNewPart(Of VbaProjectPart)().AddNewPart(Of VbaDataPart)().VbaSuppData = New VbaSuppData(
+            Style("見出し 1 (文字)", "<w:rPr>" & head1Size & "</w:rPr>", "character"),
+            more:=Sub(m) If macro IsNot Nothing Then m.AddNewPart(Of VbaProjectPart)().AddNewPart(Of VbaDataPart)().VbaSuppData = New VbaSuppData(
                 "<wne:vbaSuppData xmlns:wne=""http://schemas.microsoft.com/office/word/2006/wordml""><wne:mcds><wne:mcd wne:macroName=""" & macro & """/></wne:mcds></wne:vbaSuppData>"))
-        Dim answer = doc("28", "PROJECT.NEWMACROS.拡大太字")
+        Dim sz28 = "<w:sz w:val=""28""/>", sz32 = "<w:sz w:val=""32""/>", macroName = "PROJECT.NEWMACROS.拡大太字"
+        Dim answer = doc(sz28, macroName, sz32)
         Assert.True(Verify(Of Verifier4_1_1)(answer))
-        Assert.False(Verify(Of Verifier4_1_1)(doc("21", "PROJECT.NEWMACROS.拡大太字"), answer))
-        Assert.False(Verify(Of Verifier4_1_1)(doc("28", "PROJECT.NEWMACROS.Macro1"), answer))
+        Assert.False(Verify(Of Verifier4_1_1)(doc("<w:sz w:val=""21""/>", macroName, sz32), answer))
+        Assert.False(Verify(Of Verifier4_1_1)(doc(sz28, "PROJECT.NEWMACROS.Macro1", sz32), answer))
+        Assert.False(VerifyWithoutError(Of Verifier4_1_1)(doc(sz28, Nothing, sz32), answer))
+        Assert.False(VerifyWithoutError(Of Verifier4_1_1)(doc("", macroName, sz32), answer))
+        Assert.False(VerifyWithoutError(Of Verifier4_1_1)(doc(sz28, macroName, ""), answer))
     End Sub
 
     <Fact>
