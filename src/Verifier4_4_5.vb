@@ -100,6 +100,7 @@ Public Class Verifier4_4_5
     Private Function IsSameTabs(work As Tabs, answer As Tabs) As Boolean
         ' Two missing tab sets count as equal.
         If work Is Nothing AndAlso answer Is Nothing Then Return True
+        If work Is Nothing OrElse answer Is Nothing Then Return False
 
         Dim workTabStops As IEnumerable(Of TabStop) = work.Elements(Of TabStop)()
         Dim answerTabStops As IEnumerable(Of TabStop) = answer.Elements(Of TabStop)()

@@ -227,14 +227,16 @@ Public Class Exam4VerifierTests
 
     <Fact>
     Public Sub Verifier4_4_5_TableOfFigures()
-        Dim doc = Function(figures As String()) Docx(P("画像の一覧") & String.Concat(figures.Select(
-            Function(f) "<w:p><w:pPr><w:rPr/></w:pPr><w:hyperlink w:anchor=""_Toc1"">" & R(f & vbTab & "1") & "</w:hyperlink></w:p>")) & "<w:p/>")
-        Dim answer = doc({"図 1：お茶の木", "図 2：お茶農家の年間の作業", "図 3：生成後のお茶の木", "図 4：お茶の入れ方"})
+        Dim doc = Function(figures As String(), tabs As String) Docx(P("画像の一覧") & String.Concat(figures.Select(
+            Function(f) "<w:p><w:pPr>" & tabs & "<w:rPr/></w:pPr><w:hyperlink w:anchor=""_Toc1"">" & R(f & vbTab & "1") & "</w:hyperlink></w:p>")) & "<w:p/>")
+        Dim captions = {"図 1：お茶の木", "図 2：お茶農家の年間の作業", "図 3：生成後のお茶の木", "図 4：お茶の入れ方"}
+        Dim answer = doc(captions, "")
         Assert.True(Verify(Of Verifier4_4_5)(answer))
         Assert.True(Verify(Of Verifier4_4_5)(answer, mode:=TestMode.Home))
-        Dim swapped = doc({"図 2：お茶農家の年間の作業", "図 1：お茶の木", "図 3：生成後のお茶の木", "図 4：お茶の入れ方"})
+        Dim swapped = doc({"図 2：お茶農家の年間の作業", "図 1：お茶の木", "図 3：生成後のお茶の木", "図 4：お茶の入れ方"}, "")
         Assert.False(Verify(Of Verifier4_4_5)(swapped, answer))
         Assert.False(Verify(Of Verifier4_4_5)(swapped, answer, TestMode.Home))
+        Assert.False(VerifyWithoutError(Of Verifier4_4_5)(doc(captions, "<w:tabs><w:tab w:val=""right"" w:leader=""dot"" w:pos=""8494""/></w:tabs>"), answer))
     End Sub
 
     <Fact>
