@@ -106,6 +106,9 @@ Public Class Verifier4_1_4
         If work Is Nothing AndAlso answer Is Nothing Then
             Return True
         End If
+        If work Is Nothing OrElse answer Is Nothing Then
+            Return False
+        End If
 
         Dim workTabStopList As IEnumerable(Of TabStop) = work.Elements(Of TabStop)()
         Dim answerTabStopList As IEnumerable(Of TabStop) = answer.Elements(Of TabStop)()
