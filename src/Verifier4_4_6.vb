@@ -35,6 +35,7 @@ Public Class Verifier4_4_6
         ' header is the one checked.
         Dim workSectionProperties As SectionProperties = Me.WorkDocument.Body.Descendants(Of SectionProperties)().LastOrDefault()
         Dim workHeaderReference As HeaderReference = workSectionProperties.Elements(Of HeaderReference)().FirstOrDefault(Function(hr) hr.Type.Value = HeaderFooterValues.Default)
+        If workHeaderReference Is Nothing Then Return False
         Dim workHeader As Header = Me.GetHeader(Me.WorkDocument, workHeaderReference.Id.Value)
         Dim workParagraph As Paragraph = workHeader.Elements(Of Paragraph)().FirstOrDefault()
 
@@ -43,7 +44,7 @@ Public Class Verifier4_4_6
             ' A complex field's code adds to the paragraph text, while a simple field keeps it in
             ' its instruction attribute, so that attribute is searched next.
             Dim workSimpleField As SimpleField = workParagraph.Descendants(Of SimpleField)().FirstOrDefault()
-            If Not workSimpleField.Instruction.InnerText.Contains(answerText1) Then
+            If workSimpleField Is Nothing OrElse Not workSimpleField.Instruction.InnerText.Contains(answerText1) Then
                 Return False
             End If
         End If

@@ -245,7 +245,8 @@ Public Class Exam4VerifierTests
             more:=Sub(m) m.AddNewPart(Of HeaderPart)("rH").Header = New W.Header(Wrap("hdr", "<w:p>" & header & "</w:p>")))
         Assert.True(Verify(Of Verifier4_4_6)(doc(F(" TITLE   \* MERGEFORMAT ", "日本茶について"))))
         Assert.True(Verify(Of Verifier4_4_6)(doc("<w:fldSimple w:instr="" TITLE   \* MERGEFORMAT "">" & R("日本茶について") & "</w:fldSimple>")))
-        Assert.False(Verify(Of Verifier4_4_6)(doc(R("日本茶について"))))
+        Assert.False(VerifyWithoutError(Of Verifier4_4_6)(doc(R("日本茶について"))))
+        Assert.False(VerifyWithoutError(Of Verifier4_4_6)(Docx("<w:p/><w:sectPr/>")))
     End Sub
 
     <Fact>
