@@ -32,16 +32,20 @@ Public Class Exam4VerifierTests
 
     <Fact>
     Public Sub Verifier4_1_1_NormalStyleAndMacro()
-        Dim doc = Function(size As String, macro As String) Docx("<w:p/>",
-            Style("Normal", "<w:qFormat/><w:pPr/><w:rPr><w:rFonts w:eastAsia=""ＭＳ 明朝""/><w:sz w:val=""" & size & """/></w:rPr>") &
+        Dim doc = Function(size As String, macro As String, head1Size As String) Docx("<w:p/>",
+            Style("Normal", "<w:qFormat/><w:pPr/><w:rPr><w:rFonts w:eastAsia=""ＭＳ 明朝""/>" & size & "</w:rPr>") &
             String.Concat({"見出し 2 (文字)", "ヘッダー (文字)", "フッター (文字)"}.Select(Function(n) Style(n, "", "character"))) &
-            Style("見出し 1 (文字)", "<w:rPr><w:sz w:val=""32""/></w:rPr>", "character"),
-            more:=Sub(m) m.AddNewPart(Of VbaProjectPart)().AddNewPart(Of VbaDataPart)().VbaSuppData = New VbaSuppData(
+            Style("見出し 1 (文字)", "<w:rPr>" & head1Size & "</w:rPr>", "character"),
+            more:=Sub(m) If macro IsNot Nothing Then m.AddNewPart(Of VbaProjectPart)().AddNewPart(Of VbaDataPart)().VbaSuppData = New VbaSuppData(
                 "<wne:vbaSuppData xmlns:wne=""http://schemas.microsoft.com/office/word/2006/wordml""><wne:mcds><wne:mcd wne:macroName=""" & macro & """/></wne:mcds></wne:vbaSuppData>"))
-        Dim answer = doc("28", "PROJECT.NEWMACROS.拡大太字")
+        Dim sz28 = "<w:sz w:val=""28""/>", sz32 = "<w:sz w:val=""32""/>", macroName = "PROJECT.NEWMACROS.拡大太字"
+        Dim answer = doc(sz28, macroName, sz32)
         Assert.True(Verify(Of Verifier4_1_1)(answer))
-        Assert.False(Verify(Of Verifier4_1_1)(doc("21", "PROJECT.NEWMACROS.拡大太字"), answer))
-        Assert.False(Verify(Of Verifier4_1_1)(doc("28", "PROJECT.NEWMACROS.Macro1"), answer))
+        Assert.False(Verify(Of Verifier4_1_1)(doc("<w:sz w:val=""21""/>", macroName, sz32), answer))
+        Assert.False(Verify(Of Verifier4_1_1)(doc(sz28, "PROJECT.NEWMACROS.Macro1", sz32), answer))
+        Assert.False(VerifyWithoutError(Of Verifier4_1_1)(doc(sz28, Nothing, sz32), answer))
+        Assert.False(VerifyWithoutError(Of Verifier4_1_1)(doc("", macroName, sz32), answer))
+        Assert.False(VerifyWithoutError(Of Verifier4_1_1)(doc(sz28, macroName, ""), answer))
     End Sub
 
     <Fact>
@@ -49,16 +53,21 @@ Public Class Exam4VerifierTests
         Dim box = Function(shape As String, id As String, style As String) "<w:p><w:r><mc:AlternateContent><mc:Choice Requires=""wps""><w:drawing><wp:inline><a:graphic>" &
             "<a:graphicData uri=""http://schemas.microsoft.com/office/word/2010/wordprocessingShape""><wps:wsp>" & shape & "</wps:wsp></a:graphicData></a:graphic></wp:inline></w:drawing>" &
             "</mc:Choice><mc:Fallback><w:pict><v:roundrect id=""" & id & """><v:textbox style=""" & style & """/></v:roundrect></w:pict></mc:Fallback></mc:AlternateContent></w:r></w:p>"
-        Dim doc = Function(source As String, nextBox As String) Docx(box("<wps:linkedTxbx id=""1"" seq=""2""/>", "r1", "") &
-            box(source, "r2", nextBox) & box("<wps:linkedTxbx id=""1"" seq=""1""/>", "r3", "mso-next-textbox:#r1"))
-        Assert.True(Verify(Of Verifier4_1_2)(doc("<wps:txbx id=""1""/>", "mso-next-textbox:#r3")))
-        Assert.False(Verify(Of Verifier4_1_2)(doc("<wps:txbx/>", "")))
+        Dim doc = Function(first As String, source As String, nextBox As String) Docx(box(first, "r1", nextBox) &
+            box(source, "r2", "mso-next-textbox:#r3") & box("<wps:linkedTxbx id=""1"" seq=""2""/>", "r3", ""))
+        Dim linked = "<wps:linkedTxbx id=""1"" seq=""1""/>"
+        Assert.True(Verify(Of Verifier4_1_2)(doc(linked, "<wps:txbx id=""1""/>", "mso-next-textbox:#r2")))
+        Assert.False(VerifyWithoutError(Of Verifier4_1_2)(doc(linked, "<wps:txbx/>", "")))
+        Assert.False(VerifyWithoutError(Of Verifier4_1_2)(doc("<wps:txbx/>", "<wps:txbx/>", "")))
+        Assert.False(Verify(Of Verifier4_1_2)(doc(linked, "<wps:txbx id=""1""/>", "")))
+        Assert.True(Verify(Of Verifier4_1_2)(Docx(box(linked, "r1", "mso-next-textbox:#r2") & box("<wps:txbx id=""1""/>", "r2", ""))))
     End Sub
 
     <Fact>
     Public Sub Verifier4_1_3_NoRestrictions()
         Dim doc = Function(settings As String) Docx("<w:p/>", "<w:latentStyles><w:lsdException w:name=""Normal""/></w:latentStyles>", settings)
-        Assert.True(Verify(Of Verifier4_1_3)(doc("<w:styleLockTheme/>")))
+        Assert.True(Verify(Of Verifier4_1_3)(doc("")))
+        Assert.False(Verify(Of Verifier4_1_3)(doc("<w:styleLockTheme/>")))
         Assert.False(Verify(Of Verifier4_1_3)(doc("<w:documentProtection w:edit=""readOnly"" w:enforcement=""1""/><w:styleLockTheme/>")))
     End Sub
 
@@ -218,14 +227,16 @@ Public Class Exam4VerifierTests
 
     <Fact>
     Public Sub Verifier4_4_5_TableOfFigures()
-        Dim doc = Function(figures As String()) Docx(P("画像の一覧") & String.Concat(figures.Select(
-            Function(f) "<w:p><w:pPr><w:rPr/></w:pPr><w:hyperlink w:anchor=""_Toc1"">" & R(f & vbTab & "1") & "</w:hyperlink></w:p>")) & "<w:p/>")
-        Dim answer = doc({"図 1：お茶の木", "図 2：お茶農家の年間の作業", "図 3：生成後のお茶の木", "図 4：お茶の入れ方"})
+        Dim doc = Function(figures As String(), tabs As String) Docx(P("画像の一覧") & String.Concat(figures.Select(
+            Function(f) "<w:p><w:pPr>" & tabs & "<w:rPr/></w:pPr><w:hyperlink w:anchor=""_Toc1"">" & R(f & vbTab & "1") & "</w:hyperlink></w:p>")) & "<w:p/>")
+        Dim captions = {"図 1：お茶の木", "図 2：お茶農家の年間の作業", "図 3：生成後のお茶の木", "図 4：お茶の入れ方"}
+        Dim answer = doc(captions, "")
         Assert.True(Verify(Of Verifier4_4_5)(answer))
         Assert.True(Verify(Of Verifier4_4_5)(answer, mode:=TestMode.Home))
-        Dim swapped = doc({"図 2：お茶農家の年間の作業", "図 1：お茶の木", "図 3：生成後のお茶の木", "図 4：お茶の入れ方"})
+        Dim swapped = doc({"図 2：お茶農家の年間の作業", "図 1：お茶の木", "図 3：生成後のお茶の木", "図 4：お茶の入れ方"}, "")
         Assert.False(Verify(Of Verifier4_4_5)(swapped, answer))
         Assert.False(Verify(Of Verifier4_4_5)(swapped, answer, TestMode.Home))
+        Assert.False(VerifyWithoutError(Of Verifier4_4_5)(doc(captions, "<w:tabs><w:tab w:val=""right"" w:leader=""dot"" w:pos=""8494""/></w:tabs>"), answer))
     End Sub
 
     <Fact>
@@ -234,7 +245,8 @@ Public Class Exam4VerifierTests
             more:=Sub(m) m.AddNewPart(Of HeaderPart)("rH").Header = New W.Header(Wrap("hdr", "<w:p>" & header & "</w:p>")))
         Assert.True(Verify(Of Verifier4_4_6)(doc(F(" TITLE   \* MERGEFORMAT ", "日本茶について"))))
         Assert.True(Verify(Of Verifier4_4_6)(doc("<w:fldSimple w:instr="" TITLE   \* MERGEFORMAT "">" & R("日本茶について") & "</w:fldSimple>")))
-        Assert.False(Verify(Of Verifier4_4_6)(doc(R("日本茶について"))))
+        Assert.False(VerifyWithoutError(Of Verifier4_4_6)(doc(R("日本茶について"))))
+        Assert.False(VerifyWithoutError(Of Verifier4_4_6)(Docx("<w:p/><w:sectPr/>")))
     End Sub
 
     <Fact>
