@@ -36,7 +36,7 @@ Public Class Verifier4_1_2
         Dim secondTextBoxInfo As TextBoxInfo2 = _
             alternateContents(1).Descendants(Of TextBoxInfo2)().FirstOrDefault()
 
-        ' linked-textbox や textbox-info-2 の Id がない場合、または Id が一致しない場合、不正解
+        ' linked-textbox の Id と textbox-info-2 の Id が一致しない場合、不正解
         If firstLinkedTextBox Is Nothing OrElse secondTextBoxInfo Is Nothing OrElse secondTextBoxInfo.Id Is Nothing OrElse _
             Not firstLinkedTextBox.Id.Value.Equals(secondTextBoxInfo.Id.Value) Then
             Return False
@@ -44,14 +44,14 @@ Public Class Verifier4_1_2
 
         ' 1段落目の図形: roundRectangle
         Dim roundRectangle1 As RoundRectangle = _
-            alternateContents(0).Descendants(Of RoundRectangle)().FirstOrDefault()
+            alternateContents(1).Descendants(Of RoundRectangle)().FirstOrDefault()
 
         ' 2段落目の図形: roundRectangle
         Dim roundRectangle2 As RoundRectangle = _
-            alternateContents(1).Descendants(Of RoundRectangle)().FirstOrDefault()
+            alternateContents(0).Descendants(Of RoundRectangle)().FirstOrDefault()
 
-        ' The VML fallback of the first box must name the second box's shape id as its next
-        ' text box.
+        ' The VML fallback of the box holding the text (the second shape, whose text-box id the
+        ' first shape links to) must name the first shape's id as its next text box.
         Dim roundRectangle1ID As String = roundRectangle1.Id.Value
 
         ' roundrect1のtextboxを取得する

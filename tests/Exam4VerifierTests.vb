@@ -53,14 +53,12 @@ Public Class Exam4VerifierTests
         Dim box = Function(shape As String, id As String, style As String) "<w:p><w:r><mc:AlternateContent><mc:Choice Requires=""wps""><w:drawing><wp:inline><a:graphic>" &
             "<a:graphicData uri=""http://schemas.microsoft.com/office/word/2010/wordprocessingShape""><wps:wsp>" & shape & "</wps:wsp></a:graphicData></a:graphic></wp:inline></w:drawing>" &
             "</mc:Choice><mc:Fallback><w:pict><v:roundrect id=""" & id & """><v:textbox style=""" & style & """/></v:roundrect></w:pict></mc:Fallback></mc:AlternateContent></w:r></w:p>"
-        Dim doc = Function(first As String, source As String, nextBox As String) Docx(box(first, "r1", nextBox) &
-            box(source, "r2", "mso-next-textbox:#r3") & box("<wps:linkedTxbx id=""1"" seq=""2""/>", "r3", ""))
+        Dim doc = Function(first As String, source As String, nextBox As String) Docx(box(first, "r1", "") & box(source, "r2", nextBox))
         Dim linked = "<wps:linkedTxbx id=""1"" seq=""1""/>"
-        Assert.True(Verify(Of Verifier4_1_2)(doc(linked, "<wps:txbx id=""1""/>", "mso-next-textbox:#r2")))
-        Assert.False(VerifyWithoutError(Of Verifier4_1_2)(doc(linked, "<wps:txbx/>", "")))
-        Assert.False(VerifyWithoutError(Of Verifier4_1_2)(doc("<wps:txbx/>", "<wps:txbx/>", "")))
+        Assert.True(Verify(Of Verifier4_1_2)(doc(linked, "<wps:txbx id=""1""/>", "mso-next-textbox:#r1")))
         Assert.False(Verify(Of Verifier4_1_2)(doc(linked, "<wps:txbx id=""1""/>", "")))
-        Assert.True(Verify(Of Verifier4_1_2)(Docx(box(linked, "r1", "mso-next-textbox:#r2") & box("<wps:txbx id=""1""/>", "r2", ""))))
+        Assert.False(VerifyWithoutError(Of Verifier4_1_2)(doc(linked, "<wps:txbx/>", "mso-next-textbox:#r1")))
+        Assert.False(VerifyWithoutError(Of Verifier4_1_2)(doc("<wps:txbx/>", "<wps:txbx/>", "")))
     End Sub
 
     <Fact>
