@@ -133,6 +133,8 @@ Public Class Verifier2_1_1
 
         Dim keyMapCustomizations As KeyMapCustomizations = templateCommandGroup.Elements(Of KeyMapCustomizations).FirstOrDefault
 
+        If keyMapCustomizations Is Nothing Then Return False
+
         For Each KeyMapEntry As KeyMapEntry In keyMapCustomizations.Elements(Of KeyMapEntry)
 
             If Not ShortcutKeyCode.Equals(KeyMapEntry.KeyCodePrimary.InnerText) Then
@@ -190,6 +192,7 @@ Public Class Verifier2_1_1
 
         Dim keyMapCustomizations As KeyMapCustomizations = templateCommandGroup.Elements(Of KeyMapCustomizations).FirstOrDefault
 
+        If keyMapCustomizations Is Nothing Then Return False
 
         For Each KeyMapEntry As KeyMapEntry In keyMapCustomizations.Elements(Of KeyMapEntry)
 
@@ -280,9 +283,8 @@ Public Class Verifier2_1_1
 
         Dim names As Dictionary(Of String, String) = LastStatus.MacroNamesAndBody
 
-        ' The Dictionary indexer throws KeyNotFoundException when no macro with this name was
-        ' recorded.
-        Dim macros As String() = Split(names(MacroName), vbCrLf)
+        ' No macro recorded with this name gives Nothing, which fails below.
+        Dim macros As String() = If(names.ContainsKey(MacroName), Split(names(MacroName), vbCrLf), Nothing)
 
         If macros Is Nothing Then Return False
 

@@ -36,17 +36,24 @@ Public Class Exam2VerifierTests
                 "Animation = wdAnimationNone|DisableCharacterSpaceGrid = False|EmphasisMark = wdEmphasisMarkOverComma|Ligatures = wdLigaturesNone|" &
                 "NumberSpacing = wdNumberSpacingDefault|NumberForm = wdNumberFormDefault|StylisticSet = wdStylisticSetDefault|ContextualAlternates = 0").
                 Split("|"c).Select(Function(l) "        ." & l)).Concat({"    End With", "End Sub"}))
-        Dim keyword = Function(rPr As String) Docx("<w:p><w:r><w:rPr>" & rPr & "</w:rPr><w:t>キーワード</w:t></w:r></w:p>", more:=Sub(m) m.AddNewPart(Of CustomizationPart)().TemplateCommandGroup =
-            New DocumentFormat.OpenXml.Office.Word.TemplateCommandGroup("<wne:tcg xmlns:wne=""http://schemas.microsoft.com/office/word/2006/wordml""><wne:keymaps>" &
-                "<wne:keymap wne:kcmPrimary=""0238""><wne:macro wne:macroName=""PROJECT.NEWMACROS.キーワード""/></wne:keymap></wne:keymaps></wne:tcg>"))
-        Dim work = keyword("<w:b/>")
+        Dim keymaps = "<wne:keymaps><wne:keymap wne:kcmPrimary=""0238""><wne:macro wne:macroName=""PROJECT.NEWMACROS.キーワード""/></wne:keymap></wne:keymaps>"
+        Dim keyword = Function(rPr As String, tcg As String) Docx("<w:p><w:r><w:rPr>" & rPr & "</w:rPr><w:t>キーワード</w:t></w:r></w:p>", more:=Sub(m) m.AddNewPart(Of CustomizationPart)().TemplateCommandGroup =
+            New DocumentFormat.OpenXml.Office.Word.TemplateCommandGroup("<wne:tcg xmlns:wne=""http://schemas.microsoft.com/office/word/2006/wordml"">" & tcg & "</wne:tcg>"))
+        Dim work = keyword("<w:b/>", keymaps)
         Dim manager As New Word16Manager()
         WorkInWord(manager, work)
-        Assert.False(Verify(Of Verifier2_1_1)(work, manager:=manager))
+        ' No macro recorded: NG without an error (VerifyWithoutError can't be given the manager).
+        Dim log As New TextWriterTraceListener(New StringWriter())
+        Trace.Listeners.Add(log)
+        Dim verdict = Verify(Of Verifier2_1_1)(work, manager:=manager)
+        Trace.Listeners.Remove(log)
+        Assert.False(verdict)
+        Assert.DoesNotContain("Exception", log.Writer.ToString())
         WorkInWord(manager, work, Sub(word) word.NormalTemplate.VBProject.VBComponents("NewMacros").CodeModule.AddFromString(macro))
         Assert.True(Verify(Of Verifier2_1_1)(work, manager:=manager))
         Assert.True(Verify(Of Verifier2_1_1)(work, mode:=TestMode.Test, manager:=manager))
-        Assert.False(Verify(Of Verifier2_1_1)(keyword("<w:b/><w:em w:val=""comma""/>"), manager:=manager))
+        Assert.False(Verify(Of Verifier2_1_1)(keyword("<w:b/><w:em w:val=""comma""/>", keymaps), manager:=manager))
+        Assert.False(VerifyWithoutError(Of Verifier2_1_1)(keyword("<w:b/>", "")))
     End Sub
 
     <Fact>
