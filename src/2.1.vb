@@ -321,9 +321,9 @@ Public Class Verifier2_1_2
         ' NextSibling() returns an OpenXmlElement; the implicit conversion throws if the next
         ' body element is not a Paragraph.
         Dim p As Paragraph = Me.WorkDocument.GetParagraph(TargetText, False, True, True).NextSibling()
-        ' Only the first child of the paragraph properties is examined, and the mere presence
-        ' of the element passes regardless of its value.
-        Dim widowControl As WidowControl = p.ParagraphProperties.FirstOrDefault
+        ' The mere presence of the widow control element passes, regardless of its value.
+        If p.ParagraphProperties Is Nothing Then Return False
+        Dim widowControl As WidowControl = p.ParagraphProperties.WidowControl
 
         If widowControl Is Nothing Then
 

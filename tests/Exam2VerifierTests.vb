@@ -59,7 +59,9 @@ Public Class Exam2VerifierTests
     <Fact>
     Public Sub Verifier2_1_2_WidowControlAfterRating()
         Assert.True(Verify(Of Verifier2_1_2)(Docx(P("スペインの格付け") & P("本文", "<w:widowControl/>"))))
-        Assert.False(Verify(Of Verifier2_1_2)(Docx(P("スペインの格付け") & P("本文", "<w:jc w:val=""left""/>"))))
+        Assert.True(Verify(Of Verifier2_1_2)(Docx(P("スペインの格付け") & P("本文", "<w:pStyle w:val=""a""/><w:widowControl/>"))))
+        Assert.False(VerifyWithoutError(Of Verifier2_1_2)(Docx(P("スペインの格付け") & P("本文", "<w:jc w:val=""left""/>"))))
+        Assert.False(VerifyWithoutError(Of Verifier2_1_2)(Docx(P("スペインの格付け") & P("本文"))))
     End Sub
 
     <Fact>
