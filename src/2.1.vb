@@ -441,8 +441,9 @@ Public Class Verifier2_1_5
             'フォント
             ''英数
             'テーマ指定があればOKNGをチェック
-            Dim workFontEng As RunFonts = workParaMarkRunProperty.Elements(Of RunFonts).FirstOrDefault
-            Dim answerFontEng As RunFonts = answerParaMarkRunProperty.Elements(Of RunFonts).FirstOrDefault
+            ' A mark without run fonts is compared as one without theme fonts.
+            Dim workFontEng As RunFonts = If(workParaMarkRunProperty.Elements(Of RunFonts).FirstOrDefault, New RunFonts())
+            Dim answerFontEng As RunFonts = If(answerParaMarkRunProperty.Elements(Of RunFonts).FirstOrDefault, New RunFonts())
 
             ' The ASCII theme is not compared with the answer: its presence alone fails the
             ' work.

@@ -83,9 +83,13 @@ Public Class Exam2VerifierTests
 
     <Fact>
     Public Sub Verifier2_1_5_TableOfFiguresEntries()
-        Dim answer = Docx(P("図表目次") & Entry("図 1 犬山城", link:=True) & Entry("図 2 松本城", link:=True) & P("本文"))
+        Dim entries = Entry("図 1 犬山城", link:=True) & Entry("図 2 松本城", link:=True)
+        Dim answer = Docx(P("図表目次") & entries & P("本文"))
         Assert.True(Verify(Of Verifier2_1_5)(answer, answer))
         Assert.False(Verify(Of Verifier2_1_5)(Docx(P("図表目次") & P("本文")), answer))
+        Dim noFonts = Docx(P("図表目次") & entries.Replace("<w:rFonts w:eastAsiaTheme=""minorEastAsia""/>", "") & P("本文"))
+        Assert.False(VerifyWithoutError(Of Verifier2_1_5)(noFonts, answer))
+        Assert.True(Verify(Of Verifier2_1_5)(noFonts, noFonts))
     End Sub
 
     <Fact>
