@@ -38,7 +38,7 @@ Public Class Verifier2_2_1
         End If
 
         'クイックスタイル
-        If workStyle.PrimaryStyle.Val IsNot Nothing Then
+        If workStyle.PrimaryStyle IsNot Nothing Then
             Return False
         End If
 
@@ -54,7 +54,7 @@ Public Class Verifier2_2_1
         ' first occurrence is not checked.
         Dim targetPp As ParagraphProperties = p(1).ParagraphProperties
 
-        If targetPp Is Nothing Then Return False
+        If targetPp Is Nothing OrElse targetPp.ParagraphStyleId Is Nothing Then Return False
 
         ' Compared with the style id, not the display name.
         If Not targetPp.ParagraphStyleId.Val.Value.Equals(workStyle.StyleId.Value) Then

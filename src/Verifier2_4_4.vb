@@ -42,7 +42,7 @@ Public Class Verifier2_4_4
         End If
 
         ' クイックスタイルを検証
-        If workStyle.PrimaryStyle.Val IsNot Nothing Then
+        If workStyle.PrimaryStyle IsNot Nothing Then
             Return False
         End If
 

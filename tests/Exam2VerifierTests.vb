@@ -21,9 +21,9 @@ Public Class Exam2VerifierTests
             If(link, "<w:hyperlink w:anchor=""_Toc1"">" & run & "</w:hyperlink>", run) & "</w:p>"
     End Function
 
-    Private Shared Function Style(name As String, Optional rPr As String = "<w:b/><w:sz w:val=""24""/>") As String
+    Private Shared Function Style(name As String, Optional rPr As String = "<w:b/><w:sz w:val=""24""/>", Optional qFormat As String = "") As String
         Return "<w:style w:type=""paragraph"" w:customStyle=""1"" w:styleId=""s1""><w:name w:val=""" & name & """/><w:basedOn w:val=""a""/>" &
-            "<w:link w:val=""s2""/><w:uiPriority w:val=""1""/><w:qFormat/><w:rPr>" & rPr & "</w:rPr></w:style>"
+            "<w:link w:val=""s2""/><w:uiPriority w:val=""1""/>" & qFormat & "<w:rPr>" & rPr & "</w:rPr></w:style>"
     End Function
 
     <Fact>
@@ -98,6 +98,8 @@ Public Class Exam2VerifierTests
         Dim answer = Docx(P(source) & P(source, "<w:pStyle w:val=""s1""/>"), Style("文献情報"))
         Assert.True(Verify(Of Verifier2_2_1)(answer, answer))
         Assert.False(Verify(Of Verifier2_2_1)(Docx(P(source) & P(source), Style("文献情報")), answer))
+        Assert.False(Verify(Of Verifier2_2_1)(Docx(P(source) & P(source, "<w:pStyle w:val=""s1""/>"), Style("文献情報", qFormat:="<w:qFormat/>")), answer))
+        Assert.False(VerifyWithoutError(Of Verifier2_2_1)(Docx(P(source) & P(source, "<w:jc w:val=""left""/>"), Style("文献情報")), answer))
     End Sub
 
     <Fact>
@@ -219,6 +221,7 @@ Public Class Exam2VerifierTests
         Dim answer = Docx("<w:p/>", Style("ツアー名"))
         Assert.True(Verify(Of Verifier2_4_4)(answer, answer))
         Assert.False(Verify(Of Verifier2_4_4)(Docx("<w:p/>", Style("ツアー名", "<w:b/>")), answer))
+        Assert.False(Verify(Of Verifier2_4_4)(Docx("<w:p/>", Style("ツアー名", qFormat:="<w:qFormat/>")), answer))
     End Sub
 
     <Fact>
