@@ -25,7 +25,7 @@ Public Class Verifier2_2_5
             Dim text = run.Descendants(Of Text)().FirstOrDefault
             ' A run whose first Text equals the phrase fails if it has any Languages element,
             ' whatever its values.
-            If text.InnerText.Equals(TargetRunText) Then
+            If text IsNot Nothing AndAlso text.InnerText.Equals(TargetRunText) Then
                 For Each language In run.Descendants(Of Languages)()
                     If language IsNot Nothing Then
                         Return False

@@ -127,11 +127,12 @@ Public Class Exam2VerifierTests
 
     <Fact>
     Public Sub Verifier2_2_5_NoLanguageOnPisa()
-        Dim pisa = Function(rPr As String) Docx(P("Programme for International Student Assessment") & "<w:p><w:r><w:t>PISA（</w:t></w:r><w:r><w:rPr>" & rPr &
-            "</w:rPr><w:t>Programme for International Student Assessment</w:t></w:r></w:p>")
+        Dim phrase = "Programme for International Student Assessment"
+        Dim pisa = Function(rPr As String) Docx(P(phrase) & "<w:p><w:r><w:t>PISA（</w:t></w:r><w:r><w:rPr>" & rPr & "</w:rPr><w:t>" & phrase & "</w:t></w:r></w:p>")
         Dim answer = pisa("")
         Assert.True(Verify(Of Verifier2_2_5)(answer, answer))
         Assert.False(Verify(Of Verifier2_2_5)(pisa("<w:lang w:val=""en-US""/>"), answer))
+        Assert.True(VerifyWithoutError(Of Verifier2_2_5)(Docx(P(phrase) & "<w:p><w:r><w:tab/></w:r><w:r><w:t>" & phrase & "</w:t></w:r></w:p>")))
     End Sub
 
     <Fact>
