@@ -37,7 +37,17 @@ Public Class Verifier2_3_1
 
         ' Takes the run whose first Text equals TargetText exactly, in the first paragraph
         ' containing it. That run must carry its own RunPropertiesChange.
-        Dim iRuns = iSdtContentRun.Descendants(Of Paragraph).Where(Function(p) p.InnerText.Contains(TargetText)).FirstOrDefault.Elements(Of Run).Where(Function(r) If(r.Elements(Of Text).FirstOrDefault IsNot Nothing, TargetText.Equals(r.Elements(Of Text).FirstOrDefault.Text), False)).FirstOrDefault
+        Dim iParagraph = iSdtContentRun.Descendants(Of Paragraph).Where(Function(p) p.InnerText.Contains(TargetText)).FirstOrDefault
+
+        If iParagraph Is Nothing Then
+            Return False
+        End If
+
+        Dim iRuns = iParagraph.Elements(Of Run).Where(Function(r) If(r.Elements(Of Text).FirstOrDefault IsNot Nothing, TargetText.Equals(r.Elements(Of Text).FirstOrDefault.Text), False)).FirstOrDefault
+
+        If iRuns Is Nothing Then
+            Return False
+        End If
 
         Dim iRunPropertiesChangeRun = iRuns.Descendants(Of RunPropertiesChange).FirstOrDefault
 

@@ -138,13 +138,16 @@ Public Class Exam2VerifierTests
     <Fact>
     Public Sub Verifier2_3_1_TrackedSubtitleChangeThenTrackingOff()
         Dim change = "<w:rPrChange w:id=""{0}"" w:author=""a""><w:rPr/></w:rPrChange>"
-        Dim work = Function(settings As String) Docx("<w:p><w:r><mc:AlternateContent><mc:Choice Requires=""wps""><w:drawing><wp:inline><a:graphic><a:graphicData>" &
+        Dim subtitle = "～フィルム一眼レフとデジタル一眼レフの違いについてまとめてみた～"
+        Dim work = Function(settings As String, text As String) Docx("<w:p><w:r><mc:AlternateContent><mc:Choice Requires=""wps""><w:drawing><wp:inline><a:graphic><a:graphicData>" &
             "<wps:wsp><wps:txbx><w:txbxContent><w:sdt><w:sdtPr><w:alias w:val=""タイトル""/></w:sdtPr><w:sdtContent><w:p/></w:sdtContent></w:sdt>" &
             "<w:sdt><w:sdtPr><w:rPr><w:b/>" & String.Format(change, 1) & "</w:rPr><w:alias w:val=""サブタイトル""/></w:sdtPr><w:sdtContent><w:p><w:r><w:rPr><w:b/>" &
-            String.Format(change, 2) & "</w:rPr><w:t>～フィルム一眼レフとデジタル一眼レフの違いについてまとめてみた～</w:t></w:r></w:p></w:sdtContent></w:sdt>" &
+            String.Format(change, 2) & "</w:rPr><w:t>" & text & "</w:t></w:r></w:p></w:sdtContent></w:sdt>" &
             "</w:txbxContent></wps:txbx></wps:wsp></a:graphicData></a:graphic></wp:inline></w:drawing></mc:Choice></mc:AlternateContent></w:r></w:p>", settings:=settings)
-        Assert.True(Verify(Of Verifier2_3_1)(work("")))
-        Assert.False(Verify(Of Verifier2_3_1)(work("<w:trackRevisions/>")))
+        Assert.True(Verify(Of Verifier2_3_1)(work("", subtitle)))
+        Assert.False(Verify(Of Verifier2_3_1)(work("<w:trackRevisions/>", subtitle)))
+        Assert.False(VerifyWithoutError(Of Verifier2_3_1)(work("", "")))
+        Assert.False(VerifyWithoutError(Of Verifier2_3_1)(work("", subtitle & "。")))
     End Sub
 
     <Fact>
