@@ -102,14 +102,18 @@ Public Class Verifier2_3_2
     End Function
 
     ''' <summary>
-    ''' When both sides are Nothing, the tabs count as equal. Otherwise, stops are paired in
-    ''' document order and compared by alignment and leader only, so their positions are not
-    ''' checked.
+    ''' When both sides are Nothing, the tabs count as equal, and when one side is, they differ.
+    ''' Otherwise, stops are paired in document order and compared by alignment and leader only,
+    ''' so their positions are not checked.
     ''' </summary>
     Private Function IsSameTabs(work As Tabs, answer As Tabs) As Boolean
 
         If work Is Nothing AndAlso answer Is Nothing Then
             Return True
+        End If
+
+        If work Is Nothing OrElse answer Is Nothing Then
+            Return False
         End If
 
         Dim workTabStops = work.Elements(Of TabStop)()

@@ -153,6 +153,9 @@ Public Class Verifier2_3_3
         If work Is Nothing AndAlso answer Is Nothing Then
             Return True
         End If
+        If work Is Nothing OrElse answer Is Nothing Then
+            Return False
+        End If
         Dim workTabStops = work.Elements(Of TabStop)()
         Dim answerTabStops = answer.Elements(Of TabStop)()
 

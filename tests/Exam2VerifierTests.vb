@@ -156,14 +156,16 @@ Public Class Exam2VerifierTests
             Entry("第1章", tabs) & Entry("第2章", tabs) & "<w:p><w:r><w:fldChar w:fldCharType=""end""/></w:r></w:p>")
         Dim answer = toc(True)
         Assert.True(Verify(Of Verifier2_3_2)(answer, answer))
-        Assert.False(Verify(Of Verifier2_3_2)(toc(False), answer))
+        Assert.False(VerifyWithoutError(Of Verifier2_3_2)(toc(False), answer))
     End Sub
 
     <Fact>
     Public Sub Verifier2_3_3_IndexFieldAndEntries()
-        Dim answer = Docx(P("索引") & "<w:p>" & String.Format(Field, " INDEX \c ""2"" \z ""1041"" ", "") & "</w:p>" & Entry("一眼レフ") & Entry("ミラーレス") & "<w:p/>")
+        Dim index = Function(field As String, tabs As Boolean) Docx(P("索引") & "<w:p>" & field & "</w:p>" & Entry("一眼レフ", tabs) & Entry("ミラーレス", tabs) & "<w:p/>")
+        Dim answer = index(String.Format(Field, " INDEX \c ""2"" \z ""1041"" ", ""), True)
         Assert.True(Verify(Of Verifier2_3_3)(answer, answer))
-        Assert.False(Verify(Of Verifier2_3_3)(Docx(P("索引") & "<w:p/>" & Entry("一眼レフ") & Entry("ミラーレス") & "<w:p/>"), answer))
+        Assert.False(Verify(Of Verifier2_3_3)(index("", True), answer))
+        Assert.False(VerifyWithoutError(Of Verifier2_3_3)(index(String.Format(Field, " INDEX \c ""2"" \z ""1041"" ", ""), False), answer))
     End Sub
 
     <Fact>
