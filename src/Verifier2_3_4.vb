@@ -32,13 +32,17 @@ Public Class Verifier2_3_4
         Dim workSpacing = workStylePPr.SpacingBetweenLines
         Dim answerSpacing = answerStylePPr.SpacingBetweenLines
 
+        If workSpacing Is Nothing Then
+            Return False
+        End If
+
         '前の間隔が一致するか？
-        If workSpacing.Before.Value.Equals(answerSpacing.Before.Value) = False Then
+        If workSpacing.Before Is Nothing OrElse workSpacing.Before.Value.Equals(answerSpacing.Before.Value) = False Then
             Return False
         End If
 
         '前の間隔行数が一致するか？
-        If workSpacing.BeforeLines.Value.Equals(answerSpacing.BeforeLines.Value) = False Then
+        If workSpacing.BeforeLines Is Nothing OrElse workSpacing.BeforeLines.Value.Equals(answerSpacing.BeforeLines.Value) = False Then
             Return False
         End If
 

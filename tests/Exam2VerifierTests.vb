@@ -170,11 +170,14 @@ Public Class Exam2VerifierTests
 
     <Fact>
     Public Sub Verifier2_3_4_Heading2SpacingAndItalic()
-        Dim heading = Function(after As String) Docx("<w:p/>", "<w:style w:type=""paragraph"" w:styleId=""2""><w:name w:val=""heading 2""/><w:pPr>" &
-            "<w:spacing w:before=""100"" w:beforeLines=""100""" & after & "/></w:pPr><w:rPr><w:i/></w:rPr></w:style>")
-        Dim answer = heading("")
+        Dim heading = Function(pPr As String) Docx("<w:p/>", "<w:style w:type=""paragraph"" w:styleId=""2""><w:name w:val=""heading 2""/><w:pPr>" &
+            pPr & "</w:pPr><w:rPr><w:i/></w:rPr></w:style>")
+        Dim answer = heading("<w:spacing w:before=""100"" w:beforeLines=""100""/>")
         Assert.True(Verify(Of Verifier2_3_4)(answer, answer))
-        Assert.False(Verify(Of Verifier2_3_4)(heading(" w:after=""100"""), answer))
+        Assert.False(Verify(Of Verifier2_3_4)(heading("<w:spacing w:before=""100"" w:beforeLines=""100"" w:after=""100""/>"), answer))
+        Assert.False(VerifyWithoutError(Of Verifier2_3_4)(heading(""), answer))
+        Assert.False(VerifyWithoutError(Of Verifier2_3_4)(heading("<w:spacing w:beforeLines=""100""/>"), answer))
+        Assert.False(VerifyWithoutError(Of Verifier2_3_4)(heading("<w:spacing w:before=""100""/>"), answer))
     End Sub
 
     <Fact>
