@@ -67,6 +67,10 @@ Public Class Verifier2_4_1
 
         Dim workTargetRunTexts = GetRuns(workTargetParagraph, TargetText)
 
+        If workTargetRunTexts Is Nothing Then
+            Return False
+        End If
+
         Dim workTextString = GetRunsText(workTargetRunTexts)
 
         ' Runs are joined without separators, so how the text is split across runs does not

@@ -205,7 +205,7 @@ Public Class Exam2VerifierTests
                          Return work
                      End Function
         Assert.True(Verify(Of Verifier2_4_1)(letter(String.Format(Field, " MERGEFIELD 会社名 ", "«会社名»"))))
-        Assert.False(Verify(Of Verifier2_4_1)(letter("")))
+        Assert.False(VerifyWithoutError(Of Verifier2_4_1)(letter("")))
     End Sub
 
     <Fact>
