@@ -6,14 +6,20 @@ Public Class Verifier2_4_2
 
 
     ''' <summary>
-    ''' Every extended comment entry must be marked done. A part with no entries passes.
+    ''' Every extended comment entry must be marked done; one without the done attribute is not.
+    ''' A part with no entries passes; a document without the part fails.
     ''' </summary>
     Protected Overrides Function VerifyInner() As Boolean
 
-        Dim workCommentEx = Me.WorkDocument.Document.MainDocumentPart.WordprocessingCommentsExPart.CommentsEx
+        Dim workCommentExPart = Me.WorkDocument.Document.MainDocumentPart.WordprocessingCommentsExPart
+        If workCommentExPart Is Nothing Then
+            Return False
+        End If
+
+        Dim workCommentEx = workCommentExPart.CommentsEx
 
         For Each workComment As CommentEx In workCommentEx
-            If workComment.Done.Value = False Then
+            If workComment.Done Is Nothing OrElse workComment.Done.Value = False Then
                 Return False
             End If
         Next

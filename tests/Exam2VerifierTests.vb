@@ -212,9 +212,11 @@ Public Class Exam2VerifierTests
     Public Sub Verifier2_4_2_AllCommentsDone()
         Dim comments = Function(done As String) Docx("<w:p/>", more:=Sub(m) m.AddNewPart(Of WordprocessingCommentsExPart)().CommentsEx =
             New DocumentFormat.OpenXml.Office2013.Word.CommentsEx("<w15:commentsEx xmlns:w15=""http://schemas.microsoft.com/office/word/2012/wordml"">" &
-                "<w15:commentEx w15:paraId=""00000001"" w15:done=""1""/><w15:commentEx w15:paraId=""00000002"" w15:done=""" & done & """/></w15:commentsEx>"))
-        Assert.True(Verify(Of Verifier2_4_2)(comments("1")))
-        Assert.False(Verify(Of Verifier2_4_2)(comments("0")))
+                "<w15:commentEx w15:paraId=""00000001"" w15:done=""1""/><w15:commentEx w15:paraId=""00000002""" & done & "/></w15:commentsEx>"))
+        Assert.True(Verify(Of Verifier2_4_2)(comments(" w15:done=""1""")))
+        Assert.False(Verify(Of Verifier2_4_2)(comments(" w15:done=""0""")))
+        Assert.False(VerifyWithoutError(Of Verifier2_4_2)(comments("")))
+        Assert.False(VerifyWithoutError(Of Verifier2_4_2)(Docx("<w:p/>")))
     End Sub
 
     <Fact>
