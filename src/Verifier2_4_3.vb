@@ -30,7 +30,7 @@ Public Class Verifier2_4_3
             Return False
         End If
 
-        If workSdtContentText.MultiLine.Value = False Then
+        If workSdtContentText.MultiLine Is Nothing OrElse workSdtContentText.MultiLine.Value = False Then
             Return False
         End If
 
@@ -40,7 +40,14 @@ Public Class Verifier2_4_3
         End If
 
         Dim workParagraph = workSdtContentBlock.Elements(Of Paragraph)().FirstOrDefault()
+        If workParagraph Is Nothing Then
+            Return False
+        End If
+
         Dim workRuns = workParagraph.Descendants(Of Run)()
+        If workRuns.Count < AnswerTexts.Count Then
+            Return False
+        End If
 
         ' Runs are matched by index, so the first line, a run holding only the break, and the
         ' second line must each be a separate run. The break run's inner text is empty.

@@ -221,10 +221,13 @@ Public Class Exam2VerifierTests
 
     <Fact>
     Public Sub Verifier2_4_3_MultiLineTextControl()
-        Dim control = Function(multiLine As String) Docx("<w:sdt><w:sdtPr><w:text w:multiLine=""" & multiLine & """/></w:sdtPr><w:sdtContent><w:p>" &
-            "<w:r><w:t>お問い合わせは⇒ワード旅行株式会社</w:t></w:r><w:r><w:br/></w:r><w:r><w:t>★担当：虎辺留太郎</w:t></w:r></w:p></w:sdtContent></w:sdt>")
-        Assert.True(Verify(Of Verifier2_4_3)(control("1")))
-        Assert.False(Verify(Of Verifier2_4_3)(control("0")))
+        Dim control = Function(text As String, content As String) Docx("<w:sdt><w:sdtPr><w:text" & text & "/></w:sdtPr><w:sdtContent>" & content & "</w:sdtContent></w:sdt>")
+        Dim lines = "<w:p><w:r><w:t>お問い合わせは⇒ワード旅行株式会社</w:t></w:r><w:r><w:br/></w:r><w:r><w:t>★担当：虎辺留太郎</w:t></w:r></w:p>"
+        Assert.True(Verify(Of Verifier2_4_3)(control(" w:multiLine=""1""", lines)))
+        Assert.False(Verify(Of Verifier2_4_3)(control(" w:multiLine=""0""", lines)))
+        Assert.False(VerifyWithoutError(Of Verifier2_4_3)(control("", lines)))
+        Assert.False(VerifyWithoutError(Of Verifier2_4_3)(control(" w:multiLine=""1""", "<w:p><w:r><w:t>お問い合わせは⇒ワード旅行株式会社</w:t></w:r></w:p>")))
+        Assert.False(VerifyWithoutError(Of Verifier2_4_3)(control(" w:multiLine=""1""", "<w:tbl><w:tr><w:tc><w:p/></w:tc></w:tr></w:tbl>")))
     End Sub
 
     <Fact>
