@@ -46,13 +46,13 @@ Public Class Verifier2_4_5
         If workO Is Nothing Then Return False
         Dim ansO As LinkType = ansEO.Descendants(Of LinkType)().LastOrDefault()
 
-        If workO.Equals(DataFormats.EnhancedMetafile) Then Return False
+        If workO.Text.Equals(DataFormats.EnhancedMetafile) Then Return False
 
         Dim workO_2 As LockedField = workEO.Descendants(Of LockedField)().LastOrDefault()
         If workO_2 Is Nothing Then Return False
         Dim ansO_2 As LockedField = ansEO.Descendants(Of LockedField)().LastOrDefault()
         'セルを保護
-        If workO_2.Equals(ansO_2) Then Return False
+        If Not workO_2.Text.Equals(ansO_2.Text) Then Return False
 
         Dim workO_3 As FieldCodes = workEO.Descendants(Of FieldCodes)().LastOrDefault()
         If workO_3 Is Nothing Then Return False
@@ -60,7 +60,7 @@ Public Class Verifier2_4_5
         '基準値
         Dim ansO_3 As FieldCodes = ansEO.Descendants(Of FieldCodes)().LastOrDefault()
 
-        If workO_3.Equals(ansO_3) Then Return False
+        If Not workO_3.Text.Equals(ansO_3.Text) Then Return False
 
         '数式
         Dim workO_4 = workEO.Descendants(Of Formula)()

@@ -240,11 +240,15 @@ Public Class Exam2VerifierTests
 
     <Fact>
     Public Sub Verifier2_4_5_ChartObjectAfterCourse()
-        Dim answer = Docx(P("犬山城コース") & "<w:p><w:r><w:object><v:shapetype><v:formulas><v:f eqn=""if lineDrawn pixelLineWidth 0""/><v:f eqn=""sum @0 1 0""/>" &
-            "</v:formulas></v:shapetype><o:OLEObject Type=""Embed"" ProgID=""Excel.Chart.8""><o:LinkType>EnhancedMetaFile</o:LinkType>" &
-            "<o:LockedField>false</o:LockedField><o:FieldCodes>\s</o:FieldCodes></o:OLEObject></w:object></w:r></w:p>")
+        Dim chart = Function(ole As String) Docx(P("犬山城コース") & "<w:p><w:r><w:object><v:shapetype><v:formulas><v:f eqn=""if lineDrawn pixelLineWidth 0""/><v:f eqn=""sum @0 1 0""/>" &
+            "</v:formulas></v:shapetype><o:OLEObject Type=""Embed"" ProgID=""Excel.Chart.8"">" & ole & "</o:OLEObject></w:object></w:r></w:p>")
+        Dim fields = "<o:LinkType>EnhancedMetaFile</o:LinkType><o:LockedField>false</o:LockedField><o:FieldCodes>\s</o:FieldCodes>"
+        Dim answer = chart(fields)
         Assert.True(Verify(Of Verifier2_4_5)(answer, answer))
         Assert.False(Verify(Of Verifier2_4_5)(Docx(P("犬山城コース") & P("")), answer))
+        Assert.False(Verify(Of Verifier2_4_5)(chart(fields.Replace("MetaFile", "Metafile")), answer))
+        Assert.False(Verify(Of Verifier2_4_5)(chart(fields.Replace("false", "true")), answer))
+        Assert.False(Verify(Of Verifier2_4_5)(chart(fields.Replace("\s", "\s \* MERGEFORMAT")), answer))
     End Sub
 
     <Fact>
