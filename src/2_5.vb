@@ -105,9 +105,11 @@ Public Class Verifier2_5_2
         ' run of its own.
         For Each par In pars
             '「"重要文化財"」の文字列を含む段落内にある「"重要文化財"」の部分だけ下線が設定してある
-            With par.Elements(Of Run)().Where(Function(r) r.Elements(Of Text)().FirstOrDefault() IsNot Nothing AndAlso TargetText.Equals(r.Elements(Of Text)().FirstOrDefault().Text)).FirstOrDefault
+            Dim termRun = par.Elements(Of Run)().Where(Function(r) r.Elements(Of Text)().FirstOrDefault() IsNot Nothing AndAlso TargetText.Equals(r.Elements(Of Text)().FirstOrDefault().Text)).FirstOrDefault
+            If termRun Is Nothing Then Return False
+            With termRun
                 '直接書式
-                If .RunProperties Is Nothing Then Return False
+                If .RunProperties Is Nothing OrElse .RunProperties.Underline Is Nothing Then Return False
                 ' Only a double underline passes. Single or other underline styles fail.
                 If .RunProperties.Underline.Val.Value.Equals(UnderlineValues.Double) Then
                 Else
@@ -180,6 +182,7 @@ Public Class Verifier2_5_4
 
         'ヘッダーへの参照を取得
         Dim hr As HeaderReference = lastSectPr.Elements(Of HeaderReference).FirstOrDefault(Function(href) href.Type.Value = HeaderFooterValues.Default)
+        If hr Is Nothing Then Return False
         ' Only the default header of the last section is checked. First-page and even-page
         ' headers are not looked at.
         Dim header = GetHeader(WorkDocument, hr.Id.Value)

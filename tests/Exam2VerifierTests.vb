@@ -288,6 +288,8 @@ Public Class Exam2VerifierTests
         Dim term = Function(u As String) "<w:p><w:r><w:t>国宝と</w:t></w:r><w:r><w:rPr><w:u w:val=""" & u & """/></w:rPr><w:t>重要文化財</w:t></w:r></w:p>"
         Assert.True(Verify(Of Verifier2_5_2)(Docx(term("double") & term("double"))))
         Assert.False(Verify(Of Verifier2_5_2)(Docx(term("double") & term("single"))))
+        Assert.False(VerifyWithoutError(Of Verifier2_5_2)(Docx(term("double") & term("double").Replace("<w:u w:val=""double""/>", "<w:b/>"))))
+        Assert.False(VerifyWithoutError(Of Verifier2_5_2)(Docx(term("double") & P("国宝と重要文化財"))))
     End Sub
 
     <Fact>
@@ -303,6 +305,7 @@ Public Class Exam2VerifierTests
             more:=Sub(m) m.AddNewPart(Of HeaderPart)("rIdH").Header = New W.Header(Wrap("hdr", "<w:p>" & content & "</w:p>")))
         Assert.True(Verify(Of Verifier2_5_4)(header(String.Format(Field, " SAVEDATE  \@ ""M/d(aaa)""  \* MERGEFORMAT ", "5/1(水)"))))
         Assert.False(Verify(Of Verifier2_5_4)(header("<w:r><w:t>5/1(水)</w:t></w:r>")))
+        Assert.False(VerifyWithoutError(Of Verifier2_5_4)(Docx("<w:p/><w:sectPr/>")))
     End Sub
 
     <Fact>
