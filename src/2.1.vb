@@ -133,6 +133,8 @@ Public Class Verifier2_1_1
 
         Dim keyMapCustomizations As KeyMapCustomizations = templateCommandGroup.Elements(Of KeyMapCustomizations).FirstOrDefault
 
+        If keyMapCustomizations Is Nothing Then Return False
+
         For Each KeyMapEntry As KeyMapEntry In keyMapCustomizations.Elements(Of KeyMapEntry)
 
             If Not ShortcutKeyCode.Equals(KeyMapEntry.KeyCodePrimary.InnerText) Then
@@ -190,6 +192,7 @@ Public Class Verifier2_1_1
 
         Dim keyMapCustomizations As KeyMapCustomizations = templateCommandGroup.Elements(Of KeyMapCustomizations).FirstOrDefault
 
+        If keyMapCustomizations Is Nothing Then Return False
 
         For Each KeyMapEntry As KeyMapEntry In keyMapCustomizations.Elements(Of KeyMapEntry)
 
@@ -280,9 +283,8 @@ Public Class Verifier2_1_1
 
         Dim names As Dictionary(Of String, String) = LastStatus.MacroNamesAndBody
 
-        ' The Dictionary indexer throws KeyNotFoundException when no macro with this name was
-        ' recorded.
-        Dim macros As String() = Split(names(MacroName), vbCrLf)
+        ' No macro recorded with this name gives Nothing, which fails below.
+        Dim macros As String() = If(names.ContainsKey(MacroName), Split(names(MacroName), vbCrLf), Nothing)
 
         If macros Is Nothing Then Return False
 
@@ -319,9 +321,9 @@ Public Class Verifier2_1_2
         ' NextSibling() returns an OpenXmlElement; the implicit conversion throws if the next
         ' body element is not a Paragraph.
         Dim p As Paragraph = Me.WorkDocument.GetParagraph(TargetText, False, True, True).NextSibling()
-        ' Only the first child of the paragraph properties is examined, and the mere presence
-        ' of the element passes regardless of its value.
-        Dim widowControl As WidowControl = p.ParagraphProperties.FirstOrDefault
+        ' The mere presence of the widow control element passes, regardless of its value.
+        If p.ParagraphProperties Is Nothing Then Return False
+        Dim widowControl As WidowControl = p.ParagraphProperties.WidowControl
 
         If widowControl Is Nothing Then
 
@@ -439,8 +441,9 @@ Public Class Verifier2_1_5
             'フォント
             ''英数
             'テーマ指定があればOKNGをチェック
-            Dim workFontEng As RunFonts = workParaMarkRunProperty.Elements(Of RunFonts).FirstOrDefault
-            Dim answerFontEng As RunFonts = answerParaMarkRunProperty.Elements(Of RunFonts).FirstOrDefault
+            ' A mark without run fonts is compared as one without theme fonts.
+            Dim workFontEng As RunFonts = If(workParaMarkRunProperty.Elements(Of RunFonts).FirstOrDefault, New RunFonts())
+            Dim answerFontEng As RunFonts = If(answerParaMarkRunProperty.Elements(Of RunFonts).FirstOrDefault, New RunFonts())
 
             ' The ASCII theme is not compared with the answer: its presence alone fails the
             ' work.

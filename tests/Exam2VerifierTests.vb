@@ -21,9 +21,9 @@ Public Class Exam2VerifierTests
             If(link, "<w:hyperlink w:anchor=""_Toc1"">" & run & "</w:hyperlink>", run) & "</w:p>"
     End Function
 
-    Private Shared Function Style(name As String, Optional rPr As String = "<w:b/><w:sz w:val=""24""/>") As String
+    Private Shared Function Style(name As String, Optional rPr As String = "<w:b/><w:sz w:val=""24""/>", Optional qFormat As String = "") As String
         Return "<w:style w:type=""paragraph"" w:customStyle=""1"" w:styleId=""s1""><w:name w:val=""" & name & """/><w:basedOn w:val=""a""/>" &
-            "<w:link w:val=""s2""/><w:uiPriority w:val=""1""/><w:qFormat/><w:rPr>" & rPr & "</w:rPr></w:style>"
+            "<w:link w:val=""s2""/><w:uiPriority w:val=""1""/>" & qFormat & "<w:rPr>" & rPr & "</w:rPr></w:style>"
     End Function
 
     <Fact>
@@ -36,23 +36,32 @@ Public Class Exam2VerifierTests
                 "Animation = wdAnimationNone|DisableCharacterSpaceGrid = False|EmphasisMark = wdEmphasisMarkOverComma|Ligatures = wdLigaturesNone|" &
                 "NumberSpacing = wdNumberSpacingDefault|NumberForm = wdNumberFormDefault|StylisticSet = wdStylisticSetDefault|ContextualAlternates = 0").
                 Split("|"c).Select(Function(l) "        ." & l)).Concat({"    End With", "End Sub"}))
-        Dim keyword = Function(rPr As String) Docx("<w:p><w:r><w:rPr>" & rPr & "</w:rPr><w:t>キーワード</w:t></w:r></w:p>", more:=Sub(m) m.AddNewPart(Of CustomizationPart)().TemplateCommandGroup =
-            New DocumentFormat.OpenXml.Office.Word.TemplateCommandGroup("<wne:tcg xmlns:wne=""http://schemas.microsoft.com/office/word/2006/wordml""><wne:keymaps>" &
-                "<wne:keymap wne:kcmPrimary=""0238""><wne:macro wne:macroName=""PROJECT.NEWMACROS.キーワード""/></wne:keymap></wne:keymaps></wne:tcg>"))
-        Dim work = keyword("<w:b/>")
+        Dim keymaps = "<wne:keymaps><wne:keymap wne:kcmPrimary=""0238""><wne:macro wne:macroName=""PROJECT.NEWMACROS.キーワード""/></wne:keymap></wne:keymaps>"
+        Dim keyword = Function(rPr As String, tcg As String) Docx("<w:p><w:r><w:rPr>" & rPr & "</w:rPr><w:t>キーワード</w:t></w:r></w:p>", more:=Sub(m) m.AddNewPart(Of CustomizationPart)().TemplateCommandGroup =
+            New DocumentFormat.OpenXml.Office.Word.TemplateCommandGroup("<wne:tcg xmlns:wne=""http://schemas.microsoft.com/office/word/2006/wordml"">" & tcg & "</wne:tcg>"))
+        Dim work = keyword("<w:b/>", keymaps)
         Dim manager As New Word16Manager()
         WorkInWord(manager, work)
-        Assert.False(Verify(Of Verifier2_1_1)(work, manager:=manager))
+        ' No macro recorded: NG without an error (VerifyWithoutError can't be given the manager).
+        Dim log As New TextWriterTraceListener(New StringWriter())
+        Trace.Listeners.Add(log)
+        Dim verdict = Verify(Of Verifier2_1_1)(work, manager:=manager)
+        Trace.Listeners.Remove(log)
+        Assert.False(verdict)
+        Assert.DoesNotContain("Exception", log.Writer.ToString())
         WorkInWord(manager, work, Sub(word) word.NormalTemplate.VBProject.VBComponents("NewMacros").CodeModule.AddFromString(macro))
         Assert.True(Verify(Of Verifier2_1_1)(work, manager:=manager))
         Assert.True(Verify(Of Verifier2_1_1)(work, mode:=TestMode.Test, manager:=manager))
-        Assert.False(Verify(Of Verifier2_1_1)(keyword("<w:b/><w:em w:val=""comma""/>"), manager:=manager))
+        Assert.False(Verify(Of Verifier2_1_1)(keyword("<w:b/><w:em w:val=""comma""/>", keymaps), manager:=manager))
+        Assert.False(VerifyWithoutError(Of Verifier2_1_1)(keyword("<w:b/>", "")))
     End Sub
 
     <Fact>
     Public Sub Verifier2_1_2_WidowControlAfterRating()
         Assert.True(Verify(Of Verifier2_1_2)(Docx(P("スペインの格付け") & P("本文", "<w:widowControl/>"))))
-        Assert.False(Verify(Of Verifier2_1_2)(Docx(P("スペインの格付け") & P("本文", "<w:jc w:val=""left""/>"))))
+        Assert.True(Verify(Of Verifier2_1_2)(Docx(P("スペインの格付け") & P("本文", "<w:pStyle w:val=""a""/><w:widowControl/>"))))
+        Assert.False(VerifyWithoutError(Of Verifier2_1_2)(Docx(P("スペインの格付け") & P("本文", "<w:jc w:val=""left""/>"))))
+        Assert.False(VerifyWithoutError(Of Verifier2_1_2)(Docx(P("スペインの格付け") & P("本文"))))
     End Sub
 
     <Fact>
@@ -74,9 +83,13 @@ Public Class Exam2VerifierTests
 
     <Fact>
     Public Sub Verifier2_1_5_TableOfFiguresEntries()
-        Dim answer = Docx(P("図表目次") & Entry("図 1 犬山城", link:=True) & Entry("図 2 松本城", link:=True) & P("本文"))
+        Dim entries = Entry("図 1 犬山城", link:=True) & Entry("図 2 松本城", link:=True)
+        Dim answer = Docx(P("図表目次") & entries & P("本文"))
         Assert.True(Verify(Of Verifier2_1_5)(answer, answer))
         Assert.False(Verify(Of Verifier2_1_5)(Docx(P("図表目次") & P("本文")), answer))
+        Dim noFonts = Docx(P("図表目次") & entries.Replace("<w:rFonts w:eastAsiaTheme=""minorEastAsia""/>", "") & P("本文"))
+        Assert.False(VerifyWithoutError(Of Verifier2_1_5)(noFonts, answer))
+        Assert.True(Verify(Of Verifier2_1_5)(noFonts, noFonts))
     End Sub
 
     <Fact>
@@ -85,6 +98,8 @@ Public Class Exam2VerifierTests
         Dim answer = Docx(P(source) & P(source, "<w:pStyle w:val=""s1""/>"), Style("文献情報"))
         Assert.True(Verify(Of Verifier2_2_1)(answer, answer))
         Assert.False(Verify(Of Verifier2_2_1)(Docx(P(source) & P(source), Style("文献情報")), answer))
+        Assert.False(Verify(Of Verifier2_2_1)(Docx(P(source) & P(source, "<w:pStyle w:val=""s1""/>"), Style("文献情報", qFormat:="<w:qFormat/>")), answer))
+        Assert.False(VerifyWithoutError(Of Verifier2_2_1)(Docx(P(source) & P(source, "<w:jc w:val=""left""/>"), Style("文献情報")), answer))
     End Sub
 
     <Fact>
@@ -112,23 +127,27 @@ Public Class Exam2VerifierTests
 
     <Fact>
     Public Sub Verifier2_2_5_NoLanguageOnPisa()
-        Dim pisa = Function(rPr As String) Docx(P("Programme for International Student Assessment") & "<w:p><w:r><w:t>PISA（</w:t></w:r><w:r><w:rPr>" & rPr &
-            "</w:rPr><w:t>Programme for International Student Assessment</w:t></w:r></w:p>")
+        Dim phrase = "Programme for International Student Assessment"
+        Dim pisa = Function(rPr As String) Docx(P(phrase) & "<w:p><w:r><w:t>PISA（</w:t></w:r><w:r><w:rPr>" & rPr & "</w:rPr><w:t>" & phrase & "</w:t></w:r></w:p>")
         Dim answer = pisa("")
         Assert.True(Verify(Of Verifier2_2_5)(answer, answer))
         Assert.False(Verify(Of Verifier2_2_5)(pisa("<w:lang w:val=""en-US""/>"), answer))
+        Assert.True(VerifyWithoutError(Of Verifier2_2_5)(Docx(P(phrase) & "<w:p><w:r><w:tab/></w:r><w:r><w:t>" & phrase & "</w:t></w:r></w:p>")))
     End Sub
 
     <Fact>
     Public Sub Verifier2_3_1_TrackedSubtitleChangeThenTrackingOff()
         Dim change = "<w:rPrChange w:id=""{0}"" w:author=""a""><w:rPr/></w:rPrChange>"
-        Dim work = Function(settings As String) Docx("<w:p><w:r><mc:AlternateContent><mc:Choice Requires=""wps""><w:drawing><wp:inline><a:graphic><a:graphicData>" &
+        Dim subtitle = "～フィルム一眼レフとデジタル一眼レフの違いについてまとめてみた～"
+        Dim work = Function(settings As String, text As String) Docx("<w:p><w:r><mc:AlternateContent><mc:Choice Requires=""wps""><w:drawing><wp:inline><a:graphic><a:graphicData>" &
             "<wps:wsp><wps:txbx><w:txbxContent><w:sdt><w:sdtPr><w:alias w:val=""タイトル""/></w:sdtPr><w:sdtContent><w:p/></w:sdtContent></w:sdt>" &
             "<w:sdt><w:sdtPr><w:rPr><w:b/>" & String.Format(change, 1) & "</w:rPr><w:alias w:val=""サブタイトル""/></w:sdtPr><w:sdtContent><w:p><w:r><w:rPr><w:b/>" &
-            String.Format(change, 2) & "</w:rPr><w:t>～フィルム一眼レフとデジタル一眼レフの違いについてまとめてみた～</w:t></w:r></w:p></w:sdtContent></w:sdt>" &
+            String.Format(change, 2) & "</w:rPr><w:t>" & text & "</w:t></w:r></w:p></w:sdtContent></w:sdt>" &
             "</w:txbxContent></wps:txbx></wps:wsp></a:graphicData></a:graphic></wp:inline></w:drawing></mc:Choice></mc:AlternateContent></w:r></w:p>", settings:=settings)
-        Assert.True(Verify(Of Verifier2_3_1)(work("")))
-        Assert.False(Verify(Of Verifier2_3_1)(work("<w:trackRevisions/>")))
+        Assert.True(Verify(Of Verifier2_3_1)(work("", subtitle)))
+        Assert.False(Verify(Of Verifier2_3_1)(work("<w:trackRevisions/>", subtitle)))
+        Assert.False(VerifyWithoutError(Of Verifier2_3_1)(work("", "")))
+        Assert.False(VerifyWithoutError(Of Verifier2_3_1)(work("", subtitle & "。")))
     End Sub
 
     <Fact>
@@ -137,23 +156,28 @@ Public Class Exam2VerifierTests
             Entry("第1章", tabs) & Entry("第2章", tabs) & "<w:p><w:r><w:fldChar w:fldCharType=""end""/></w:r></w:p>")
         Dim answer = toc(True)
         Assert.True(Verify(Of Verifier2_3_2)(answer, answer))
-        Assert.False(Verify(Of Verifier2_3_2)(toc(False), answer))
+        Assert.False(VerifyWithoutError(Of Verifier2_3_2)(toc(False), answer))
     End Sub
 
     <Fact>
     Public Sub Verifier2_3_3_IndexFieldAndEntries()
-        Dim answer = Docx(P("索引") & "<w:p>" & String.Format(Field, " INDEX \c ""2"" \z ""1041"" ", "") & "</w:p>" & Entry("一眼レフ") & Entry("ミラーレス") & "<w:p/>")
+        Dim index = Function(field As String, tabs As Boolean) Docx(P("索引") & "<w:p>" & field & "</w:p>" & Entry("一眼レフ", tabs) & Entry("ミラーレス", tabs) & "<w:p/>")
+        Dim answer = index(String.Format(Field, " INDEX \c ""2"" \z ""1041"" ", ""), True)
         Assert.True(Verify(Of Verifier2_3_3)(answer, answer))
-        Assert.False(Verify(Of Verifier2_3_3)(Docx(P("索引") & "<w:p/>" & Entry("一眼レフ") & Entry("ミラーレス") & "<w:p/>"), answer))
+        Assert.False(Verify(Of Verifier2_3_3)(index("", True), answer))
+        Assert.False(VerifyWithoutError(Of Verifier2_3_3)(index(String.Format(Field, " INDEX \c ""2"" \z ""1041"" ", ""), False), answer))
     End Sub
 
     <Fact>
     Public Sub Verifier2_3_4_Heading2SpacingAndItalic()
-        Dim heading = Function(after As String) Docx("<w:p/>", "<w:style w:type=""paragraph"" w:styleId=""2""><w:name w:val=""heading 2""/><w:pPr>" &
-            "<w:spacing w:before=""100"" w:beforeLines=""100""" & after & "/></w:pPr><w:rPr><w:i/></w:rPr></w:style>")
-        Dim answer = heading("")
+        Dim heading = Function(pPr As String) Docx("<w:p/>", "<w:style w:type=""paragraph"" w:styleId=""2""><w:name w:val=""heading 2""/><w:pPr>" &
+            pPr & "</w:pPr><w:rPr><w:i/></w:rPr></w:style>")
+        Dim answer = heading("<w:spacing w:before=""100"" w:beforeLines=""100""/>")
         Assert.True(Verify(Of Verifier2_3_4)(answer, answer))
-        Assert.False(Verify(Of Verifier2_3_4)(heading(" w:after=""100"""), answer))
+        Assert.False(Verify(Of Verifier2_3_4)(heading("<w:spacing w:before=""100"" w:beforeLines=""100"" w:after=""100""/>"), answer))
+        Assert.False(VerifyWithoutError(Of Verifier2_3_4)(heading(""), answer))
+        Assert.False(VerifyWithoutError(Of Verifier2_3_4)(heading("<w:spacing w:beforeLines=""100""/>"), answer))
+        Assert.False(VerifyWithoutError(Of Verifier2_3_4)(heading("<w:spacing w:before=""100""/>"), answer))
     End Sub
 
     <Fact>
@@ -181,24 +205,29 @@ Public Class Exam2VerifierTests
                          Return work
                      End Function
         Assert.True(Verify(Of Verifier2_4_1)(letter(String.Format(Field, " MERGEFIELD 会社名 ", "«会社名»"))))
-        Assert.False(Verify(Of Verifier2_4_1)(letter("")))
+        Assert.False(VerifyWithoutError(Of Verifier2_4_1)(letter("")))
     End Sub
 
     <Fact>
     Public Sub Verifier2_4_2_AllCommentsDone()
         Dim comments = Function(done As String) Docx("<w:p/>", more:=Sub(m) m.AddNewPart(Of WordprocessingCommentsExPart)().CommentsEx =
             New DocumentFormat.OpenXml.Office2013.Word.CommentsEx("<w15:commentsEx xmlns:w15=""http://schemas.microsoft.com/office/word/2012/wordml"">" &
-                "<w15:commentEx w15:paraId=""00000001"" w15:done=""1""/><w15:commentEx w15:paraId=""00000002"" w15:done=""" & done & """/></w15:commentsEx>"))
-        Assert.True(Verify(Of Verifier2_4_2)(comments("1")))
-        Assert.False(Verify(Of Verifier2_4_2)(comments("0")))
+                "<w15:commentEx w15:paraId=""00000001"" w15:done=""1""/><w15:commentEx w15:paraId=""00000002""" & done & "/></w15:commentsEx>"))
+        Assert.True(Verify(Of Verifier2_4_2)(comments(" w15:done=""1""")))
+        Assert.False(Verify(Of Verifier2_4_2)(comments(" w15:done=""0""")))
+        Assert.False(VerifyWithoutError(Of Verifier2_4_2)(comments("")))
+        Assert.False(VerifyWithoutError(Of Verifier2_4_2)(Docx("<w:p/>")))
     End Sub
 
     <Fact>
     Public Sub Verifier2_4_3_MultiLineTextControl()
-        Dim control = Function(multiLine As String) Docx("<w:sdt><w:sdtPr><w:text w:multiLine=""" & multiLine & """/></w:sdtPr><w:sdtContent><w:p>" &
-            "<w:r><w:t>お問い合わせは⇒ワード旅行株式会社</w:t></w:r><w:r><w:br/></w:r><w:r><w:t>★担当：虎辺留太郎</w:t></w:r></w:p></w:sdtContent></w:sdt>")
-        Assert.True(Verify(Of Verifier2_4_3)(control("1")))
-        Assert.False(Verify(Of Verifier2_4_3)(control("0")))
+        Dim control = Function(text As String, content As String) Docx("<w:sdt><w:sdtPr><w:text" & text & "/></w:sdtPr><w:sdtContent>" & content & "</w:sdtContent></w:sdt>")
+        Dim lines = "<w:p><w:r><w:t>お問い合わせは⇒ワード旅行株式会社</w:t></w:r><w:r><w:br/></w:r><w:r><w:t>★担当：虎辺留太郎</w:t></w:r></w:p>"
+        Assert.True(Verify(Of Verifier2_4_3)(control(" w:multiLine=""1""", lines)))
+        Assert.False(Verify(Of Verifier2_4_3)(control(" w:multiLine=""0""", lines)))
+        Assert.False(VerifyWithoutError(Of Verifier2_4_3)(control("", lines)))
+        Assert.False(VerifyWithoutError(Of Verifier2_4_3)(control(" w:multiLine=""1""", "<w:p><w:r><w:t>お問い合わせは⇒ワード旅行株式会社</w:t></w:r></w:p>")))
+        Assert.False(VerifyWithoutError(Of Verifier2_4_3)(control(" w:multiLine=""1""", "<w:tbl><w:tr><w:tc><w:p/></w:tc></w:tr></w:tbl>")))
     End Sub
 
     <Fact>
@@ -206,15 +235,20 @@ Public Class Exam2VerifierTests
         Dim answer = Docx("<w:p/>", Style("ツアー名"))
         Assert.True(Verify(Of Verifier2_4_4)(answer, answer))
         Assert.False(Verify(Of Verifier2_4_4)(Docx("<w:p/>", Style("ツアー名", "<w:b/>")), answer))
+        Assert.False(Verify(Of Verifier2_4_4)(Docx("<w:p/>", Style("ツアー名", qFormat:="<w:qFormat/>")), answer))
     End Sub
 
     <Fact>
     Public Sub Verifier2_4_5_ChartObjectAfterCourse()
-        Dim answer = Docx(P("犬山城コース") & "<w:p><w:r><w:object><v:shapetype><v:formulas><v:f eqn=""if lineDrawn pixelLineWidth 0""/><v:f eqn=""sum @0 1 0""/>" &
-            "</v:formulas></v:shapetype><o:OLEObject Type=""Embed"" ProgID=""Excel.Chart.8""><o:LinkType>EnhancedMetaFile</o:LinkType>" &
-            "<o:LockedField>false</o:LockedField><o:FieldCodes>\s</o:FieldCodes></o:OLEObject></w:object></w:r></w:p>")
+        Dim chart = Function(ole As String) Docx(P("犬山城コース") & "<w:p><w:r><w:object><v:shapetype><v:formulas><v:f eqn=""if lineDrawn pixelLineWidth 0""/><v:f eqn=""sum @0 1 0""/>" &
+            "</v:formulas></v:shapetype><o:OLEObject Type=""Embed"" ProgID=""Excel.Chart.8"">" & ole & "</o:OLEObject></w:object></w:r></w:p>")
+        Dim fields = "<o:LinkType>EnhancedMetaFile</o:LinkType><o:LockedField>false</o:LockedField><o:FieldCodes>\s</o:FieldCodes>"
+        Dim answer = chart(fields)
         Assert.True(Verify(Of Verifier2_4_5)(answer, answer))
         Assert.False(Verify(Of Verifier2_4_5)(Docx(P("犬山城コース") & P("")), answer))
+        Assert.False(Verify(Of Verifier2_4_5)(chart(fields.Replace("MetaFile", "Metafile")), answer))
+        Assert.False(Verify(Of Verifier2_4_5)(chart(fields.Replace("false", "true")), answer))
+        Assert.False(Verify(Of Verifier2_4_5)(chart(fields.Replace("\s", "\s \* MERGEFORMAT")), answer))
     End Sub
 
     <Fact>
@@ -254,6 +288,8 @@ Public Class Exam2VerifierTests
         Dim term = Function(u As String) "<w:p><w:r><w:t>国宝と</w:t></w:r><w:r><w:rPr><w:u w:val=""" & u & """/></w:rPr><w:t>重要文化財</w:t></w:r></w:p>"
         Assert.True(Verify(Of Verifier2_5_2)(Docx(term("double") & term("double"))))
         Assert.False(Verify(Of Verifier2_5_2)(Docx(term("double") & term("single"))))
+        Assert.False(VerifyWithoutError(Of Verifier2_5_2)(Docx(term("double") & term("double").Replace("<w:u w:val=""double""/>", "<w:b/>"))))
+        Assert.False(VerifyWithoutError(Of Verifier2_5_2)(Docx(term("double") & P("国宝と重要文化財"))))
     End Sub
 
     <Fact>
@@ -269,6 +305,7 @@ Public Class Exam2VerifierTests
             more:=Sub(m) m.AddNewPart(Of HeaderPart)("rIdH").Header = New W.Header(Wrap("hdr", "<w:p>" & content & "</w:p>")))
         Assert.True(Verify(Of Verifier2_5_4)(header(String.Format(Field, " SAVEDATE  \@ ""M/d(aaa)""  \* MERGEFORMAT ", "5/1(水)"))))
         Assert.False(Verify(Of Verifier2_5_4)(header("<w:r><w:t>5/1(水)</w:t></w:r>")))
+        Assert.False(VerifyWithoutError(Of Verifier2_5_4)(Docx("<w:p/><w:sectPr/>")))
     End Sub
 
     <Fact>
