@@ -135,6 +135,7 @@ Public Class Verifier2_1_1
 
         If keyMapCustomizations Is Nothing Then Return False
 
+        Dim shortcutAssigned As Boolean = False
         For Each KeyMapEntry As KeyMapEntry In keyMapCustomizations.Elements(Of KeyMapEntry)
 
             If Not ShortcutKeyCode.Equals(KeyMapEntry.KeyCodePrimary.InnerText) Then
@@ -149,10 +150,13 @@ Public Class Verifier2_1_1
 
             If Not MacroName.Equals(macroKeyboardCustomization.MacroName.InnerText) Then
 
+                Continue For
 
             End If
+            shortcutAssigned = True
 
         Next
+        If Not shortcutAssigned Then Return False
 
 
         Dim LastStatus As Word15Status = Me.WorkOfficeManager.LastStatus
@@ -194,6 +198,7 @@ Public Class Verifier2_1_1
 
         If keyMapCustomizations Is Nothing Then Return False
 
+        Dim shortcutAssigned As Boolean = False
         For Each KeyMapEntry As KeyMapEntry In keyMapCustomizations.Elements(Of KeyMapEntry)
 
             If Not ShortcutKeyCode.Equals(KeyMapEntry.KeyCodePrimary.InnerText) Then
@@ -208,10 +213,13 @@ Public Class Verifier2_1_1
 
             If Not MacroName.Equals(macroKeyboardCustomization.MacroName.InnerText) Then
 
+                Continue For
 
             End If
+            shortcutAssigned = True
 
         Next
+        If Not shortcutAssigned Then Return False
 
 
         Dim testContent As RealTestContent = TestManager.Instance.CurrentTestContent

@@ -42,18 +42,13 @@ Public Class Exam2VerifierTests
         Dim work = keyword("<w:b/>", keymaps)
         Dim manager As New Word16Manager()
         WorkInWord(manager, work)
-        ' No macro recorded: NG without an error (VerifyWithoutError can't be given the manager).
-        Dim log As New TextWriterTraceListener(New StringWriter())
-        Trace.Listeners.Add(log)
-        Dim verdict = Verify(Of Verifier2_1_1)(work, manager:=manager)
-        Trace.Listeners.Remove(log)
-        Assert.False(verdict)
-        Assert.DoesNotContain("Exception", log.Writer.ToString())
+        Assert.False(VerifyWithoutError(Of Verifier2_1_1)(work, manager:=manager))
         WorkInWord(manager, work, Sub(word) word.NormalTemplate.VBProject.VBComponents("NewMacros").CodeModule.AddFromString(macro))
         Assert.True(Verify(Of Verifier2_1_1)(work, manager:=manager))
         Assert.True(Verify(Of Verifier2_1_1)(work, mode:=TestMode.Test, manager:=manager))
         Assert.False(Verify(Of Verifier2_1_1)(keyword("<w:b/><w:em w:val=""comma""/>", keymaps), manager:=manager))
         Assert.False(VerifyWithoutError(Of Verifier2_1_1)(keyword("<w:b/>", "")))
+        Assert.False(Verify(Of Verifier2_1_1)(keyword("<w:b/>", keymaps.Replace("0238", "0239")), manager:=manager))
     End Sub
 
     <Fact>
