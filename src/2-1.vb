@@ -21,11 +21,11 @@ Public Class Verifier1_1_1
     Protected Overrides Function VerifyInner() As Boolean
         'リストボックス
         Dim listboxcontent = WorkDocument.Body.Elements(Of W.SdtBlock).FirstOrDefault
-        Dim sdtPr = listboxcontent.SdtProperties
-        Dim comboBox = sdtPr.Elements(Of W.SdtContentComboBox).FirstOrDefault
+        Dim sdtPr = listboxcontent?.SdtProperties
+        Dim comboBox = sdtPr?.Elements(Of W.SdtContentComboBox).FirstOrDefault
         ' Count counts every child element of the combo box, so it must have exactly three
         ' children.
-        If (comboBox.Count <> 3) Then
+        If (comboBox Is Nothing OrElse comboBox.Count <> 3) Then
             Return False
         Else
             'comboboxのリストアイテムが汎用３つのものになっているか
@@ -176,9 +176,9 @@ Public Class Verifier1_1_4
             Dim targetDocProps = targetDrawing.Descendants(Of DocumentFormat.OpenXml.Drawing.Wordprocessing.DocProperties).FirstOrDefault
             ' Title and description are compared with those of the same-named drawing in the
             ' answer document. The answer document must contain that drawing.
-            If (Not workDocProps.Title.Value.Equals(targetDocProps.Title)) Then
+            If (workDocProps.Title Is Nothing OrElse Not workDocProps.Title.Value.Equals(targetDocProps.Title)) Then
                 Return False
-            ElseIf (Not workDocProps.Description.Value.Equals(targetDocProps.Description)) Then
+            ElseIf (workDocProps.Description Is Nothing OrElse Not workDocProps.Description.Value.Equals(targetDocProps.Description)) Then
                 Return False
             End If
         End If

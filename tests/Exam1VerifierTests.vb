@@ -34,6 +34,7 @@ Public Class Exam1VerifierTests
             "</w:comboBox></w:sdtPr><w:sdtContent><w:p/></w:sdtContent></w:sdt>")
         Assert.True(Verify(Of Verifier1_1_1)(combo("委員会通信")))
         Assert.False(Verify(Of Verifier1_1_1)(combo("会報")))
+        Assert.False(VerifyWithoutError(Of Verifier1_1_1)(Docx("<w:p/>")))
     End Sub
 
     <Fact>
@@ -57,6 +58,8 @@ Public Class Exam1VerifierTests
         Dim answer = scroll("巻物の図形")
         Assert.True(Verify(Of Verifier1_1_4)(scroll("巻物の図形"), answer))
         Assert.False(Verify(Of Verifier1_1_4)(scroll(""), answer))
+        Assert.False(VerifyWithoutError(Of Verifier1_1_4)(Docx(String.Format(Picture, "スクロール: 横 3", "")), answer))
+        Assert.False(VerifyWithoutError(Of Verifier1_1_4)(Docx(String.Format(Picture, "スクロール: 横 3", "title=""委員会通信""")), answer))
     End Sub
 
     <Fact>
