@@ -49,12 +49,12 @@ Public Class Verifier1_1_5
         End If
 
         '段落書式チェック
-        If Not workStyle.StyleParagraphProperties.OuterXml.Equals(answerStyle.StyleParagraphProperties.OuterXml) Then
+        If workStyle.StyleParagraphProperties Is Nothing OrElse Not workStyle.StyleParagraphProperties.OuterXml.Equals(answerStyle.StyleParagraphProperties.OuterXml) Then
             Return False
         End If
 
         ''Runスタイルチェック
-        If Not workStyle.StyleRunProperties.OuterXml.Equals(answerStyle.StyleRunProperties.OuterXml) Then
+        If workStyle.StyleRunProperties Is Nothing OrElse Not workStyle.StyleRunProperties.OuterXml.Equals(answerStyle.StyleRunProperties.OuterXml) Then
             Return False
         End If
 
@@ -98,12 +98,12 @@ Public Class Verifier1_1_5
         End If
 
         '段落書式チェック
-        If Not workStyle.StyleParagraphProperties.OuterXml.Equals(answerStyle.StyleParagraphProperties.OuterXml) Then
+        If workStyle.StyleParagraphProperties Is Nothing OrElse Not workStyle.StyleParagraphProperties.OuterXml.Equals(answerStyle.StyleParagraphProperties.OuterXml) Then
             Return False
         End If
 
         ''Runスタイルチェック
-        If Not workStyle.StyleRunProperties.OuterXml.Equals(answerStyle.StyleRunProperties.OuterXml) Then
+        If workStyle.StyleRunProperties Is Nothing OrElse Not workStyle.StyleRunProperties.OuterXml.Equals(answerStyle.StyleRunProperties.OuterXml) Then
             Return False
         End If
 

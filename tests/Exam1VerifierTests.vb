@@ -69,6 +69,7 @@ Public Class Exam1VerifierTests
         Dim answer = Docx("<w:p/>", style("Title", 32) & style("Subtitle", 24))
         Assert.True(Verify(Of Verifier1_1_5)(Docx("<w:p/>", style("Title", 32) & style("Subtitle", 24)), answer))
         Assert.False(Verify(Of Verifier1_1_5)(Docx("<w:p/>", style("Title", 32) & style("Subtitle", 28)), answer))
+        Assert.False(VerifyWithoutError(Of Verifier1_1_5)(Docx("<w:p/>", "<w:style w:type=""paragraph"" w:styleId=""Title""><w:name w:val=""Title""/><w:qFormat/></w:style>"), answer))
     End Sub
 
     <Fact>
