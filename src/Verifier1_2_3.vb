@@ -74,9 +74,9 @@ Public Class Verifier1_2_3
         End If
 
         Dim fallback = node.Elements(Of AlternateContentFallback).FirstOrDefault()
-        Dim textBox = fallback.Descendants(Of DocumentFormat.OpenXml.Vml.TextBox).FirstOrDefault()
+        Dim textBox = fallback?.Descendants(Of DocumentFormat.OpenXml.Vml.TextBox).FirstOrDefault()
         ' The style must equal the constant exactly, so any extra VML style property fails.
-        If Not textBox.Style.InnerText.Equals(TargetTextboxStyle) Then
+        If textBox?.Style Is Nothing OrElse Not textBox.Style.InnerText.Equals(TargetTextboxStyle) Then
             Return False
         End If
 

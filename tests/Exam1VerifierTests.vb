@@ -98,11 +98,12 @@ Public Class Exam1VerifierTests
     Public Sub Verifier1_2_3_TextBoxesLinked()
         Dim box = Function(content As String, fallback As String) "<w:p><w:r><mc:AlternateContent><mc:Choice Requires=""wps""><w:drawing><wp:anchor><a:graphic><a:graphicData><wps:wsp>" &
             content & "</wps:wsp></a:graphicData></a:graphic></wp:anchor></w:drawing></mc:Choice><mc:Fallback><w:pict><v:oval><v:textbox " & fallback & "/></v:oval></w:pict></mc:Fallback></mc:AlternateContent></w:r></w:p>"
-        Dim boxes = Function(first As String) Docx(box(first, "") & box("<wps:txbx id=""1""><w:txbxContent>" & P("デジタル一眼レフに使用できる機種") & "</w:txbxContent></wps:txbx>",
-            "style=""mso-next-textbox:#楕円 3""") & box("", ""))
-        Dim answer = boxes("<wps:linkedTxbx id=""1"" seq=""1""/>")
+        Dim boxes = Function(first As String, style As String) Docx(box(first, "") & box("<wps:txbx id=""1""><w:txbxContent>" & P("デジタル一眼レフに使用できる機種") & "</w:txbxContent></wps:txbx>",
+            style) & box("", ""))
+        Dim answer = boxes("<wps:linkedTxbx id=""1"" seq=""1""/>", "style=""mso-next-textbox:#楕円 3""")
         Assert.True(Verify(Of Verifier1_2_3)(answer, answer))
-        Assert.False(Verify(Of Verifier1_2_3)(boxes("<wps:txbx id=""2""><w:txbxContent><w:p/></w:txbxContent></wps:txbx>"), answer))
+        Assert.False(Verify(Of Verifier1_2_3)(boxes("<wps:txbx id=""2""><w:txbxContent><w:p/></w:txbxContent></wps:txbx>", ""), answer))
+        Assert.False(VerifyWithoutError(Of Verifier1_2_3)(boxes("<wps:linkedTxbx id=""1"" seq=""1""/>", ""), answer))
     End Sub
 
     <Fact>
