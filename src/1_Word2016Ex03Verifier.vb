@@ -36,6 +36,9 @@ Public Class Verifier1_3_1
         ' Only runs strictly between the field's begin and separate marks are joined, so the
         ' text is the field instruction alone, with its surrounding spaces.
         Dim Runs = GetRuns(TargetParagraph)
+        If Runs Is Nothing Then
+            Return False
+        End If
         Dim RunsText = GetRunsText(Runs)
         If Not RunsText.Equals(AnswerText) Then
             Return False
@@ -128,14 +131,17 @@ Public Class Verifier1_3_2
         Dim IndexF As Integer = 0
         For Each p As Paragraph In Paragraphs
             Dim FieldRuns As IEnumerable(Of Run) = Me.GetRuns(p)
+            If FieldRuns Is Nothing Then
+                Return False
+            End If
             Dim FieldRunsText As String = Me.GetRunsText(FieldRuns)
 
-            If Not FieldRunsText.Equals(AnswerTexts(IndexF)) Then
+            If IndexF >= AnswerTexts.Count OrElse Not FieldRunsText.Equals(AnswerTexts(IndexF)) Then
                 Return False
             End If
             IndexF += 1
         Next
-        Return True
+        Return IndexF = AnswerTexts.Count
 
     End Function
 

@@ -137,17 +137,26 @@ Public Class Exam1VerifierTests
         Dim paragraph = Function(code As String) Docx("<w:p><w:r><w:t>〒</w:t></w:r>" & String.Format(Field, code, "«郵便番号»") & "</w:p>")
         Assert.True(Verify(Of Verifier1_3_1)(paragraph(" MERGEFIELD 郵便番号 ")))
         Assert.False(Verify(Of Verifier1_3_1)(paragraph(" MERGEFIELD 住所 ")))
+        Assert.False(VerifyWithoutError(Of Verifier1_3_1)(Docx(P("〒 MERGEFIELD 郵便番号"))))
     End Sub
 
     <Fact>
     Public Sub Verifier1_3_2_PaymentInTheListAndMergedFields()
         Dim fields = {"郵便番号 244-0801", "お届け先 神奈川県横浜市戸塚区品濃町 x-xx-123", "姓 山田", "商品1 モカシン", "金額1 9560", "商品2 ", "金額2 "}
-        Dim work = Docx(String.Concat(fields.Select(Function(f) "<w:p>" & String.Format(Field, " MERGEFIELD " & f.Split({" "c}, 2)(0) & " ", f.Split({" "c}, 2)(1)) & "</w:p>")))
-        Dim list = Path.Combine(Path.GetDirectoryName(work), "発送先リスト_bp.mdb")
-        Database(list, "CREATE TABLE リスト (お客様ID INTEGER, 姓 TEXT, 名 TEXT, 支払い TEXT)", "INSERT INTO リスト VALUES (201302, '山田', '花子', '未')")
-        Assert.False(Verify(Of Verifier1_3_2)(work))
-        Database(list, "UPDATE リスト SET 支払い = '済'")
+        Dim paragraph = Function(f As String) "<w:p>" & String.Format(Field, " MERGEFIELD " & f.Split({" "c}, 2)(0) & " ", f.Split({" "c}, 2)(1)) & "</w:p>"
+        Dim merged = Function(count As Integer, more As String) As String
+                         Dim file = Docx(String.Concat(fields.Take(count).Select(paragraph)) & more)
+                         Database(Path.Combine(Path.GetDirectoryName(file), "発送先リスト_bp.mdb"), "CREATE TABLE リスト (お客様ID INTEGER, 姓 TEXT, 名 TEXT, 支払い TEXT)",
+                                  "INSERT INTO リスト VALUES (201302, '山田', '花子', '済')")
+                         Return file
+                     End Function
+        Dim work = merged(7, "")
         Assert.True(Verify(Of Verifier1_3_2)(work))
+        Database(Path.Combine(Path.GetDirectoryName(work), "発送先リスト_bp.mdb"), "UPDATE リスト SET 支払い = '未'")
+        Assert.False(Verify(Of Verifier1_3_2)(work))
+        Assert.False(Verify(Of Verifier1_3_2)(merged(6, "")))
+        Assert.False(VerifyWithoutError(Of Verifier1_3_2)(merged(7, paragraph("金額2 "))))
+        Assert.False(VerifyWithoutError(Of Verifier1_3_2)(merged(6, "<w:p>" & String.Format(FieldStart, " MERGEFIELD 金額2 ") & "</w:p>")))
     End Sub
 
     <Fact>
