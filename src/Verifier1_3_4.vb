@@ -52,7 +52,10 @@ Public Class Verifier1_3_4
         End If
 
         '①VBProjectコンポーネントを確認する（マクロ「太字幅」の存在を確認する）
-        Dim vbaSuppData = WorkDocument.Document.MainDocumentPart.VbaProjectPart.VbaDataPart.VbaSuppData
+        Dim vbaSuppData = WorkDocument.Document.MainDocumentPart.VbaProjectPart?.VbaDataPart?.VbaSuppData
+        If vbaSuppData Is Nothing Then
+            Return False
+        End If
         Dim ovbawarnings = WordRegistry(Of Integer).VBAWarnings.GetRegistoryInfo()
 
         ' Set to True once any Mcd entry matches. Duplicates do not change the result, and an

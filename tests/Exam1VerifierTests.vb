@@ -176,6 +176,7 @@ Public Class Exam1VerifierTests
             New DocumentFormat.OpenXml.Office.Word.VbaSuppData(New DocumentFormat.OpenXml.Office.Word.Mcds(New DocumentFormat.OpenXml.Office.Word.Mcd() With {.MacroName = name})))
         Assert.True(Verify(Of Verifier1_3_4)(macro("PROJECT.NEWMACROS.太字幅")))
         Assert.False(Verify(Of Verifier1_3_4)(macro("PROJECT.NEWMACROS.Macro1")))
+        Assert.False(VerifyWithoutError(Of Verifier1_3_4)(Docx("<w:p/>", styles)))
     End Sub
 
     <Fact>
