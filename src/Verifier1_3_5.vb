@@ -26,7 +26,7 @@ Public Class Verifier1_3_5
                 Dim pg = CType(bdEl, Paragraph)
                 ' Counting is exact: a paragraph with two such runs, or a run with two page
                 ' breaks, does not match, and the search goes on.
-                If pg.Elements(Of Run).Where(Function(r) r.Elements(Of Break).Where(Function(br) br.Type.Value = BreakValues.Page).Count() = 1).Count() = 1 Then
+                If pg.Elements(Of Run).Where(Function(r) r.Elements(Of Break).Where(Function(br) br.Type IsNot Nothing AndAlso br.Type.Value = BreakValues.Page).Count() = 1).Count() = 1 Then
                     kaourpos = i
                     Exit For
                 End If
@@ -47,6 +47,7 @@ Public Class Verifier1_3_5
 
         Dim wPg = WorkDocument.GetParagraph(targetText, False, True, True)
         Dim wPgPos = WorkDocument.Body.Elements(Of Paragraph)().IndexOf(wPg)
+        If wPgPos < 2 Then Return False
         Dim aPg = AnswerDocument.GetParagraph(targetText, False, True, True)
         Dim aPgPos = AnswerDocument.Body.Elements(Of Paragraph)().IndexOf(aPg)
 

@@ -185,6 +185,9 @@ Public Class Exam1VerifierTests
         Dim answer = cards("")
         Assert.True(Verify(Of Verifier1_3_5)(answer, answer))
         Assert.False(Verify(Of Verifier1_3_5)(cards("<w:p><w:r><w:br w:type=""page""/></w:r></w:p>"), answer))
+        Dim lineBreak = cards("<w:p><w:r><w:br/></w:r></w:p>")
+        Assert.True(VerifyWithoutError(Of Verifier1_3_5)(lineBreak, lineBreak))
+        Assert.False(VerifyWithoutError(Of Verifier1_3_5)(Docx(P("A")), answer))
     End Sub
 
     <Fact>
