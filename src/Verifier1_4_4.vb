@@ -89,20 +89,20 @@ Public Class Verifier1_4_4
         Next
 
         '「目次」の最後の段落
-        Dim wEndPg = WorkDocument.GetParagraph(MokujiEndText, True, False, True).NextSibling(Of Paragraph)()
+        Dim wEndPg = WorkDocument.GetParagraph(MokujiEndText, True, False, True)?.NextSibling(Of Paragraph)()
 
         '目次関連フィールドの終了　<w:r><w:br/><w:t>…のリスト</w:t></w:r><w:r><w:fldChar w:fldCharType="end"/></w:r>
-        Dim ftse = wEndPg.Descendants(Of FieldChar)().FirstOrDefault().FieldCharType.Value
+        Dim ftse = wEndPg?.Descendants(Of FieldChar)().FirstOrDefault()?.FieldCharType
 
         ' The paragraph after the one with MokujiEndText must have the field end as its first
         ' fldChar and a page break as its first br.
-        If ftse <> FieldCharValues.[End] Then
+        If ftse Is Nothing OrElse ftse.Value <> FieldCharValues.[End] Then
             Return False
         End If
 
-        Dim typeval = wEndPg.Descendants(Of Break)().FirstOrDefault().Type.Value
+        Dim typeval = wEndPg.Descendants(Of Break)().FirstOrDefault()?.Type
 
-        If typeval <> BreakValues.Page Then
+        If typeval Is Nothing OrElse typeval.Value <> BreakValues.Page Then
             Return False
         End If
 
@@ -158,6 +158,9 @@ Public Class Verifier1_4_4
 
         If work Is Nothing AndAlso answer Is Nothing Then
             Return True
+        End If
+        If work Is Nothing OrElse answer Is Nothing Then
+            Return False
         End If
 
         Dim wTabStops = work.Elements(Of TabStop)()

@@ -227,12 +227,17 @@ Public Class Exam1VerifierTests
 
     <Fact>
     Public Sub Verifier1_4_4_TableOfContentsAfterMokuji()
-        Dim entry = "<w:p><w:pPr><w:tabs><w:tab w:val=""right"" w:leader=""dot"" w:pos=""8494""/></w:tabs><w:rPr><w:noProof/></w:rPr></w:pPr>{0}<w:hyperlink w:anchor=""_Toc{1}""><w:r><w:t>{1}</w:t></w:r></w:hyperlink></w:p>"
-        Dim contents = Function(levels As String) Docx(P("目次") & String.Format(entry, String.Format(FieldStart, " TOC \o """ & levels & """ \h \z \u "), "ジャンプの種類") &
-            String.Format(entry, "", "ジャンプの基礎点") & "<w:p><w:r><w:fldChar w:fldCharType=""end""/></w:r><w:r><w:br w:type=""page""/></w:r></w:p>")
-        Dim answer = contents("1-3")
+        Dim entry = "<w:p><w:pPr>{2}<w:rPr><w:noProof/></w:rPr></w:pPr>{0}<w:hyperlink w:anchor=""_Toc{1}""><w:r><w:t>{1}</w:t></w:r></w:hyperlink></w:p>"
+        Dim tabs = "<w:tabs><w:tab w:val=""right"" w:leader=""dot"" w:pos=""8494""/></w:tabs>"
+        Dim contents = Function(levels As String, tabStops As String, last As String) Docx(P("目次") & String.Format(entry, String.Format(FieldStart, " TOC \o """ & levels & """ \h \z \u "), "ジャンプの種類", tabStops) &
+            String.Format(entry, "", "ジャンプの基礎点", tabStops) & last)
+        Dim fieldEnd = "<w:p><w:r><w:fldChar w:fldCharType=""end""/></w:r><w:r><w:br w:type=""page""/></w:r></w:p>"
+        Dim answer = contents("1-3", tabs, fieldEnd)
         Assert.True(Verify(Of Verifier1_4_4)(answer, answer))
-        Assert.False(Verify(Of Verifier1_4_4)(contents("1-2"), answer))
+        Assert.False(Verify(Of Verifier1_4_4)(contents("1-2", tabs, fieldEnd), answer))
+        Assert.False(VerifyWithoutError(Of Verifier1_4_4)(contents("1-3", "", fieldEnd), answer))
+        Assert.False(VerifyWithoutError(Of Verifier1_4_4)(contents("1-3", tabs, "<w:p/>"), answer))
+        Assert.False(VerifyWithoutError(Of Verifier1_4_4)(contents("1-3", tabs, "<w:p><w:r><w:fldChar w:fldCharType=""end""/></w:r><w:r><w:br/></w:r></w:p>"), answer))
     End Sub
 
     <Fact>
