@@ -63,7 +63,7 @@ Public Class Verifier1_5_1
             Return False
         End If
         Dim answerLinkType = answerA.Descendants(Of LinkType).LastOrDefault()
-        If workLinkType.Equals(DataFormats.EnhancedMetafile) Then
+        If workLinkType.Text.Equals(DataFormats.EnhancedMetafile) Then
             Return False
         End If
         'ロックされている場合は、リンクパスも合致する必要がある
@@ -72,7 +72,7 @@ Public Class Verifier1_5_1
             Return False
         End If
         Dim answerLockedField = answerA.Descendants(Of LockedField).LastOrDefault()
-        If workLockedField.Equals(answerLockedField) Then
+        If Not workLockedField.Text.Equals(answerLockedField.Text) Then
             Return False
         End If
         Dim workFiledCode = workA.Descendants(Of FieldCodes).LastOrDefault()
@@ -80,7 +80,7 @@ Public Class Verifier1_5_1
             Return False
         End If
         Dim answerFiledCode = answerA.Descendants(Of FieldCodes).LastOrDefault()
-        If workFiledCode.Equals(answerFiledCode) Then
+        If Not workFiledCode.Text.Equals(answerFiledCode.Text) Then
             Return False
         End If
         'ユーザーがOLE オブジェクトをアクティブ化する際に実行する、.ole パスなどの計算式項目を含んだ内容

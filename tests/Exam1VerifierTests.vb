@@ -264,12 +264,16 @@ Public Class Exam1VerifierTests
 
     <Fact>
     Public Sub Verifier1_5_1_LinkedObjectFromTheIngredientsFile()
-        Dim linked = Function(file As String) Docx(P("材料9個分　1個143kcal、塩分0.4g") & "<w:p><w:r><w:object><v:shapetype><v:formulas><v:f eqn=""sum @0 1 0""/></v:formulas></v:shapetype>" &
-            "<o:OLEObject Type=""Link"" r:id=""rIdLink""><o:LinkType>EnhancedMetaFile</o:LinkType><o:LockedField>false</o:LockedField><o:FieldCodes>\f 0</o:FieldCodes></o:OLEObject></w:object></w:r></w:p>" & P("作り方"),
+        Dim linked = Function(file As String, link As String) Docx(P("材料9個分　1個143kcal、塩分0.4g") & "<w:p><w:r><w:object><v:shapetype><v:formulas><v:f eqn=""sum @0 1 0""/></v:formulas></v:shapetype>" &
+            "<o:OLEObject Type=""Link"" r:id=""rIdLink"">" & link & "</o:OLEObject></w:object></w:r></w:p>" & P("作り方"),
             more:=Sub(main) main.AddExternalRelationship("http://schemas.openxmlformats.org/officeDocument/2006/relationships/oleObject", New Uri("file:///C:/recipe/" & file), "rIdLink"))
-        Dim answer = linked("材料（9個分）_bp.docx")
+        Dim metafile = "<o:LinkType>EnhancedMetaFile</o:LinkType><o:LockedField>false</o:LockedField><o:FieldCodes>\f 0</o:FieldCodes>"
+        Dim answer = linked("材料（9個分）_bp.docx", metafile)
         Assert.True(Verify(Of Verifier1_5_1)(answer, answer))
-        Assert.False(Verify(Of Verifier1_5_1)(linked("作り方_bp.docx"), answer))
+        Assert.False(Verify(Of Verifier1_5_1)(linked("作り方_bp.docx", metafile), answer))
+        Assert.False(Verify(Of Verifier1_5_1)(linked("材料（9個分）_bp.docx", metafile.Replace("EnhancedMetaFile", "EnhancedMetafile")), answer))
+        Assert.False(Verify(Of Verifier1_5_1)(linked("材料（9個分）_bp.docx", metafile.Replace("false", "true")), answer))
+        Assert.False(Verify(Of Verifier1_5_1)(linked("材料（9個分）_bp.docx", metafile.Replace("\f 0", "\a \f 0")), answer))
     End Sub
 
     <Fact>
