@@ -34,6 +34,7 @@ Public Class Exam1VerifierTests
             "</w:comboBox></w:sdtPr><w:sdtContent><w:p/></w:sdtContent></w:sdt>")
         Assert.True(Verify(Of Verifier1_1_1)(combo("委員会通信")))
         Assert.False(Verify(Of Verifier1_1_1)(combo("会報")))
+        Assert.False(VerifyWithoutError(Of Verifier1_1_1)(Docx("<w:p/>")))
     End Sub
 
     <Fact>
@@ -57,6 +58,8 @@ Public Class Exam1VerifierTests
         Dim answer = scroll("巻物の図形")
         Assert.True(Verify(Of Verifier1_1_4)(scroll("巻物の図形"), answer))
         Assert.False(Verify(Of Verifier1_1_4)(scroll(""), answer))
+        Assert.False(VerifyWithoutError(Of Verifier1_1_4)(Docx(String.Format(Picture, "スクロール: 横 3", "")), answer))
+        Assert.False(VerifyWithoutError(Of Verifier1_1_4)(Docx(String.Format(Picture, "スクロール: 横 3", "title=""委員会通信""")), answer))
     End Sub
 
     <Fact>
@@ -66,6 +69,7 @@ Public Class Exam1VerifierTests
         Dim answer = Docx("<w:p/>", style("Title", 32) & style("Subtitle", 24))
         Assert.True(Verify(Of Verifier1_1_5)(Docx("<w:p/>", style("Title", 32) & style("Subtitle", 24)), answer))
         Assert.False(Verify(Of Verifier1_1_5)(Docx("<w:p/>", style("Title", 32) & style("Subtitle", 28)), answer))
+        Assert.False(VerifyWithoutError(Of Verifier1_1_5)(Docx("<w:p/>", "<w:style w:type=""paragraph"" w:styleId=""Title""><w:name w:val=""Title""/><w:qFormat/></w:style>"), answer))
     End Sub
 
     <Fact>
@@ -94,11 +98,12 @@ Public Class Exam1VerifierTests
     Public Sub Verifier1_2_3_TextBoxesLinked()
         Dim box = Function(content As String, fallback As String) "<w:p><w:r><mc:AlternateContent><mc:Choice Requires=""wps""><w:drawing><wp:anchor><a:graphic><a:graphicData><wps:wsp>" &
             content & "</wps:wsp></a:graphicData></a:graphic></wp:anchor></w:drawing></mc:Choice><mc:Fallback><w:pict><v:oval><v:textbox " & fallback & "/></v:oval></w:pict></mc:Fallback></mc:AlternateContent></w:r></w:p>"
-        Dim boxes = Function(first As String) Docx(box(first, "") & box("<wps:txbx id=""1""><w:txbxContent>" & P("デジタル一眼レフに使用できる機種") & "</w:txbxContent></wps:txbx>",
-            "style=""mso-next-textbox:#楕円 3""") & box("", ""))
-        Dim answer = boxes("<wps:linkedTxbx id=""1"" seq=""1""/>")
+        Dim boxes = Function(first As String, style As String) Docx(box(first, "") & box("<wps:txbx id=""1""><w:txbxContent>" & P("デジタル一眼レフに使用できる機種") & "</w:txbxContent></wps:txbx>",
+            style) & box("", ""))
+        Dim answer = boxes("<wps:linkedTxbx id=""1"" seq=""1""/>", "style=""mso-next-textbox:#楕円 3""")
         Assert.True(Verify(Of Verifier1_2_3)(answer, answer))
-        Assert.False(Verify(Of Verifier1_2_3)(boxes("<wps:txbx id=""2""><w:txbxContent><w:p/></w:txbxContent></wps:txbx>"), answer))
+        Assert.False(Verify(Of Verifier1_2_3)(boxes("<wps:txbx id=""2""><w:txbxContent><w:p/></w:txbxContent></wps:txbx>", ""), answer))
+        Assert.False(VerifyWithoutError(Of Verifier1_2_3)(boxes("<wps:linkedTxbx id=""1"" seq=""1""/>", ""), answer))
     End Sub
 
     <Fact>
@@ -132,17 +137,26 @@ Public Class Exam1VerifierTests
         Dim paragraph = Function(code As String) Docx("<w:p><w:r><w:t>〒</w:t></w:r>" & String.Format(Field, code, "«郵便番号»") & "</w:p>")
         Assert.True(Verify(Of Verifier1_3_1)(paragraph(" MERGEFIELD 郵便番号 ")))
         Assert.False(Verify(Of Verifier1_3_1)(paragraph(" MERGEFIELD 住所 ")))
+        Assert.False(VerifyWithoutError(Of Verifier1_3_1)(Docx(P("〒 MERGEFIELD 郵便番号"))))
     End Sub
 
     <Fact>
     Public Sub Verifier1_3_2_PaymentInTheListAndMergedFields()
         Dim fields = {"郵便番号 244-0801", "お届け先 神奈川県横浜市戸塚区品濃町 x-xx-123", "姓 山田", "商品1 モカシン", "金額1 9560", "商品2 ", "金額2 "}
-        Dim work = Docx(String.Concat(fields.Select(Function(f) "<w:p>" & String.Format(Field, " MERGEFIELD " & f.Split({" "c}, 2)(0) & " ", f.Split({" "c}, 2)(1)) & "</w:p>")))
-        Dim list = Path.Combine(Path.GetDirectoryName(work), "発送先リスト_bp.mdb")
-        Database(list, "CREATE TABLE リスト (お客様ID INTEGER, 姓 TEXT, 名 TEXT, 支払い TEXT)", "INSERT INTO リスト VALUES (201302, '山田', '花子', '未')")
-        Assert.False(Verify(Of Verifier1_3_2)(work))
-        Database(list, "UPDATE リスト SET 支払い = '済'")
+        Dim paragraph = Function(f As String) "<w:p>" & String.Format(Field, " MERGEFIELD " & f.Split({" "c}, 2)(0) & " ", f.Split({" "c}, 2)(1)) & "</w:p>"
+        Dim merged = Function(count As Integer, more As String) As String
+                         Dim file = Docx(String.Concat(fields.Take(count).Select(paragraph)) & more)
+                         Database(Path.Combine(Path.GetDirectoryName(file), "発送先リスト_bp.mdb"), "CREATE TABLE リスト (お客様ID INTEGER, 姓 TEXT, 名 TEXT, 支払い TEXT)",
+                                  "INSERT INTO リスト VALUES (201302, '山田', '花子', '済')")
+                         Return file
+                     End Function
+        Dim work = merged(7, "")
         Assert.True(Verify(Of Verifier1_3_2)(work))
+        Database(Path.Combine(Path.GetDirectoryName(work), "発送先リスト_bp.mdb"), "UPDATE リスト SET 支払い = '未'")
+        Assert.False(Verify(Of Verifier1_3_2)(work))
+        Assert.False(Verify(Of Verifier1_3_2)(merged(6, "")))
+        Assert.False(VerifyWithoutError(Of Verifier1_3_2)(merged(7, paragraph("金額2 "))))
+        Assert.False(VerifyWithoutError(Of Verifier1_3_2)(merged(6, "<w:p>" & String.Format(FieldStart, " MERGEFIELD 金額2 ") & "</w:p>")))
     End Sub
 
     <Fact>
@@ -162,6 +176,7 @@ Public Class Exam1VerifierTests
             New DocumentFormat.OpenXml.Office.Word.VbaSuppData(New DocumentFormat.OpenXml.Office.Word.Mcds(New DocumentFormat.OpenXml.Office.Word.Mcd() With {.MacroName = name})))
         Assert.True(Verify(Of Verifier1_3_4)(macro("PROJECT.NEWMACROS.太字幅")))
         Assert.False(Verify(Of Verifier1_3_4)(macro("PROJECT.NEWMACROS.Macro1")))
+        Assert.False(VerifyWithoutError(Of Verifier1_3_4)(Docx("<w:p/>", styles)))
     End Sub
 
     <Fact>
@@ -170,6 +185,9 @@ Public Class Exam1VerifierTests
         Dim answer = cards("")
         Assert.True(Verify(Of Verifier1_3_5)(answer, answer))
         Assert.False(Verify(Of Verifier1_3_5)(cards("<w:p><w:r><w:br w:type=""page""/></w:r></w:p>"), answer))
+        Dim lineBreak = cards("<w:p><w:r><w:br/></w:r></w:p>")
+        Assert.True(VerifyWithoutError(Of Verifier1_3_5)(lineBreak, lineBreak))
+        Assert.False(VerifyWithoutError(Of Verifier1_3_5)(Docx(P("A")), answer))
     End Sub
 
     <Fact>
@@ -209,12 +227,17 @@ Public Class Exam1VerifierTests
 
     <Fact>
     Public Sub Verifier1_4_4_TableOfContentsAfterMokuji()
-        Dim entry = "<w:p><w:pPr><w:tabs><w:tab w:val=""right"" w:leader=""dot"" w:pos=""8494""/></w:tabs><w:rPr><w:noProof/></w:rPr></w:pPr>{0}<w:hyperlink w:anchor=""_Toc{1}""><w:r><w:t>{1}</w:t></w:r></w:hyperlink></w:p>"
-        Dim contents = Function(levels As String) Docx(P("目次") & String.Format(entry, String.Format(FieldStart, " TOC \o """ & levels & """ \h \z \u "), "ジャンプの種類") &
-            String.Format(entry, "", "ジャンプの基礎点") & "<w:p><w:r><w:fldChar w:fldCharType=""end""/></w:r><w:r><w:br w:type=""page""/></w:r></w:p>")
-        Dim answer = contents("1-3")
+        Dim entry = "<w:p><w:pPr>{2}<w:rPr><w:noProof/></w:rPr></w:pPr>{0}<w:hyperlink w:anchor=""_Toc{1}""><w:r><w:t>{1}</w:t></w:r></w:hyperlink></w:p>"
+        Dim tabs = "<w:tabs><w:tab w:val=""right"" w:leader=""dot"" w:pos=""8494""/></w:tabs>"
+        Dim contents = Function(levels As String, tabStops As String, last As String) Docx(P("目次") & String.Format(entry, String.Format(FieldStart, " TOC \o """ & levels & """ \h \z \u "), "ジャンプの種類", tabStops) &
+            String.Format(entry, "", "ジャンプの基礎点", tabStops) & last)
+        Dim fieldEnd = "<w:p><w:r><w:fldChar w:fldCharType=""end""/></w:r><w:r><w:br w:type=""page""/></w:r></w:p>"
+        Dim answer = contents("1-3", tabs, fieldEnd)
         Assert.True(Verify(Of Verifier1_4_4)(answer, answer))
-        Assert.False(Verify(Of Verifier1_4_4)(contents("1-2"), answer))
+        Assert.False(Verify(Of Verifier1_4_4)(contents("1-2", tabs, fieldEnd), answer))
+        Assert.False(VerifyWithoutError(Of Verifier1_4_4)(contents("1-3", "", fieldEnd), answer))
+        Assert.False(VerifyWithoutError(Of Verifier1_4_4)(contents("1-3", tabs, "<w:p/>"), answer))
+        Assert.False(VerifyWithoutError(Of Verifier1_4_4)(contents("1-3", tabs, "<w:p><w:r><w:fldChar w:fldCharType=""end""/></w:r><w:r><w:br/></w:r></w:p>"), answer))
     End Sub
 
     <Fact>
@@ -241,12 +264,16 @@ Public Class Exam1VerifierTests
 
     <Fact>
     Public Sub Verifier1_5_1_LinkedObjectFromTheIngredientsFile()
-        Dim linked = Function(file As String) Docx(P("材料9個分　1個143kcal、塩分0.4g") & "<w:p><w:r><w:object><v:shapetype><v:formulas><v:f eqn=""sum @0 1 0""/></v:formulas></v:shapetype>" &
-            "<o:OLEObject Type=""Link"" r:id=""rIdLink""><o:LinkType>EnhancedMetaFile</o:LinkType><o:LockedField>false</o:LockedField><o:FieldCodes>\f 0</o:FieldCodes></o:OLEObject></w:object></w:r></w:p>" & P("作り方"),
+        Dim linked = Function(file As String, link As String) Docx(P("材料9個分　1個143kcal、塩分0.4g") & "<w:p><w:r><w:object><v:shapetype><v:formulas><v:f eqn=""sum @0 1 0""/></v:formulas></v:shapetype>" &
+            "<o:OLEObject Type=""Link"" r:id=""rIdLink"">" & link & "</o:OLEObject></w:object></w:r></w:p>" & P("作り方"),
             more:=Sub(main) main.AddExternalRelationship("http://schemas.openxmlformats.org/officeDocument/2006/relationships/oleObject", New Uri("file:///C:/recipe/" & file), "rIdLink"))
-        Dim answer = linked("材料（9個分）_bp.docx")
+        Dim metafile = "<o:LinkType>EnhancedMetaFile</o:LinkType><o:LockedField>false</o:LockedField><o:FieldCodes>\f 0</o:FieldCodes>"
+        Dim answer = linked("材料（9個分）_bp.docx", metafile)
         Assert.True(Verify(Of Verifier1_5_1)(answer, answer))
-        Assert.False(Verify(Of Verifier1_5_1)(linked("作り方_bp.docx"), answer))
+        Assert.False(Verify(Of Verifier1_5_1)(linked("作り方_bp.docx", metafile), answer))
+        Assert.False(Verify(Of Verifier1_5_1)(linked("材料（9個分）_bp.docx", metafile.Replace("EnhancedMetaFile", "EnhancedMetafile")), answer))
+        Assert.False(Verify(Of Verifier1_5_1)(linked("材料（9個分）_bp.docx", metafile.Replace("false", "true")), answer))
+        Assert.False(Verify(Of Verifier1_5_1)(linked("材料（9個分）_bp.docx", metafile.Replace("\f 0", "\a \f 0")), answer))
     End Sub
 
     <Fact>
