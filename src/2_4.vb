@@ -46,7 +46,7 @@ Public Class Verifier2_4_5
         If workO Is Nothing Then Return False
         Dim ansO As LinkType = ansEO.Descendants(Of LinkType)().LastOrDefault()
 
-        If workO.Text.Equals(DataFormats.EnhancedMetafile) Then Return False
+        If Not workO.Text.Equals(ansO.Text) Then Return False
 
         Dim workO_2 As LockedField = workEO.Descendants(Of LockedField)().LastOrDefault()
         If workO_2 Is Nothing Then Return False

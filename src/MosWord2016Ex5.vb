@@ -165,7 +165,7 @@ Public Class Verifier5_1_2
             Return False
         End If
         Dim ObjListSkip As LinkType = Skipobj.Descendants(Of LinkType).LastOrDefault
-        If objList.Text.Equals(DataFormats.EnhancedMetafile) Then
+        If Not objList.Text.Equals(ObjListSkip.Text) Then
             Return False
         End If
 

@@ -63,7 +63,7 @@ Public Class Verifier1_5_1
             Return False
         End If
         Dim answerLinkType = answerA.Descendants(Of LinkType).LastOrDefault()
-        If workLinkType.Text.Equals(DataFormats.EnhancedMetafile) Then
+        If Not workLinkType.Text.Equals(answerLinkType.Text) Then
             Return False
         End If
         'ロックされている場合は、リンクパスも合致する必要がある

@@ -65,7 +65,7 @@ Public Class Verifier3_2_4
             Return False
         End If
         Dim aLinkType = aEmbeddedObject.Descendants(Of LinkType)().LastOrDefault()
-        If wLinkType.Text.Equals(DataFormats.EnhancedMetafile) Then
+        If Not wLinkType.Text.Equals(aLinkType.Text) Then
             Return False
         End If
 

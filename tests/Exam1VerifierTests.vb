@@ -271,7 +271,7 @@ Public Class Exam1VerifierTests
         Dim answer = linked("材料（9個分）_bp.docx", metafile)
         Assert.True(Verify(Of Verifier1_5_1)(answer, answer))
         Assert.False(Verify(Of Verifier1_5_1)(linked("作り方_bp.docx", metafile), answer))
-        Assert.False(Verify(Of Verifier1_5_1)(linked("材料（9個分）_bp.docx", metafile.Replace("EnhancedMetaFile", "EnhancedMetafile")), answer))
+        Assert.False(Verify(Of Verifier1_5_1)(linked("材料（9個分）_bp.docx", metafile.Replace("EnhancedMetaFile", "Picture")), answer))
         Assert.False(Verify(Of Verifier1_5_1)(linked("材料（9個分）_bp.docx", metafile.Replace("false", "true")), answer))
         Assert.False(Verify(Of Verifier1_5_1)(linked("材料（9個分）_bp.docx", metafile.Replace("\f 0", "\a \f 0")), answer))
     End Sub

@@ -241,7 +241,7 @@ Public Class Exam2VerifierTests
         Dim answer = chart(fields)
         Assert.True(Verify(Of Verifier2_4_5)(answer, answer))
         Assert.False(Verify(Of Verifier2_4_5)(Docx(P("犬山城コース") & P("")), answer))
-        Assert.False(Verify(Of Verifier2_4_5)(chart(fields.Replace("MetaFile", "Metafile")), answer))
+        Assert.False(Verify(Of Verifier2_4_5)(chart(fields.Replace("EnhancedMetaFile", "Picture")), answer))
         Assert.False(Verify(Of Verifier2_4_5)(chart(fields.Replace("false", "true")), answer))
         Assert.False(Verify(Of Verifier2_4_5)(chart(fields.Replace("\s", "\s \* MERGEFORMAT")), answer))
     End Sub

@@ -125,7 +125,7 @@ Public Class Exam3VerifierTests
         Dim answer = linked("今月のお知らせ_bp.docx", Ole)
         Assert.True(Verify(Of Verifier3_2_4)(answer))
         Assert.False(Verify(Of Verifier3_2_4)(linked("先月のお知らせ_bp.docx", Ole), answer))
-        Assert.False(Verify(Of Verifier3_2_4)(linked("今月のお知らせ_bp.docx", Ole.Replace("MetaFile", "Metafile")), answer))
+        Assert.False(Verify(Of Verifier3_2_4)(linked("今月のお知らせ_bp.docx", Ole.Replace("EnhancedMetaFile", "Picture")), answer))
         Assert.False(Verify(Of Verifier3_2_4)(linked("今月のお知らせ_bp.docx", Ole.Replace("false", "true")), answer))
         Assert.False(Verify(Of Verifier3_2_4)(linked("今月のお知らせ_bp.docx", Ole.Replace("\f 0", "\f 1")), answer))
     End Sub

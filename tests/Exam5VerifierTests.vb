@@ -62,7 +62,7 @@ Public Class Exam5VerifierTests
         Assert.True(Verify(Of Verifier5_1_2)(answer))
         Assert.True(Verify(Of Verifier5_1_2)(doc("● カロリー値", Link & Locked & Codes), mode:=TestMode.Test))
         Assert.False(Verify(Of Verifier5_1_2)(doc("●カロリー値", Locked & Codes)))
-        Assert.False(Verify(Of Verifier5_1_2)(doc("●カロリー値", "<o:LinkType>EnhancedMetafile</o:LinkType>" & Locked & Codes)))
+        Assert.False(Verify(Of Verifier5_1_2)(doc("●カロリー値", "<o:LinkType>Picture</o:LinkType>" & Locked & Codes), answer))
         Assert.False(Verify(Of Verifier5_1_2)(doc("●カロリー値", Link & "<o:LockedField>true</o:LockedField>" & Codes), answer))
         Assert.False(Verify(Of Verifier5_1_2)(doc("●カロリー値", Link & Locked & "<o:FieldCodes>\a \f 0</o:FieldCodes>"), answer))
     End Sub
