@@ -131,14 +131,14 @@ Public Class Verifier1_4_4
 
     ''' <summary>
     ''' Collects consecutive sibling paragraphs from startParagraph while each has a direct
-    ''' hyperlink child. If startParagraph has none, the list is empty.
+    ''' hyperlink child, up to the last paragraph. If startParagraph has none, the list is empty.
     ''' </summary>
     Private Function GetMokujiParagraphs(startParagraph As Paragraph) As IEnumerable(Of Paragraph)
 
         Dim mokujiPgs = New List(Of Paragraph)()
 
         Dim wPg As Paragraph = startParagraph
-        Do
+        Do While wPg IsNot Nothing
             Dim wHyperLink = wPg.GetFirstChild(Of Hyperlink)
             If wHyperLink Is Nothing Then
                 Exit Do

@@ -81,8 +81,8 @@ Public Class Verifier2_3_2
 
     ''' <summary>
     ''' Collects the following sibling paragraphs until one has no Text or has an end marker as its
-    ''' first FieldChar. That stopping paragraph is left out. An empty paragraph right after the
-    ''' start gives zero entries.
+    ''' first FieldChar, or up to the last paragraph. That stopping paragraph is left out. An empty
+    ''' paragraph right after the start gives zero entries.
     ''' </summary>
     Private Function GetSakuinParagraphs(startParagraph As Paragraph) As IEnumerable(Of Paragraph)
         Dim paragraphs As New List(Of Paragraph)
@@ -91,7 +91,7 @@ Public Class Verifier2_3_2
         workParagraph = startParagraph
         workParagraph = workParagraph.NextSibling(Of Paragraph)
         ' A paragraph whose first FieldChar is a begin or separate marker stays in the list.
-        Do Until workParagraph.Descendants(Of Text).FirstOrDefault Is Nothing OrElse If(workParagraph.Descendants(Of FieldChar).FirstOrDefault IsNot Nothing AndAlso workParagraph.Descendants(Of FieldChar).FirstOrDefault.FieldCharType.Value = FieldCharValues.End, True, False)
+        Do Until workParagraph Is Nothing OrElse workParagraph.Descendants(Of Text).FirstOrDefault Is Nothing OrElse If(workParagraph.Descendants(Of FieldChar).FirstOrDefault IsNot Nothing AndAlso workParagraph.Descendants(Of FieldChar).FirstOrDefault.FieldCharType.Value = FieldCharValues.End, True, False)
             paragraphs.Add(workParagraph)
 
             workParagraph = workParagraph.NextSibling(Of Paragraph)

@@ -126,7 +126,7 @@ Public Class Verifier2_3_3
 
     ''' <summary>
     ''' The start paragraph itself is never included. The walk stops before the first paragraph
-    ''' that has no Text, or whose first FieldChar is an end marker.
+    ''' that has no Text, or whose first FieldChar is an end marker, or after the last paragraph.
     ''' </summary>
     Private Function GetSakuinParagraphs(startParagraph As Paragraph) As IEnumerable(Of Paragraph)
         Dim paragraphs As New List(Of Paragraph)
@@ -134,7 +134,7 @@ Public Class Verifier2_3_3
         targetParagraph = targetParagraph.NextSibling(Of Paragraph)()
 
 
-        While Not (targetParagraph.Descendants(Of Text)().FirstOrDefault() Is Nothing OrElse
+        While targetParagraph IsNot Nothing AndAlso Not (targetParagraph.Descendants(Of Text)().FirstOrDefault() Is Nothing OrElse
               (targetParagraph.Descendants(Of FieldChar)().FirstOrDefault() IsNot Nothing AndAlso
               targetParagraph.Descendants(Of FieldChar)().FirstOrDefault().FieldCharType.Value = FieldCharValues.[End]))
 

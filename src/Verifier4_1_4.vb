@@ -89,7 +89,7 @@ Public Class Verifier4_1_4
         Dim nextPara As Paragraph = startParagraph
         nextPara = nextPara.NextSibling(Of Paragraph)
         ' Textを含み、終了のFieldCharではない Paragraph の間、索引項目リストに追加する
-        While Not (nextPara.Descendants(Of Text).FirstOrDefault() Is Nothing OrElse (nextPara.Descendants(Of FieldChar).FirstOrDefault() IsNot Nothing AndAlso nextPara.Descendants(Of FieldChar).FirstOrDefault().FieldCharType.Value = FieldCharValues.[End]))
+        While nextPara IsNot Nothing AndAlso Not (nextPara.Descendants(Of Text).FirstOrDefault() Is Nothing OrElse (nextPara.Descendants(Of FieldChar).FirstOrDefault() IsNot Nothing AndAlso nextPara.Descendants(Of FieldChar).FirstOrDefault().FieldCharType.Value = FieldCharValues.[End]))
             returnList.Add(nextPara)
 
             nextPara = nextPara.NextSibling(Of Paragraph)

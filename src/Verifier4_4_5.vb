@@ -87,9 +87,9 @@ Public Class Verifier4_4_5
         Dim mokujiParagraphs As New List(Of Paragraph)()
 
         Dim currentParagraph As Paragraph = startParagraph
-        ' Collection stops at the first paragraph with no direct Hyperlink child, so a start
-        ' paragraph without one gives an empty list.
-        While currentParagraph.GetFirstChild(Of Hyperlink)() IsNot Nothing
+        ' Collection stops at the first paragraph with no direct Hyperlink child, or after the
+        ' last paragraph, so a start paragraph without one gives an empty list.
+        While currentParagraph IsNot Nothing AndAlso currentParagraph.GetFirstChild(Of Hyperlink)() IsNot Nothing
             mokujiParagraphs.Add(currentParagraph)
             currentParagraph = currentParagraph.NextSibling(Of Paragraph)()
         End While

@@ -237,6 +237,7 @@ Public Class Exam1VerifierTests
         Assert.False(Verify(Of Verifier1_4_4)(contents("1-2", tabs, fieldEnd), answer))
         Assert.False(VerifyWithoutError(Of Verifier1_4_4)(contents("1-3", "", fieldEnd), answer))
         Assert.False(VerifyWithoutError(Of Verifier1_4_4)(contents("1-3", tabs, "<w:p/>"), answer))
+        Assert.False(VerifyWithoutError(Of Verifier1_4_4)(contents("1-3", tabs, ""), answer))
         Assert.False(VerifyWithoutError(Of Verifier1_4_4)(contents("1-3", tabs, "<w:p><w:r><w:fldChar w:fldCharType=""end""/></w:r><w:r><w:br/></w:r></w:p>"), answer))
     End Sub
 

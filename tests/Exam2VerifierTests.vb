@@ -152,6 +152,8 @@ Public Class Exam2VerifierTests
         Dim answer = toc(True)
         Assert.True(Verify(Of Verifier2_3_2)(answer, answer))
         Assert.False(VerifyWithoutError(Of Verifier2_3_2)(toc(False), answer))
+        Dim atTheEnd = Docx(P("目次") & "<w:p><w:r><w:fldChar w:fldCharType=""begin""/></w:r></w:p>" & Entry("第1章", True) & Entry("第2章", True))
+        Assert.True(Verify(Of Verifier2_3_2)(atTheEnd, atTheEnd))
     End Sub
 
     <Fact>
@@ -161,6 +163,8 @@ Public Class Exam2VerifierTests
         Assert.True(Verify(Of Verifier2_3_3)(answer, answer))
         Assert.False(Verify(Of Verifier2_3_3)(index("", True), answer))
         Assert.False(VerifyWithoutError(Of Verifier2_3_3)(index(String.Format(Field, " INDEX \c ""2"" \z ""1041"" ", ""), False), answer))
+        Dim atTheEnd = Docx(P("索引") & "<w:p>" & String.Format(Field, " INDEX \c ""2"" \z ""1041"" ", "") & "</w:p>" & Entry("一眼レフ", True) & Entry("ミラーレス", True))
+        Assert.True(Verify(Of Verifier2_3_3)(atTheEnd, atTheEnd))
     End Sub
 
     <Fact>

@@ -71,12 +71,14 @@ Public Class Exam4VerifierTests
 
     <Fact>
     Public Sub Verifier4_1_4_FirstOccurrenceMarkedAndIndex()
-        Dim doc = Function(mark As String) Docx("<w:p>" & R("シャーベット") & mark & "</w:p>" & P("シャーベットの作り方") & P("用語索引") & "<w:p/>" &
-            P("シャーベット, 1") & "<w:p/>")
-        Dim answer = doc("<w:r><w:fldChar w:fldCharType=""begin""/></w:r><w:r><w:instrText xml:space=""preserve""> XE ""シャーベット"" \y ""しゃーべっと"" </w:instrText></w:r>" &
-            "<w:r><w:fldChar w:fldCharType=""end""/></w:r>")
+        Dim doc = Function(mark As String, last As String) Docx("<w:p>" & R("シャーベット") & mark & "</w:p>" & P("シャーベットの作り方") & P("用語索引") & "<w:p/>" &
+            P("シャーベット, 1") & last)
+        Dim xe = "<w:r><w:fldChar w:fldCharType=""begin""/></w:r><w:r><w:instrText xml:space=""preserve""> XE ""シャーベット"" \y ""しゃーべっと"" </w:instrText></w:r>" &
+            "<w:r><w:fldChar w:fldCharType=""end""/></w:r>"
+        Dim answer = doc(xe, "<w:p/>")
         Assert.True(Verify(Of Verifier4_1_4)(answer))
-        Assert.False(Verify(Of Verifier4_1_4)(doc(""), answer))
+        Assert.False(Verify(Of Verifier4_1_4)(doc("", "<w:p/>"), answer))
+        Assert.True(Verify(Of Verifier4_1_4)(doc(xe, "")))
     End Sub
 
     <Fact>
@@ -225,16 +227,17 @@ Public Class Exam4VerifierTests
 
     <Fact>
     Public Sub Verifier4_4_5_TableOfFigures()
-        Dim doc = Function(figures As String(), tabs As String) Docx(P("画像の一覧") & String.Concat(figures.Select(
-            Function(f) "<w:p><w:pPr>" & tabs & "<w:rPr/></w:pPr><w:hyperlink w:anchor=""_Toc1"">" & R(f & vbTab & "1") & "</w:hyperlink></w:p>")) & "<w:p/>")
+        Dim doc = Function(figures As String(), tabs As String, last As String) Docx(P("画像の一覧") & String.Concat(figures.Select(
+            Function(f) "<w:p><w:pPr>" & tabs & "<w:rPr/></w:pPr><w:hyperlink w:anchor=""_Toc1"">" & R(f & vbTab & "1") & "</w:hyperlink></w:p>")) & last)
         Dim captions = {"図 1：お茶の木", "図 2：お茶農家の年間の作業", "図 3：生成後のお茶の木", "図 4：お茶の入れ方"}
-        Dim answer = doc(captions, "")
+        Dim answer = doc(captions, "", "<w:p/>")
         Assert.True(Verify(Of Verifier4_4_5)(answer))
+        Assert.True(Verify(Of Verifier4_4_5)(doc(captions, "", "")))
         Assert.True(Verify(Of Verifier4_4_5)(answer, mode:=TestMode.Home))
-        Dim swapped = doc({"図 2：お茶農家の年間の作業", "図 1：お茶の木", "図 3：生成後のお茶の木", "図 4：お茶の入れ方"}, "")
+        Dim swapped = doc({"図 2：お茶農家の年間の作業", "図 1：お茶の木", "図 3：生成後のお茶の木", "図 4：お茶の入れ方"}, "", "<w:p/>")
         Assert.False(Verify(Of Verifier4_4_5)(swapped, answer))
         Assert.False(Verify(Of Verifier4_4_5)(swapped, answer, TestMode.Home))
-        Assert.False(VerifyWithoutError(Of Verifier4_4_5)(doc(captions, "<w:tabs><w:tab w:val=""right"" w:leader=""dot"" w:pos=""8494""/></w:tabs>"), answer))
+        Assert.False(VerifyWithoutError(Of Verifier4_4_5)(doc(captions, "<w:tabs><w:tab w:val=""right"" w:leader=""dot"" w:pos=""8494""/></w:tabs>", "<w:p/>"), answer))
     End Sub
 
     <Fact>
