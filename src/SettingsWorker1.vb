@@ -25,7 +25,7 @@ Public Class SettingsWorker1
     Private Shared _userValues As Values
     Private Shared _workValues As Values
 
-    Protected Overrides ReadOnly Property IngoreBuildinBlockFileName() As String
+    Protected Overrides ReadOnly Property IgnoreBuildingBlocksFileName() As String
         Get
             Return BuildingBlocksFileName
         End Get
@@ -34,13 +34,13 @@ Public Class SettingsWorker1
     Protected Overrides Sub BackupSettingsInner(ByVal mode As AbstractSettingsWorker.RestoreMode)
         ' The base class backs up the files first, then the registry value is read.
         MyBase.BackupSettingsInner(mode)
-        Dim accessVomInfo As RegistoryInfo(Of Integer) = WordRegistry(Of Integer).AccessVBOM.GetRegistoryInfo
-        Dim bakupValues As Values = New Values With {.AccessVBOM = accessVomInfo.Value}
+        Dim accessVbomInfo As RegistoryInfo(Of Integer) = WordRegistry(Of Integer).AccessVBOM.GetRegistoryInfo
+        Dim backupValues As Values = New Values With {.AccessVBOM = accessVbomInfo.Value}
         Select Case mode
             Case AbstractSettingsWorker.RestoreMode.User
-                _userValues = bakupValues
+                _userValues = backupValues
             Case AbstractSettingsWorker.RestoreMode.Work
-                _workValues = bakupValues
+                _workValues = backupValues
         End Select
     End Sub
 
@@ -65,17 +65,17 @@ Public Class SettingsWorker1
 
     Protected Overrides Sub RestoreSettingsInner(ByVal mode As AbstractSettingsWorker.RestoreMode)
         MyBase.RestoreSettingsInner(mode)
-        Dim bakupValues As Values = Nothing
+        Dim backupValues As Values = Nothing
         Select Case mode
             Case AbstractSettingsWorker.RestoreMode.User
-                bakupValues = _userValues
+                backupValues = _userValues
             Case AbstractSettingsWorker.RestoreMode.Work
-                bakupValues = _workValues
+                backupValues = _workValues
         End Select
         ' If there is no backup for this mode, the registry is left as it is, although the
         ' base file restore above has already run.
-        If bakupValues Is Nothing Then Exit Sub
-        Dim vbomValue As Integer = bakupValues.AccessVBOM
+        If backupValues Is Nothing Then Exit Sub
+        Dim vbomValue As Integer = backupValues.AccessVBOM
         WordRegistry(Of Integer).AccessVBOM.SetValueToRegistry(vbomValue)
     End Sub
 End Class

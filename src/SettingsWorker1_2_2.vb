@@ -10,7 +10,7 @@ Public Class SettingsWorker1_2_2
 
     Private Const BuildingBlocksFileName As String = "Built-In Building Blocks.dotx"
 
-    Protected ReadOnly Property IngoreBuildinBlockFileName As String
+    Protected ReadOnly Property IgnoreBuildingBlocksFileName As String
         Get
             Return BuildingBlocksFileName
         End Get
@@ -44,9 +44,9 @@ Public Class SettingsWorker1_2_2
 
         Select Case mode
             Case RestoreMode.User
-                BackupDirectory(targetPath, IngoreBuildinBlockFileName)
+                BackupDirectory(targetPath, IgnoreBuildingBlocksFileName)
             Case RestoreMode.Work
-                BackupWorkDirectory(targetPath, IngoreBuildinBlockFileName)
+                BackupWorkDirectory(targetPath, IgnoreBuildingBlocksFileName)
         End Select
 
     End Sub
@@ -64,7 +64,7 @@ Public Class SettingsWorker1_2_2
 
         Dim targetPath As DirectoryInfo = GetRoamingBuildingBlocksPath("16")
 
-        RestoreDirectory(backPath, targetPath, IngoreBuildinBlockFileName)
+        RestoreDirectory(backPath, targetPath, IgnoreBuildingBlocksFileName)
     End Sub
 
     ''' <summary>

@@ -15,7 +15,7 @@ Public Class SettingsWorker1_2_4
 	''' </summary>
 	Private Const BuildingBlocksFileName As String = "Built-In Building Blocks.dotx"
 
-	Protected ReadOnly Property IngoreBuildinBlockFileName As String
+	Protected ReadOnly Property IgnoreBuildingBlocksFileName As String
 		Get
 			Return BuildingBlocksFileName
 		End Get
@@ -60,9 +60,9 @@ Public Class SettingsWorker1_2_4
 		' backs up nothing.
 		Select Case mode
 			Case RestoreMode.User
-				BackupDirectory(target, IngoreBuildinBlockFileName)
+				BackupDirectory(target, IgnoreBuildingBlocksFileName)
 			Case RestoreMode.Work
-				BackupWorkDirectory(target, IngoreBuildinBlockFileName)
+				BackupWorkDirectory(target, IgnoreBuildingBlocksFileName)
 		End Select
 
 	End Sub
@@ -84,7 +84,7 @@ Public Class SettingsWorker1_2_4
 		End Select
 		' 戻す先のフォルダ
 		Dim restoreTo As DirectoryInfo = GetRoamingBuildingBlocksPath("16")
-		RestoreDirectory(backUp, restoreTo, IngoreBuildinBlockFileName)
+		RestoreDirectory(backUp, restoreTo, IgnoreBuildingBlocksFileName)
 	End Sub
 
 	''' <summary>

@@ -32,7 +32,7 @@ Public Class SettingsWorker1_2_5
 
 #Region " Properties "
 
-    Protected ReadOnly Property IngoreBuildinBlockFileName As String
+    Protected ReadOnly Property IgnoreBuildingBlocksFileName As String
         Get
             Return BuildingBlocksFileName
         End Get
@@ -127,9 +127,9 @@ Public Class SettingsWorker1_2_5
         Dim targetPath As DirectoryInfo = GetRoamingBuildingBlocksPath("16")
         Select Case mode
             Case RestoreMode.User
-                BackupDirectory(targetPath, IngoreBuildinBlockFileName)
+                BackupDirectory(targetPath, IgnoreBuildingBlocksFileName)
             Case RestoreMode.Work
-                BackupWorkDirectory(targetPath, IngoreBuildinBlockFileName)
+                BackupWorkDirectory(targetPath, IgnoreBuildingBlocksFileName)
         End Select
     End Sub
 
@@ -144,7 +144,7 @@ Public Class SettingsWorker1_2_5
 
         Dim targetPath As DirectoryInfo = GetRoamingBuildingBlocksPath("16")
 
-        RestoreDirectory(backPath, targetPath, IngoreBuildinBlockFileName)
+        RestoreDirectory(backPath, targetPath, IgnoreBuildingBlocksFileName)
     End Sub
 
     ''' <summary>

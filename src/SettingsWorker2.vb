@@ -20,7 +20,7 @@ Public Class SettingsWorker2
 #Region " Fields "
 
     ''' <summary>
-    ''' This is returned by the overridden IngoreBuildinBlockFileName in place of the base's name.
+    ''' This is returned by the overridden IgnoreBuildingBlocksFileName in place of the base's name.
     ''' </summary>
     Private Const BuildingBlocksFileName As String = "Building Blocks_Mogi2.dotx"
 
@@ -31,7 +31,7 @@ Public Class SettingsWorker2
 
 #Region " Properties "
 
-    Protected Overrides ReadOnly Property IngoreBuildinBlockFileName As String
+    Protected Overrides ReadOnly Property IgnoreBuildingBlocksFileName As String
         Get
             Return BuildingBlocksFileName
         End Get

@@ -9,7 +9,7 @@ Public Class SettingsWorker3
     Inherits SettingsWorkerBase
 
     ''' <summary>
-    ''' Exam template file name. IngoreBuildinBlockFileName hands it to the base class as the
+    ''' Exam template file name. IgnoreBuildingBlocksFileName hands it to the base class as the
     ''' building-block file to leave out.
     ''' </summary>
     Const BuildingBlocksFileName As String = "Building Blocks_Mogi3.dotx"
@@ -17,7 +17,7 @@ Public Class SettingsWorker3
     ''' Theme file removed on restore, both from the path FileUtility.ResourceFileInDocument
     ''' gives and from the roaming Document Themes folder.
     ''' </summary>
-    Const ThemaFileName As String = "卒業論文.thmx"
+    Const ThemeFileName As String = "卒業論文.thmx"
 
     ''' <summary>
     ''' ユーザーの Word 設定を一時保存します。
@@ -34,7 +34,7 @@ Public Class SettingsWorker3
     ''' 処理対象から除外するビルディングブロックのファイル名を取得します。
     ''' </summary>
     ''' <remarks></remarks>
-    Protected Overrides ReadOnly Property IngoreBuildinBlockFileName As String
+    Protected Overrides ReadOnly Property IgnoreBuildingBlocksFileName As String
         Get
             Return BuildingBlocksFileName
         End Get
@@ -130,11 +130,11 @@ Public Class SettingsWorker3
         WordRegistry(Of Integer).DeveloperTools.SetValueToRegistry(values.DeveloperTools)
         WordRegistry(Of Integer).RevModeBalloons.SetValueToRegistry(values.RevModeBalloons)
 
-        Dim FullFileName As String = ThemaFileName
+        Dim fileName As String = ThemeFileName
 
         ' Each delete checks existence first, so a missing file or folder is not an error.
-        deleteDocFile(FullFileName)
-        deleteTargetFile(GetRoamingThemePath().FullName, FullFileName)
+        deleteDocFile(fileName)
+        deleteTargetFile(GetRoamingThemePath().FullName, fileName)
     End Sub
 
     ''' <summary>
@@ -158,12 +158,12 @@ Public Class SettingsWorker3
     ''' <summary>
     ''' ターゲットファイルを削除します
     ''' </summary>
-    ''' <param name="TargetFilePath">対象フォルダのパス</param>
+    ''' <param name="TargetFolderPath">対象フォルダのパス</param>
     ''' <param name="SubDocFileName">対象の削除するファイル名</param>
     ''' <remarks></remarks>
-    Protected Sub deleteTargetFile(ByVal TargetFilePath As String, ByVal SubDocFileName As String)
+    Protected Sub deleteTargetFile(ByVal TargetFolderPath As String, ByVal SubDocFileName As String)
         'テーマファイルを削除します。
-        Dim file As New FileInfo(Path.Combine(TargetFilePath, SubDocFileName))
+        Dim file As New FileInfo(Path.Combine(TargetFolderPath, SubDocFileName))
         If file.Exists Then
             Try
                 file.Delete()
@@ -216,7 +216,7 @@ Public Class SettingsWorker3_1_4
     ''' 処理対象から除外するビルディングブロックのファイル名を取得します。
     ''' </summary>
     ''' <remarks></remarks>
-    Protected ReadOnly Property IngoreBuildinBlockFileName As String
+    Protected ReadOnly Property IgnoreBuildingBlocksFileName As String
         Get
             Return BuildingBlocksFileName
         End Get
@@ -258,9 +258,9 @@ Public Class SettingsWorker3_1_4
         Dim buildingBlocksTypeFolder As DirectoryInfo = GetRoamingBuildingBlocksPath("16")
         Select Case mode
             Case AbstractSettingsWorker.RestoreMode.User
-                BackupDirectory(buildingBlocksTypeFolder, IngoreBuildinBlockFileName) 'ver3 無視してバックアップ
+                BackupDirectory(buildingBlocksTypeFolder, IgnoreBuildingBlocksFileName) 'ver3 無視してバックアップ
             Case AbstractSettingsWorker.RestoreMode.Work
-                BackupWorkDirectory(buildingBlocksTypeFolder, IngoreBuildinBlockFileName) 'ver3 全てバックアップ
+                BackupWorkDirectory(buildingBlocksTypeFolder, IgnoreBuildingBlocksFileName) 'ver3 全てバックアップ
         End Select
     End Sub
 
@@ -278,7 +278,7 @@ Public Class SettingsWorker3_1_4
         ' Only User and Work assign backupPath, and RestoreDirectory needs it set, so mode
         ' must be one of those two.
         Dim runWordPath As DirectoryInfo = GetRoamingBuildingBlocksPath("16")
-        RestoreDirectory(backupPath, runWordPath, IngoreBuildinBlockFileName) 'ver3 指定したファイルを除いてバックアップフォルダから復元
+        RestoreDirectory(backupPath, runWordPath, IgnoreBuildingBlocksFileName) 'ver3 指定したファイルを除いてバックアップフォルダから復元
     End Sub
 
     ''' <summary>

@@ -14,7 +14,7 @@ Public Class SettingsWorker3_1_5
     ''' 処理対象から除外するビルディングブロックのファイル名を取得します。
     ''' </summary>
     ''' <remarks></remarks>
-    Protected ReadOnly Property IngoreBuildinBlockFileName As String
+    Protected ReadOnly Property IgnoreBuildingBlocksFileName As String
         Get
             Return BuildingBlocksFileName
         End Get
@@ -60,9 +60,9 @@ Public Class SettingsWorker3_1_5
         Dim buildingBlocksTypeFolder As DirectoryInfo = GetRoamingBuildingBlocksPath("16")
         Select Case mode
             Case AbstractSettingsWorker.RestoreMode.User
-                BackupDirectory(buildingBlocksTypeFolder, IngoreBuildinBlockFileName)
+                BackupDirectory(buildingBlocksTypeFolder, IgnoreBuildingBlocksFileName)
             Case AbstractSettingsWorker.RestoreMode.Work
-                BackupWorkDirectory(buildingBlocksTypeFolder, IngoreBuildinBlockFileName)
+                BackupWorkDirectory(buildingBlocksTypeFolder, IgnoreBuildingBlocksFileName)
         End Select
     End Sub
 
@@ -79,7 +79,7 @@ Public Class SettingsWorker3_1_5
         End Select
         Dim runWordPath As DirectoryInfo = GetRoamingBuildingBlocksPath("16")
         ' backupPath is set only for User and Work, so no other mode should reach this call.
-        RestoreDirectory(backupPath, runWordPath, IngoreBuildinBlockFileName)
+        RestoreDirectory(backupPath, runWordPath, IgnoreBuildingBlocksFileName)
     End Sub
 
     ''' <summary>

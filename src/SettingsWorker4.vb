@@ -28,7 +28,7 @@ Public Class SettingsWorker4
     ''' 処理対象から除外するビルディングブロックのファイル名を取得します。
     ''' </summary>
     ''' <remarks></remarks>
-    Protected Overrides ReadOnly Property IngoreBuildinBlockFileName As String
+    Protected Overrides ReadOnly Property IgnoreBuildingBlocksFileName As String
         Get
             ' Handed to the base class as the building-block file to leave out.
             Return BuildingBlocksFileName

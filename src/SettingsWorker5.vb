@@ -9,16 +9,16 @@ Public Class SettingsWorker5
 
     ''' <summary>
     ''' Kept in place by the backup and restore of the base class, because
-    ''' IngoreBuildinBlockFileName returns this name.
+    ''' IgnoreBuildingBlocksFileName returns this name.
     ''' </summary>
     Private Const BuildingBlocksFileName As String = "Building Blocks_Mogi5.dotx"
-    Private Const ThemaFileName As String = "イベント.thmx"
+    Private Const ThemeFileName As String = "イベント.thmx"
 
     ''' <summary>
     ''' 除外ビルディング ブロック ファイル名
     ''' </summary>
     ''' <returns></returns>
-    Protected Overrides ReadOnly Property IngoreBuildinBlockFileName As String
+    Protected Overrides ReadOnly Property IgnoreBuildingBlocksFileName As String
         Get
             Return BuildingBlocksFileName
         End Get
@@ -34,13 +34,13 @@ Public Class SettingsWorker5
 
         'レジストリ対応 '201606
         'レジストリに対するバックアップ
-        Dim RegValueParam1 = WordRegistry(Of Integer).AccessVBOM.GetRegistoryInfo()
-        Dim RegValueParam2 = WordRegistry(Of Integer).DeveloperTools.GetRegistoryInfo()
-        Dim RegValueParam3 = WordRegistry(Of Integer).RevModeBalloons.GetRegistoryInfo()
+        Dim rAccessVBOM = WordRegistry(Of Integer).AccessVBOM.GetRegistoryInfo()
+        Dim rDeveloperTools = WordRegistry(Of Integer).DeveloperTools.GetRegistoryInfo()
+        Dim rRevModeBalloons = WordRegistry(Of Integer).RevModeBalloons.GetRegistoryInfo()
 
         ' This is one snapshot for each mode. A second backup in the same mode replaces the
         ' earlier snapshot.
-        Dim registryValues As New Values With {.AccessVBOM = RegValueParam1.Value, .DeveloperTools = RegValueParam2.Value, .RevModeBalloons = RegValueParam3.Value}
+        Dim registryValues As New Values With {.AccessVBOM = rAccessVBOM.Value, .DeveloperTools = rDeveloperTools.Value, .RevModeBalloons = rRevModeBalloons.Value}
 
         ' A mode other than User or Work leaves both snapshots unchanged.
         Select Case mode
@@ -104,8 +104,8 @@ Public Class SettingsWorker5
 
         ' The theme is deleted from the path given by ResourceFileInDocument and from the roaming
         ' theme folder, so neither copy remains after the session.
-        deleteThemeFile(ThemaFileName)
-        deleteTargetFile(GetRoamingThemePath.FullName, ThemaFileName)
+        deleteThemeFile(ThemeFileName)
+        deleteTargetFile(GetRoamingThemePath.FullName, ThemeFileName)
 
     End Sub
 
@@ -126,15 +126,15 @@ Public Class SettingsWorker5
     End Sub
 
     ''' <summary>
-    ''' Same rule as deleteThemeFile, but for TargetFilePath\SubDocFileName. For example,
+    ''' Same rule as deleteThemeFile, but for TargetFolderPath\SubDocFileName. For example,
     ''' "...\Document Themes" plus the theme name.
     ''' </summary>
-    Protected Sub deleteTargetFile(ByVal TargetFilePath As String, ByVal SubDocFileName As String)
-        Dim resourceFileInfo As IO.FileInfo = New IO.FileInfo(IO.Path.Combine(TargetFilePath, SubDocFileName))
+    Protected Sub deleteTargetFile(ByVal TargetFolderPath As String, ByVal SubDocFileName As String)
+        Dim targetFileInfo As IO.FileInfo = New IO.FileInfo(IO.Path.Combine(TargetFolderPath, SubDocFileName))
 
-        If resourceFileInfo.Exists Then
+        If targetFileInfo.Exists Then
             Try
-                resourceFileInfo.Delete()
+                targetFileInfo.Delete()
             Catch ex As IO.IOException
             End Try
         End If
@@ -179,11 +179,11 @@ Public Class SettingsWorker5_3_4
     Inherits AbstractSettingsWorker
     Protected Overrides Sub BackupSettingsInner(ByVal mode As AbstractSettingsWorker.RestoreMode)
 
-        Dim RegValueParam1 = WordRegistry(Of Integer).VBAWarnings.GetRegistoryInfo()
+        Dim rVBAWarnings = WordRegistry(Of Integer).VBAWarnings.GetRegistoryInfo()
 
         ' The snapshot is kept per mode in Shared fields, so it outlives the instance that took
         ' it.
-        Dim registryValues As New Values With {.VBAWarnings = RegValueParam1.Value}
+        Dim registryValues As New Values With {.VBAWarnings = rVBAWarnings.Value}
 
         Select Case mode
             Case AbstractSettingsWorker.RestoreMode.User
@@ -250,10 +250,10 @@ End Class
 Public Class SettingsWorker5_4_3
     Inherits AbstractSettingsWorker
     Protected Overrides Sub BackupSettingsInner(ByVal mode As AbstractSettingsWorker.RestoreMode)
-        Dim RegValueParam1 = WordRegistry(Of Integer).AutosaveInterval.GetRegistoryInfo()
-        Dim RegValueParam2 = WordRegistry(Of Integer).KeepUnsavedChanges.GetRegistoryInfo()
+        Dim rAutosaveInterval = WordRegistry(Of Integer).AutosaveInterval.GetRegistoryInfo()
+        Dim rKeepUnsavedChanges = WordRegistry(Of Integer).KeepUnsavedChanges.GetRegistoryInfo()
 
-        Dim registryValues As New Values With {.AutosaveInterval = RegValueParam1.Value, .KeepUnsavedChanges = RegValueParam2.Value}
+        Dim registryValues As New Values With {.AutosaveInterval = rAutosaveInterval.Value, .KeepUnsavedChanges = rKeepUnsavedChanges.Value}
 
         Select Case mode
             Case AbstractSettingsWorker.RestoreMode.User
@@ -330,7 +330,7 @@ Public Class SettingsWorker5_5_3
     ''' <summary>
     ''' This file is never deleted during backup and never copied back during restore.
     ''' </summary>
-    Protected ReadOnly Property IngoreBuildinBlockFileName As String
+    Protected ReadOnly Property IgnoreBuildingBlocksFileName As String
         Get
             Return BuildingBlocksFileName
         End Get
@@ -362,9 +362,9 @@ Public Class SettingsWorker5_5_3
 
         Select Case mode
             Case AbstractSettingsWorker.RestoreMode.User
-                BackupDirectory(target, IngoreBuildinBlockFileName)
+                BackupDirectory(target, IgnoreBuildingBlocksFileName)
             Case AbstractSettingsWorker.RestoreMode.Work
-                BackupWorkDirectory(target, IngoreBuildinBlockFileName)
+                BackupWorkDirectory(target, IgnoreBuildingBlocksFileName)
         End Select
     End Sub
 
@@ -387,7 +387,7 @@ Public Class SettingsWorker5_5_3
 
         ' Existing files are cleared first, because FileInfo.CopyTo without overwrite throws
         ' IOException for an existing name.
-        RestoreDirectory(backupDirectoryInfo, restoreDirectoryInfo, IngoreBuildinBlockFileName)
+        RestoreDirectory(backupDirectoryInfo, restoreDirectoryInfo, IgnoreBuildingBlocksFileName)
     End Sub
 
     ''' <summary>

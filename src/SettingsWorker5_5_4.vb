@@ -19,7 +19,7 @@ Public Class SettingsWorker5_5_4
     ''' 無視ファイル名
     ''' </summary>
     ''' <returns></returns>
-    Protected ReadOnly Property IngoreBuildinBlockFileName As String
+    Protected ReadOnly Property IgnoreBuildingBlocksFileName As String
         Get
             Return BuildingBlocksFileName
         End Get
@@ -85,9 +85,9 @@ Public Class SettingsWorker5_5_4
         ' Modes other than Before and Work fall through and back up nothing.
         Select Case mode
             Case AbstractSettingsWorker.RestoreMode.Before
-                BackupDirectory(backupTarget, IngoreBuildinBlockFileName)
+                BackupDirectory(backupTarget, IgnoreBuildingBlocksFileName)
             Case AbstractSettingsWorker.RestoreMode.Work
-                BackupWorkDirectory(backupTarget, IngoreBuildinBlockFileName)
+                BackupWorkDirectory(backupTarget, IgnoreBuildingBlocksFileName)
         End Select
     End Sub
 
@@ -111,7 +111,7 @@ Public Class SettingsWorker5_5_4
         End Select
 
         Dim restoreTarget As DirectoryInfo = GetRoamingBuildingBlocksPath("16")
-        RestoreDirectory(BackupPath, restoreTarget, IngoreBuildinBlockFileName)
+        RestoreDirectory(BackupPath, restoreTarget, IgnoreBuildingBlocksFileName)
     End Sub
 
 
@@ -132,9 +132,9 @@ Public Class SettingsWorker5_5_4
         End If
 
         ' ROAMINGフォルダーを取得
-        Dim userProfileFolder As DirectoryInfo = New DirectoryInfo(System.Environment.GetFolderPath(System.Environment.SpecialFolder.ApplicationData))
+        Dim roamingFolder As DirectoryInfo = New DirectoryInfo(System.Environment.GetFolderPath(System.Environment.SpecialFolder.ApplicationData))
 
-        Dim buildingBlocksFolder As DirectoryInfo = New DirectoryInfo(Path.Combine(userProfileFolder.FullName, subPath))
+        Dim buildingBlocksFolder As DirectoryInfo = New DirectoryInfo(Path.Combine(roamingFolder.FullName, subPath))
 
         Return buildingBlocksFolder
     End Function

@@ -15,13 +15,13 @@ Public MustInherit Class SettingsWorkerBase
     ''' Restore finds the backup copy by this name, because GetNormalDotmInfo is built from the
     ''' same constant.
     ''' </summary>
-    Private Const NomalDotFileName As String = "Normal.dotm"
+    Private Const NormalDotmFileName As String = "Normal.dotm"
 
     ''' <summary>
     ''' Name of the one building-block file that backup leaves in the live folder and restore
     ''' never brings back. Each derived class supplies its own.
     ''' </summary>
-    Protected MustOverride ReadOnly Property IngoreBuildinBlockFileName As String
+    Protected MustOverride ReadOnly Property IgnoreBuildingBlocksFileName As String
 
     ''' <summary>
     ''' Each item is copied to its own name under GetBackupPath ("Normal.dotm", "Theme Colors",
@@ -63,7 +63,7 @@ Public MustInherit Class SettingsWorkerBase
         '◆バックアップ対象
 
         'Normal.dotm
-        ResotreNormaldotm()
+        RestoreNormaldotm()
         'Theme Colors
         RestoreThemeColors()
         'Theme Fonts
@@ -85,7 +85,7 @@ Public MustInherit Class SettingsWorkerBase
         Dim target As DirectoryInfo = GetRoamingBuildingBlocksPath("16")
         ' The excluded file is copied like the others but is the only top-level file left in
         ' the live folder afterwards.
-        BackupDirectory(target, IngoreBuildinBlockFileName)
+        BackupDirectory(target, IgnoreBuildingBlocksFileName)
     End Sub
 
     ''' <summary>
@@ -103,7 +103,7 @@ Public MustInherit Class SettingsWorkerBase
             End If
             ' Any failure is logged as a warning and not rethrown, so it never stops the
             ' caller.
-            RestoreDirectory(backUp, restoreTo, IngoreBuildinBlockFileName)
+            RestoreDirectory(backUp, restoreTo, IgnoreBuildingBlocksFileName)
         Catch ex As Exception
             'MosWin2016のBuilding Blocksは無視するので、ログをワーニングに変更(2018.10.16 MosWin2016とコードが異なるため)
             LogUtility.WriteEntry(System.Reflection.MethodBase.GetCurrentMethod, "Building Blocksのリストア先が見つかりません。", Diagnostics.TraceEventType.Warning)
@@ -143,7 +143,7 @@ Public MustInherit Class SettingsWorkerBase
         Try
             Dim normalDotm As FileInfo = GetNormalDotmInfo()
             ' The backup copy keeps the live file name, so restore can find it by
-            ' NomalDotFileName.
+            ' NormalDotmFileName.
             Dim normalDotmBak As String = Path.Combine(MyBase.GetBackupPath.FullName, normalDotm.Name)
             Dim info As FileInfo = New FileInfo(normalDotmBak)
             'バックアップフォルダにファイルがあれば（前回のバックアップデータ）上書きしない
@@ -163,9 +163,9 @@ Public MustInherit Class SettingsWorkerBase
     '''Normal.dotmのリストア
     ''' </summary>
     ''' <remarks></remarks>
-    Private Sub ResotreNormaldotm()
+    Private Sub RestoreNormaldotm()
         Try
-            Dim normalDotmBakup As FileInfo = New FileInfo(Path.Combine(MyBase.GetBackupPath.FullName, NomalDotFileName))
+            Dim normalDotmBackup As FileInfo = New FileInfo(Path.Combine(MyBase.GetBackupPath.FullName, NormalDotmFileName))
             Dim restoreFile As FileInfo = GetNormalDotmInfo()
             'htm = http://www.atmarkit.co.jp/ait/articles/0801/21/news080_2.html
             If restoreFile.Exists Then
@@ -173,10 +173,10 @@ Public MustInherit Class SettingsWorkerBase
                 ' the restore leaves no Normal.dotm at all.
                 restoreFile.Delete()
             End If
-            If normalDotmBakup.Exists Then
+            If normalDotmBackup.Exists Then
                 ' This copies rather than moves, so the backup stays in place and a later
                 ' restore can use it again.
-                normalDotmBakup.CopyTo(GetNormalDotmInfo.FullName, True)
+                normalDotmBackup.CopyTo(GetNormalDotmInfo.FullName, True)
             End If
         Catch ex As IOException
             LogUtility.WriteException(ex, TraceEventType.Error, "normalDotm restore")
@@ -192,7 +192,7 @@ Public MustInherit Class SettingsWorkerBase
         ' htm = http://msdn.microsoft.com/ja-jp/library/office/ff744433.aspx
         ' ローミングプロファイル
         'C:\Users\スタッフ１\AppData\Roaming\Microsoft\Templates
-        Dim normalDotm As FileInfo = New FileInfo(Path.Combine(GetTemplatePath.FullName, NomalDotFileName))
+        Dim normalDotm As FileInfo = New FileInfo(Path.Combine(GetTemplatePath.FullName, NormalDotmFileName))
         Return normalDotm
     End Function
 
@@ -388,8 +388,8 @@ Public MustInherit Class SettingsWorkerBase
     Private Shared Function GetTemplatePath() As DirectoryInfo
         Dim roamingSettingRoot As DirectoryInfo = New DirectoryInfo(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData))
         ' Normal.dotm sits directly in this folder, and the theme folders are below it.
-        Dim documentPath As DirectoryInfo = New DirectoryInfo(Path.Combine(roamingSettingRoot.FullName, "Microsoft\Templates"))
-        Return documentPath
+        Dim templatePath As DirectoryInfo = New DirectoryInfo(Path.Combine(roamingSettingRoot.FullName, "Microsoft\Templates"))
+        Return templatePath
     End Function
 
 
