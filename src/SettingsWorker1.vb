@@ -75,7 +75,6 @@ Public Class SettingsWorker1
         ' If there is no backup for this mode, the registry is left as it is, although the
         ' base file restore above has already run.
         If backupValues Is Nothing Then Exit Sub
-        Dim vbomValue As Integer = backupValues.AccessVBOM
-        WordRegistry(Of Integer).AccessVBOM.SetValueToRegistry(vbomValue)
+        WordRegistry(Of Integer).AccessVBOM.SetValueToRegistry(backupValues.AccessVBOM)
     End Sub
 End Class

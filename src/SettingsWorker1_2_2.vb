@@ -80,8 +80,7 @@ Public Class SettingsWorker1_2_2
         End If
 
         Dim roamingFolder As DirectoryInfo = New DirectoryInfo(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData))
-        Dim folderToUse As DirectoryInfo = New DirectoryInfo(Path.Combine(roamingFolder.FullName, targetFolderName))
-        Return folderToUse
+        Return New DirectoryInfo(Path.Combine(roamingFolder.FullName, targetFolderName))
 
     End Function
 

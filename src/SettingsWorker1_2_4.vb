@@ -100,8 +100,7 @@ Public Class SettingsWorker1_2_4
 			Return Nothing
 		End If
 		Dim roamingSettingRoot As DirectoryInfo = New DirectoryInfo(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData))
-		Dim target As DirectoryInfo = New DirectoryInfo(Path.Combine(roamingSettingRoot.FullName, subPath))
-		Return target
+		Return New DirectoryInfo(Path.Combine(roamingSettingRoot.FullName, subPath))
 	End Function
 
 

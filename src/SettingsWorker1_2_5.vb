@@ -158,8 +158,7 @@ Public Class SettingsWorker1_2_5
             Return Nothing
         End If
         Dim roamingFolder As DirectoryInfo = New DirectoryInfo(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData))
-        Dim folderToUse As DirectoryInfo = New DirectoryInfo(Path.Combine(roamingFolder.FullName, targetFolderName))
-        Return folderToUse
+        Return New DirectoryInfo(Path.Combine(roamingFolder.FullName, targetFolderName))
     End Function
 
     Private Sub BackupDirectory(ByVal target As DirectoryInfo, ByVal ignoreFileName As String)

@@ -179,8 +179,7 @@ Public Class SettingsWorker3
     ''' </summary>
     Private Shared Function GetRoamingThemePath() As DirectoryInfo
         Dim roaming As New DirectoryInfo(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData))
-        Dim themePath As New DirectoryInfo(Path.Combine(roaming.FullName, "Microsoft\Templates\Document Themes"))
-        Return themePath
+        Return New DirectoryInfo(Path.Combine(roaming.FullName, "Microsoft\Templates\Document Themes"))
     End Function
 
 #End Region
@@ -293,9 +292,7 @@ Public Class SettingsWorker3_1_4
 
         'フォルダのパスを組み立てます。
         Dim appData As New DirectoryInfo(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData))
-        Dim theFolder As New DirectoryInfo(Path.Combine(appData.FullName, folder))
-
-        Return theFolder
+        Return New DirectoryInfo(Path.Combine(appData.FullName, folder))
     End Function
 
     ''' <summary>

@@ -94,9 +94,7 @@ Public Class SettingsWorker3_1_5
 
         'フォルダのパスを組み立てます。
         Dim appData As New DirectoryInfo(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData))
-        Dim theFolder As New DirectoryInfo(Path.Combine(appData.FullName, folder))
-
-        Return theFolder
+        Return New DirectoryInfo(Path.Combine(appData.FullName, folder))
     End Function
 
     ''' <summary>

@@ -163,9 +163,7 @@ Public Class SettingsWorker5
     Private Shared Function GetRoamingThemePath() As IO.DirectoryInfo
 
         Dim roamingDirectoryInfo As New IO.DirectoryInfo(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData))
-        Dim directoryInfo As New IO.DirectoryInfo(IO.Path.Combine(roamingDirectoryInfo.FullName, "Microsoft\Templates\Document Themes"))
-
-        Return directoryInfo
+        Return New IO.DirectoryInfo(IO.Path.Combine(roamingDirectoryInfo.FullName, "Microsoft\Templates\Document Themes"))
     End Function
 
 
@@ -403,8 +401,7 @@ Public Class SettingsWorker5_5_3
         If String.IsNullOrEmpty(subPath) Then Return Nothing
 
         Dim roamingDirectoryInfo As New IO.DirectoryInfo(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData))
-        Dim directoryInfo As New IO.DirectoryInfo(IO.Path.Combine(roamingDirectoryInfo.FullName, subPath))
-        Return directoryInfo
+        Return New IO.DirectoryInfo(IO.Path.Combine(roamingDirectoryInfo.FullName, subPath))
     End Function
 
     ''' <summary>

@@ -134,9 +134,7 @@ Public Class SettingsWorker5_5_5
         ' ROAMINGフォルダーを取得
         Dim roamingFolder As DirectoryInfo = New DirectoryInfo(System.Environment.GetFolderPath(System.Environment.SpecialFolder.ApplicationData))
 
-        Dim buildingBlocksFolder As DirectoryInfo = New DirectoryInfo(Path.Combine(roamingFolder.FullName, subPath))
-
-        Return buildingBlocksFolder
+        Return New DirectoryInfo(Path.Combine(roamingFolder.FullName, subPath))
     End Function
 
     ''' <summary>

@@ -127,8 +127,7 @@ Public MustInherit Class SettingsWorkerBase
         ' ApplicationData is the roaming folder of the user running the program, so every path
         ' built here is per user.
         Dim roamingSettingRoot As DirectoryInfo = New DirectoryInfo(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData))
-        Dim target As DirectoryInfo = New DirectoryInfo(Path.Combine(roamingSettingRoot.FullName, subPath))
-        Return target
+        Return New DirectoryInfo(Path.Combine(roamingSettingRoot.FullName, subPath))
     End Function
 
 #End Region
@@ -192,8 +191,7 @@ Public MustInherit Class SettingsWorkerBase
         ' htm = http://msdn.microsoft.com/ja-jp/library/office/ff744433.aspx
         ' ローミングプロファイル
         'C:\Users\スタッフ１\AppData\Roaming\Microsoft\Templates
-        Dim normalDotm As FileInfo = New FileInfo(Path.Combine(GetTemplatePath.FullName, NormalDotmFileName))
-        Return normalDotm
+        Return New FileInfo(Path.Combine(GetTemplatePath.FullName, NormalDotmFileName))
     End Function
 
 #End Region
@@ -231,8 +229,7 @@ Public MustInherit Class SettingsWorkerBase
         ' htm = http://msdn.microsoft.com/ja-jp/library/office/ff744433.aspx
         ' ローミングプロファイル
         Dim roamingSettingRoot As DirectoryInfo = New DirectoryInfo(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData))
-        Dim target As DirectoryInfo = New DirectoryInfo(Path.Combine(roamingSettingRoot.FullName, "Microsoft\Templates\Document Themes\Theme Colors"))
-        Return target
+        Return New DirectoryInfo(Path.Combine(roamingSettingRoot.FullName, "Microsoft\Templates\Document Themes\Theme Colors"))
     End Function
 
 
@@ -269,8 +266,7 @@ Public MustInherit Class SettingsWorkerBase
         ' htm = http://msdn.microsoft.com/ja-jp/library/office/ff744433.aspx
         ' ローミングプロファイル
         Dim roamingSettingRoot As DirectoryInfo = New DirectoryInfo(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData))
-        Dim target As DirectoryInfo = New DirectoryInfo(Path.Combine(roamingSettingRoot.FullName, "Microsoft\Templates\Document Themes\Theme Fonts"))
-        Return target
+        Return New DirectoryInfo(Path.Combine(roamingSettingRoot.FullName, "Microsoft\Templates\Document Themes\Theme Fonts"))
     End Function
 
 #End Region
@@ -307,8 +303,7 @@ Public MustInherit Class SettingsWorkerBase
         ' htm = http://msdn.microsoft.com/ja-jp/library/office/ff744433.aspx
         ' ローミングプロファイル
         Dim roamingSettingRoot As DirectoryInfo = New DirectoryInfo(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData))
-        Dim target As DirectoryInfo = New DirectoryInfo(Path.Combine(roamingSettingRoot.FullName, "Microsoft\QuickStyles"))
-        Return target
+        Return New DirectoryInfo(Path.Combine(roamingSettingRoot.FullName, "Microsoft\QuickStyles"))
     End Function
 
 #End Region
@@ -388,8 +383,7 @@ Public MustInherit Class SettingsWorkerBase
     Private Shared Function GetTemplatePath() As DirectoryInfo
         Dim roamingSettingRoot As DirectoryInfo = New DirectoryInfo(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData))
         ' Normal.dotm sits directly in this folder, and the theme folders are below it.
-        Dim templatePath As DirectoryInfo = New DirectoryInfo(Path.Combine(roamingSettingRoot.FullName, "Microsoft\Templates"))
-        Return templatePath
+        Return New DirectoryInfo(Path.Combine(roamingSettingRoot.FullName, "Microsoft\Templates"))
     End Function
 
 

@@ -90,9 +90,7 @@ Public Class Verifier1_2_1
         ' Takes the runs strictly between the two markers; with begin at index 2 and separate
         ' at 5 it yields runs 3 and 4. If separate comes first, the result is empty and the
         ' text check fails.
-        Dim runs = From r In paragraphRuns Where index < paragraphRuns.IndexOf(r) AndAlso paragraphRuns.IndexOf(r) < endIndex
-
-        Return runs
+        Return From r In paragraphRuns Where index < paragraphRuns.IndexOf(r) AndAlso paragraphRuns.IndexOf(r) < endIndex
 
     End Function
 

@@ -75,10 +75,9 @@ Public Class Verifier2_2_3
 
         end1 = iAllRuns.IndexOf(endRun)
 
-        Dim iCorrectRuns = iAllRuns.Where(Function(r)
+        Return iAllRuns.Where(Function(r)
                                               Return begin < iAllRuns.IndexOf(r) AndAlso iAllRuns.IndexOf(r) < end1
                                           End Function)
-        Return iCorrectRuns
 
     End Function
 

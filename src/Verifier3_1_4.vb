@@ -115,8 +115,7 @@ Public Class Verifier3_1_4
     ''' </summary>
     Friend Shared Function GetBuildingBlocksInfo() As FileInfo
         Dim filePath = Path.Combine(SettingsWorkerBase.GetRoamingBuildingBlocksPath("16").FullName, BuildingBlocksFileName)
-        Dim info As New FileInfo(filePath)
-        Return info
+        Return New FileInfo(filePath)
     End Function
 
 End Class

@@ -73,11 +73,9 @@ Public Class Verifier3_2_2
     Dim index_bf_separate As Integer = Runs.IndexOf(before_separate)
 
     ' Runs strictly between begin and separate, excluding both marker runs.
-    Dim runs_ As IEnumerable(Of Run) = Runs.Where(
+    Return Runs.Where(
         Function(r As Run) index_bf_start < Runs.IndexOf(r) AndAlso
                            Runs.IndexOf(r) < index_bf_separate)
-
-    Return runs_
 
   End Function
 

@@ -76,7 +76,6 @@ Public Class Verifier5_5_3
    ''' key "16". The file need not exist, and callers test Exists.
    ''' </summary>
    Friend Shared Function GetBuildingBlocksInfo() As FileInfo
-      Dim bbinfo As New FileInfo(Path.Combine(SettingsWorkerBase.GetRoamingBuildingBlocksPath("16").FullName, Verifier5_5_3.BuildingBlocksFileName))
-      Return bbinfo
+      Return New FileInfo(Path.Combine(SettingsWorkerBase.GetRoamingBuildingBlocksPath("16").FullName, Verifier5_5_3.BuildingBlocksFileName))
    End Function
 End Class

@@ -68,10 +68,8 @@ Public Class Verifier5_5_5
       Else
          Dim WorkLastRunIndex As Integer = Runs.IndexOf(WorkLastRun)
          '開始フィールドコードと区切りフィールドコードの間がフィールドコード全体
-         Dim Ranges As IEnumerable(Of Run) = Runs.Where(Function(r) ( _
+         Return Runs.Where(Function(r) ( _
                                                         WorkFirstRunIndex < Runs.IndexOf(r) AndAlso Runs.IndexOf(r) < WorkLastRunIndex))
-
-         Return Ranges
       End If
    End Function
    ' ランの文字列を取得

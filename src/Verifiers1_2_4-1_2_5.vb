@@ -117,8 +117,7 @@ Public Class Verifier1_2_4
     ''' </summary>
     Friend Shared Function GetRoamingDocumentThemesPath() As DirectoryInfo
         Dim AppData As New DirectoryInfo(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData))
-        Dim DocumentThemesPath As New DirectoryInfo(Path.Combine(AppData.FullName, "Microsoft\Templates\Document Themes"))
-        Return DocumentThemesPath
+        Return New DirectoryInfo(Path.Combine(AppData.FullName, "Microsoft\Templates\Document Themes"))
     End Function
 
 End Class

@@ -68,9 +68,7 @@ Public Class Verifier1_3_1
 
         ' Strict comparisons exclude the marker runs themselves. Example: begin at 0,
         ' instruction at 1, separate at 2 gives only run 1.
-        Dim Runs = AllRuns.Where(Function(r) IndexOfBegin < AllRuns.IndexOf(r) AndAlso AllRuns.IndexOf(r) < IndexOfSeparate)
-
-        Return Runs
+        Return AllRuns.Where(Function(r) IndexOfBegin < AllRuns.IndexOf(r) AndAlso AllRuns.IndexOf(r) < IndexOfSeparate)
     End Function
 
     Private Function GetRunsText(Runs As IEnumerable(Of Run)) As String
@@ -224,9 +222,7 @@ Public Class Verifier1_3_2
         End If
         Dim IndexOfEnd = AllRuns.IndexOf(FieldCharEndRun)
 
-        Dim Runs = AllRuns.Where(Function(r) IndexOfBegin < AllRuns.IndexOf(r) AndAlso AllRuns.IndexOf(r) < IndexOfEnd)
-
-        Return Runs
+        Return AllRuns.Where(Function(r) IndexOfBegin < AllRuns.IndexOf(r) AndAlso AllRuns.IndexOf(r) < IndexOfEnd)
     End Function
 
     Private Function GetRunsText(Runs As IEnumerable(Of Run)) As String

@@ -357,9 +357,7 @@ Public Class Verifier2_1_3
 
         Dim roamingQuickStylesDirectory As System.IO.DirectoryInfo = SettingsWorkerBase.GetRoamingQuickStylesPath()
 
-        Dim file As System.IO.FileInfo = New System.IO.FileInfo(System.IO.Path.Combine(roamingQuickStylesDirectory.FullName, FileName))
-
-        Return file.Exists
+        Return New System.IO.FileInfo(System.IO.Path.Combine(roamingQuickStylesDirectory.FullName, FileName)).Exists
     End Function
 End Class
 

@@ -233,10 +233,8 @@ Public Class Verifier2_5_4
 
         Dim idxEnd As Integer = runs.IndexOf(fieldEndItem)
 
-        Dim tgr = From r In runs
+        Return From r In runs
                   Where idxBegin < runs.IndexOf(r) AndAlso runs.IndexOf(r) < idxEnd
-
-        Return tgr
     End Function
 
     ''' <summary>

@@ -57,8 +57,7 @@ Public Class Word2013Registry(Of T)
         ' The first request creates and stores the handle. Every later request returns that
         ' same instance.
         If Not Word2013Registry(Of T).values.ContainsKey(name) Then
-            Dim val As Word2013Registry(Of T) = New Word2013Registry(Of T)(key, name)
-            Word2013Registry(Of T).values.Add(name, val)
+            Word2013Registry(Of T).values.Add(name, New Word2013Registry(Of T)(key, name))
         End If
         Return Word2013Registry(Of T).values(name)
     End Function

@@ -52,8 +52,7 @@ Public Class Word2016Registry(Of T)
         name = Word2016Registry(Of T).ToPropertyName(name)
         ' The handle is created on first use and reused after that.
         If Not Word2016Registry(Of T).values.ContainsKey(name) Then
-            Dim val As Word2016Registry(Of T) = New Word2016Registry(Of T)(key, name)
-            Word2016Registry(Of T).values.Add(name, val)
+            Word2016Registry(Of T).values.Add(name, New Word2016Registry(Of T)(key, name))
         End If
         Return Word2016Registry(Of T).values(name)
     End Function
