@@ -61,18 +61,17 @@ Public MustInherit Class AbstractWordStartupWorker
     End Sub
 
     ''' <summary>
-    ''' The watcher starts before InteropDioalogMethod, because that call blocks until the dialog is
+    ''' The watcher starts before InteropDialogMethod, because that call blocks until the dialog is
     ''' closed.
     ''' </summary>
-    Protected Sub StartInteropDioalogCloseThread(ByVal caption As String, ByVal closeDialogType As CloseDialogTypes)
+    Protected Sub StartInteropDialogCloseThread(ByVal caption As String, ByVal closeDialogType As CloseDialogTypes)
         Try
             Dim checkAndCloseThread = New Threading.Thread(AddressOf CheckAndCloseDialog)
-            Dim parameter = New CheckAndCloseDialogParameter(
+            checkAndCloseThread.Start(New CheckAndCloseDialogParameter(
                 caption,
-                closeDialogType)
-            checkAndCloseThread.Start(parameter)
+                closeDialogType))
 
-            InteropDioalogMethod()
+            InteropDialogMethod()
 
             ' The watcher keeps polling after a dialog closes, so it is aborted once the blocking
             ' call returns. Failures are logged, not rethrown.
@@ -86,11 +85,11 @@ Public MustInherit Class AbstractWordStartupWorker
     End Sub
 
     ''' <summary>
-    ''' InteropDioalogCloseを呼びだしたクラスでオーバーライドしますの処理内容を定義
+    ''' InteropDialogCloseを呼びだしたクラスでオーバーライドしますの処理内容を定義
     ''' WindowsフォームのダイアログメソッドかInteropライブラリの同期メソッドを実行します
     ''' </summary>
     ''' <remarks></remarks>
-    Protected Overridable Sub InteropDioalogMethod()
+    Protected Overridable Sub InteropDialogMethod()
 
     End Sub
 
@@ -116,45 +115,45 @@ Public MustInherit Class AbstractWordStartupWorker
     Private Sub CheckAndCloseDialog(ByVal parameterObject As Object)
         Dim parameter = DirectCast(parameterObject, CheckAndCloseDialogParameter)
         ' Polls every 100 ms until the counter passes 10000. That is 101 passes, about 10.1 s.
-        Dim maxCheckTime = 0
+        Dim elapsedCheckTime = 0
         Dim parentHandle = New IntPtr(OfficeManager.HWnd)
 
         Try
             While True
-                If maxCheckTime > 10000 Then
+                If elapsedCheckTime > 10000 Then
                     Exit While
                 End If
-                maxCheckTime += 100
+                elapsedCheckTime += 100
                 Threading.Thread.Sleep(100)
 
-                Dim handleWork As IntPtr = New IntPtr(0)
+                Dim dialogHandle As IntPtr = IntPtr.Zero
                 SyncLock lockObject
-                    If handleWork.ToInt32 = 0 Then
-                        handleWork = FindWindow(Nothing, parameter.Caption)
+                    If dialogHandle.ToInt32 = 0 Then
+                        dialogHandle = FindWindow(Nothing, parameter.Caption)
                     End If
-                    If dialogHandles.Contains(handleWork) Then
-                        handleWork = IntPtr.Zero
+                    If dialogHandles.Contains(dialogHandle) Then
+                        dialogHandle = IntPtr.Zero
                     End If
                     ' Skips Word's own main window when it carries the same caption.
-                    If handleWork.ToInt32 = parentHandle.ToInt32 Then
+                    If dialogHandle.ToInt32 = parentHandle.ToInt32 Then
                         Continue While
                     End If
 
-                    If dialogHandles.Contains(handleWork) Then
-                        handleWork = IntPtr.Zero
+                    If dialogHandles.Contains(dialogHandle) Then
+                        dialogHandle = IntPtr.Zero
                     End If
-                    If handleWork.ToInt32 = 0 Then
+                    If dialogHandle.ToInt32 = 0 Then
                         Continue While
                     End If
                     ' Recorded so the same dialog is not sent Enter or WM_CLOSE twice.
-                    dialogHandles.Add(handleWork)
+                    dialogHandles.Add(dialogHandle)
                 End SyncLock
 
                 ' ダイアログを前面にして
-                If Not SetForegroundWindow(handleWork) Then
+                If Not SetForegroundWindow(dialogHandle) Then
                     ' Dropped from dialogHandles so a later poll can retry it.
                     SyncLock lockObject
-                        dialogHandles.Remove(handleWork)
+                        dialogHandles.Remove(dialogHandle)
                     End SyncLock
                     Continue While
                 End If
@@ -167,23 +166,22 @@ Public MustInherit Class AbstractWordStartupWorker
                 If parameter.CloseDialogType = CloseDialogTypes.SendEnter Then
                     System.Windows.Forms.SendKeys.SendWait("{Enter}")
                 Else
-                    SendMessage(handleWork, 16, New IntPtr(0), New IntPtr(0))
+                    SendMessage(dialogHandle, 16, IntPtr.Zero, IntPtr.Zero)
                 End If
                 System.Windows.Forms.Application.DoEvents()
 
-                Dim handleClose As IntPtr = IntPtr.Zero
                 ' A window that still has a child is treated as not closed. It is dropped from
                 ' dialogHandles so a later poll can retry it.
-                If Not handleClose.Equals(GetWindow(handleWork, GetWindow_Cmd.GW_CHILD)) Then
-                    LogUtility.WriteEntry(MethodBase.GetCurrentMethod, String.Format("Not Closed {0}", handleWork.ToInt32.ToString), Diagnostics.TraceEventType.Information)
+                If Not IntPtr.Zero.Equals(GetWindow(dialogHandle, GetWindow_Cmd.GW_CHILD)) Then
+                    LogUtility.WriteEntry(MethodBase.GetCurrentMethod, String.Format("Not Closed {0}", dialogHandle.ToInt32.ToString), Diagnostics.TraceEventType.Information)
 
                     SyncLock lockObject
-                        dialogHandles.Remove(handleWork)
+                        dialogHandles.Remove(dialogHandle)
                     End SyncLock
                 End If
             End While
         Catch ex As Threading.ThreadAbortException
-            ' This is the expected exit when StartInteropDioalogCloseThread aborts the thread.
+            ' This is the expected exit when StartInteropDialogCloseThread aborts the thread.
             Debug.WriteLine("ダイアログ終了監視スレッドを停止")
         Catch ex As Exception
             LogUtility.WriteException(ex, Diagnostics.TraceEventType.Error, "ダイアログ終了監視スレッド実行中例外")
@@ -197,9 +195,9 @@ Public Class StartupWorker1
     Private Const ListFileName As String = "発送先リスト_bp.mdb"
     Private Const InteropDialogCaption As String = "テーブルの選択"
     Public Overrides Sub InitializeStartup()
-        ' TestMode 1 is handled as PracticeTestContent. Any other value is cast to
+        ' TestMode.Practice is handled as PracticeTestContent. Any other value is cast to
         ' RealTestContent.
-        If TestManager.Instance.CurrentTestContent.TestMode = 1 Then
+        If TestManager.Instance.CurrentTestContent.TestMode = TestMode.Practice Then
             Dim _pracContent As PracticeTestContent = DirectCast(TestManager.Instance.CurrentTestContent, PracticeTestContent)
             Dim ProjectId As String = _pracContent.CurrentTask.ProjectId.ToString
             Dim TaskNo As String = _pracContent.CurrentTask.Number.ToString
@@ -207,7 +205,7 @@ Public Class StartupWorker1
 
             ' Only project "3" gets the mail-merge data source.
             If ProjectId = "3" Then
-                SetDataDataSource()
+                SetDataSource()
                 OfficeManager.BringToFront()
                 System.Threading.Thread.Sleep(50)
             End If
@@ -216,7 +214,7 @@ Public Class StartupWorker1
             Dim ProjectId As String = _realContent.CurrentProjectId.ToString()
 
             If ProjectId = "3" Then
-                SetDataDataSource()
+                SetDataSource()
                 OfficeManager.BringToFront()
                 System.Threading.Thread.Sleep(50)
             End If
@@ -230,7 +228,7 @@ Public Class StartupWorker1
     End Sub
 
 
-    Protected Sub SetDataDataSource()
+    Protected Sub SetDataSource()
         Dim ListFileInfo As IO.FileInfo = ResourceFileInDocument(New IO.FileInfo(ListFileName))
         ' ListFileInfo.Exists = False の場合は、ファイル選択用のダイアログが表示されます。
         ' Cancelすると、メニューに戻ります。
@@ -242,15 +240,15 @@ Public Class StartupWorker1
         Dim _document As Microsoft.Office.Interop.Word.Document = _word16Manager.Application.ActiveDocument
         Dim _mailMerge As Microsoft.Office.Interop.Word.MailMerge = _document.MailMerge
         ' The document becomes a form-letter main document before OpenDataSource runs in
-        ' InteropDioalogMethod.
+        ' InteropDialogMethod.
         _mailMerge.MainDocumentType = Microsoft.Office.Interop.Word.WdMailMergeMainDocType.wdFormLetters
 
         ' The watcher presses Enter on the InteropDialogCaption dialog that OpenDataSource shows,
         ' accepting the default table.
-        StartInteropDioalogCloseThread(InteropDialogCaption, CloseDialogTypes.SendEnter)
+        StartInteropDialogCloseThread(InteropDialogCaption, CloseDialogTypes.SendEnter)
     End Sub
 
-    Protected Overrides Sub InteropDioalogMethod()
+    Protected Overrides Sub InteropDialogMethod()
         Dim ListFileInfo As IO.FileInfo = ResourceFileInDocument(New IO.FileInfo(ListFileName))
         ' ListFileInfo.Exists = False の場合は、ファイル選択用のダイアログが表示されます。
         ' Cancelすると、メニューに戻ります。

@@ -36,10 +36,10 @@ Public Class StartupWorker2
         If (TestManager.Instance.CurrentTestContent.TestMode = TestMode.Practice) Then
             Dim practice = CType(TestManager.Instance.CurrentTestContent, PracticeTestContent)
             Dim projectId = practice.CurrentTask.ProjectId.ToString
-            Dim categoryId = practice.CurrentTask.Number.ToString
+            Dim taskNo = practice.CurrentTask.Number.ToString
             Dim taskId = practice.CurrentTaskId.ToString
-            If (projectId = "9" And categoryId >= "2") Then
-                SetDataDataSource()
+            If (projectId = "9" And taskNo >= "2") Then
+                SetDataSource()
 
                 ' Word is brought forward and given a short pause after linking, before the
                 ' ribbon is switched back to Home.
@@ -56,7 +56,7 @@ Public Class StartupWorker2
     Public Overrides Sub RollbackStartup()
     End Sub
 
-    Protected Sub SetDataDataSource()
+    Protected Sub SetDataSource()
         Dim target = FileUtility.ResourceFileInDocument(New FileInfo(ListFileName))
         If (Not target.Exists) Then
             Return
@@ -67,20 +67,20 @@ Public Class StartupWorker2
         Dim manager = CType(Me.OfficeManager, Word16Manager)
         Dim document = manager.Application.ActiveDocument
 
-        Dim mainDocument = document.MailMerge
+        Dim mailMerge = document.MailMerge
         ' The document is made a form-letter main document before the data source is opened.
-        mainDocument.MainDocumentType = Microsoft.Office.Interop.Word.WdMailMergeMainDocType.wdFormLetters
+        mailMerge.MainDocumentType = Microsoft.Office.Interop.Word.WdMailMergeMainDocType.wdFormLetters
 
-        ' OpenDataSource itself runs in InteropDioalogMethod. This call starts that method
+        ' OpenDataSource itself runs in InteropDialogMethod. This call starts that method
         ' together with the thread that answers the table selection dialog.
-        StartInteropDioalogCloseThread(InteropDialogCaption, CloseDialogTypes.SendEnter)
+        StartInteropDialogCloseThread(InteropDialogCaption, CloseDialogTypes.SendEnter)
     End Sub
 
     ''' <summary>
     ''' The file check is repeated because this method runs on its own path. With no file, no
     ''' data source is opened.
     ''' </summary>
-    Protected Overrides Sub InteropDioalogMethod()
+    Protected Overrides Sub InteropDialogMethod()
         Dim target = FileUtility.ResourceFileInDocument(New FileInfo(ListFileName))
         If (Not target.Exists) Then
             Return
@@ -89,8 +89,8 @@ Public Class StartupWorker2
         Dim manager = CType(Me.OfficeManager, Word16Manager)
         Dim document = manager.Application.ActiveDocument
 
-        Dim mainDocument = document.MailMerge
-        mainDocument.OpenDataSource(target.FullName)
+        Dim mailMerge = document.MailMerge
+        mailMerge.OpenDataSource(target.FullName)
     End Sub
 End Class
 
@@ -114,7 +114,7 @@ Public Class StartupWorker3
         If (TestManager.Instance.CurrentTestContent.TestMode = TestMode.Practice) Then
             Dim practice = CType(TestManager.Instance.CurrentTestContent, PracticeTestContent)
             Dim projectId = practice.CurrentTask.ProjectId.ToString
-            Dim categoryId = practice.CurrentTask.Number.ToString
+            Dim taskNo = practice.CurrentTask.Number.ToString
             Dim taskId = practice.CurrentTaskId.ToString
         Else
             Dim test = CType(TestManager.Instance.CurrentTestContent, RealTestContent)
@@ -126,7 +126,7 @@ Public Class StartupWorker3
     Public Overrides Sub RollbackStartup()
     End Sub
 
-    Protected Sub SetDataDataSource()
+    Protected Sub SetDataSource()
         Dim target = FileUtility.ResourceFileInDocument(New FileInfo(ListFileName))
         If (Not target.Exists) Then
             Return
@@ -135,13 +135,13 @@ Public Class StartupWorker3
         Dim manager = CType(Me.OfficeManager, Word16Manager)
         Dim document = manager.Application.ActiveDocument
 
-        Dim mainDocument = document.MailMerge
-        mainDocument.MainDocumentType = Microsoft.Office.Interop.Word.WdMailMergeMainDocType.wdFormLetters
+        Dim mailMerge = document.MailMerge
+        mailMerge.MainDocumentType = Microsoft.Office.Interop.Word.WdMailMergeMainDocType.wdFormLetters
 
-        StartInteropDioalogCloseThread(InteropDialogCaption, CloseDialogTypes.SendEnter)
+        StartInteropDialogCloseThread(InteropDialogCaption, CloseDialogTypes.SendEnter)
     End Sub
 
-    Protected Overrides Sub InteropDioalogMethod()
+    Protected Overrides Sub InteropDialogMethod()
         Dim target = FileUtility.ResourceFileInDocument(New FileInfo(ListFileName))
         If (Not target.Exists) Then
             Return
@@ -150,8 +150,8 @@ Public Class StartupWorker3
         Dim manager = CType(Me.OfficeManager, Word16Manager)
         Dim document = manager.Application.ActiveDocument
 
-        Dim mainDocument = document.MailMerge
-        mainDocument.OpenDataSource(target.FullName)
+        Dim mailMerge = document.MailMerge
+        mailMerge.OpenDataSource(target.FullName)
     End Sub
 End Class
 
@@ -169,20 +169,20 @@ Public Class StartupWorker4
         If (TestManager.Instance.CurrentTestContent.TestMode = TestMode.Practice) Then
             Dim practice = CType(TestManager.Instance.CurrentTestContent, PracticeTestContent)
             Dim projectId = practice.CurrentTask.ProjectId.ToString
-            Dim categoryId = practice.CurrentTask.Number.ToString
+            Dim taskNo = practice.CurrentTask.Number.ToString
             Dim taskId = practice.CurrentTaskId.ToString
             ' In practice mode, the list is linked for project 17. The later tasks also switch
             ' on the results preview. The exam branch links the list for project 17 without
             ' preview or filter.
-            If (projectId = "17" And categoryId >= 1) Then
-                SetDataDataSource()
+            If (projectId = "17" And taskNo >= 1) Then
+                SetDataSource()
 
                 OfficeManager.BringToFront()
                 System.Threading.Thread.Sleep(50)
 
                 ' Preview is switched on only after the data source is linked and Word is in
                 ' front, because the keys go to the foreground window.
-                If (projectId = "17" And categoryId >= 4) Then
+                If (projectId = "17" And taskNo >= 4) Then
                     Me.PreviewOn()
                 End If
             End If
@@ -190,7 +190,7 @@ Public Class StartupWorker4
             Dim test = CType(TestManager.Instance.CurrentTestContent, RealTestContent)
             Dim projectId = test.CurrentProjectId.ToString
             If (projectId = "17") Then
-                SetDataDataSource()
+                SetDataSource()
 
                 OfficeManager.BringToFront()
                 System.Threading.Thread.Sleep(50)
@@ -202,7 +202,7 @@ Public Class StartupWorker4
     Public Overrides Sub RollbackStartup()
     End Sub
 
-    Protected Sub SetDataDataSource()
+    Protected Sub SetDataSource()
         Dim target = FileUtility.ResourceFileInDocument(New FileInfo(ListFileName))
         If (Not target.Exists) Then
             Return
@@ -211,13 +211,13 @@ Public Class StartupWorker4
         Dim manager = CType(Me.OfficeManager, Word16Manager)
         Dim document = manager.Application.ActiveDocument
 
-        Dim mainDocument = document.MailMerge
-        mainDocument.MainDocumentType = Microsoft.Office.Interop.Word.WdMailMergeMainDocType.wdFormLetters
+        Dim mailMerge = document.MailMerge
+        mailMerge.MainDocumentType = Microsoft.Office.Interop.Word.WdMailMergeMainDocType.wdFormLetters
 
-        StartInteropDioalogCloseThread(InteropDialogCaption, CloseDialogTypes.SendEnter)
+        StartInteropDialogCloseThread(InteropDialogCaption, CloseDialogTypes.SendEnter)
     End Sub
 
-    Protected Overrides Sub InteropDioalogMethod()
+    Protected Overrides Sub InteropDialogMethod()
         Dim target = FileUtility.ResourceFileInDocument(New FileInfo(ListFileName))
         If (Not target.Exists) Then
             Return
@@ -226,19 +226,19 @@ Public Class StartupWorker4
         Dim manager = CType(Me.OfficeManager, Word16Manager)
         Dim document = manager.Application.ActiveDocument
 
-        Dim mainDocument = document.MailMerge
-        mainDocument.OpenDataSource(target.FullName)
+        Dim mailMerge = document.MailMerge
+        mailMerge.OpenDataSource(target.FullName)
 
         If (TestManager.Instance.CurrentTestContent.TestMode = TestMode.Practice) Then
             Dim practice = CType(TestManager.Instance.CurrentTestContent, PracticeTestContent)
             Dim projectId = practice.CurrentTask.ProjectId.ToString
-            Dim categoryId = practice.CurrentTask.Number.ToString
+            Dim taskNo = practice.CurrentTask.Number.ToString
             Dim taskId = practice.CurrentTaskId.ToString
             ' The later project 17 practice tasks limit the records to rows whose 年度 is 第3期.
             ' The query is set after OpenDataSource, so that a data source is already attached
             ' to the main document.
-            If (projectId = "17" And categoryId >= 4) Then
-                mainDocument.DataSource.QueryString = "SELECT * FROM `Office_Address_List`  WHERE `年度` = '第3期'"
+            If (projectId = "17" And taskNo >= 4) Then
+                mailMerge.DataSource.QueryString = "SELECT * FROM `Office_Address_List`  WHERE `年度` = '第3期'"
             End If
         End If
 
@@ -274,11 +274,11 @@ Public Class StartupWorker5
         If (TestManager.Instance.CurrentTestContent.TestMode = TestMode.Practice) Then
             Dim practice = CType(TestManager.Instance.CurrentTestContent, PracticeTestContent)
             Dim projectId = practice.CurrentTask.ProjectId.ToString
-            Dim categoryId = practice.CurrentTask.Number.ToString
+            Dim taskNo = practice.CurrentTask.Number.ToString
             Dim taskId = practice.CurrentTaskId.ToString
             ' Only project 25 in practice mode links this list. Exam mode links nothing here.
-            If (projectId = "25" And categoryId >= "5") Then
-                SetDataDataSource()
+            If (projectId = "25" And taskNo >= "5") Then
+                SetDataSource()
 
                 OfficeManager.BringToFront()
                 System.Threading.Thread.Sleep(50)
@@ -293,7 +293,7 @@ Public Class StartupWorker5
     Public Overrides Sub RollbackStartup()
     End Sub
 
-    Protected Sub SetDataDataSource()
+    Protected Sub SetDataSource()
         Dim target = FileUtility.ResourceFileInDocument(New FileInfo(ListFileName))
         If (Not target.Exists) Then
             Return
@@ -302,13 +302,13 @@ Public Class StartupWorker5
         Dim manager = CType(Me.OfficeManager, Word16Manager)
         Dim document = manager.Application.ActiveDocument
 
-        Dim mainDocument = document.MailMerge
-        mainDocument.MainDocumentType = Microsoft.Office.Interop.Word.WdMailMergeMainDocType.wdFormLetters
+        Dim mailMerge = document.MailMerge
+        mailMerge.MainDocumentType = Microsoft.Office.Interop.Word.WdMailMergeMainDocType.wdFormLetters
 
-        StartInteropDioalogCloseThread(InteropDialogCaption, CloseDialogTypes.SendEnter)
+        StartInteropDialogCloseThread(InteropDialogCaption, CloseDialogTypes.SendEnter)
     End Sub
 
-    Protected Overrides Sub InteropDioalogMethod()
+    Protected Overrides Sub InteropDialogMethod()
         Dim target = FileUtility.ResourceFileInDocument(New FileInfo(ListFileName))
         If (Not target.Exists) Then
             Return
@@ -317,7 +317,7 @@ Public Class StartupWorker5
         Dim manager = CType(Me.OfficeManager, Word16Manager)
         Dim document = manager.Application.ActiveDocument
 
-        Dim mainDocument = document.MailMerge
-        mainDocument.OpenDataSource(target.FullName)
+        Dim mailMerge = document.MailMerge
+        mailMerge.OpenDataSource(target.FullName)
     End Sub
 End Class
