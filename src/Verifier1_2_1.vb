@@ -77,7 +77,7 @@ Public Class Verifier1_2_1
             Return Nothing
         End If
 
-        Dim index = paragraphRuns.IndexOf(beginRun)
+        Dim beginIndex = paragraphRuns.IndexOf(beginRun)
 
         Dim separateRun = paragraph.Descendants(Of Run).FirstOrDefault(Function(r) r.Descendants(Of FieldChar).FirstOrDefault IsNot Nothing AndAlso r.Descendants(Of FieldChar).FirstOrDefault.FieldCharType.Value = FieldCharValues.Separate)
 
@@ -85,12 +85,12 @@ Public Class Verifier1_2_1
             Return Nothing
         End If
 
-        Dim endIndex = paragraphRuns.IndexOf(separateRun)
+        Dim separateIndex = paragraphRuns.IndexOf(separateRun)
 
         ' Takes the runs strictly between the two markers; with begin at index 2 and separate
         ' at 5 it yields runs 3 and 4. If separate comes first, the result is empty and the
         ' text check fails.
-        Return From r In paragraphRuns Where index < paragraphRuns.IndexOf(r) AndAlso paragraphRuns.IndexOf(r) < endIndex
+        Return From r In paragraphRuns Where beginIndex < paragraphRuns.IndexOf(r) AndAlso paragraphRuns.IndexOf(r) < separateIndex
 
     End Function
 

@@ -74,9 +74,8 @@ Public Class Verifier1_2_2
                     Return False
                 End If
 
-                ' Only the first Behavior in the part is read, and its enum value is compared
-                ' numerically with 0.
-                If partBehavior.Val.Value <> 0 Then
+                ' Only the first Behavior in the part is read, and it must be Content.
+                If partBehavior.Val.Value <> DocPartBehaviorValues.Content Then
                     Return False
                 End If
 
@@ -143,9 +142,9 @@ Public Class Verifier1_2_2
 
         For Each hitDrawing In root.Descendants(Of Wordprocessing.Drawing)
 
-            Dim rectDrawing = (From p In hitDrawing.Descendants(Of PresetGeometry)() Where p.Preset.Value = ShapeTypeValues.Rectangle).FirstOrDefault()
+            Dim rectGeometry = (From p In hitDrawing.Descendants(Of PresetGeometry)() Where p.Preset.Value = ShapeTypeValues.Rectangle).FirstOrDefault()
 
-            If rectDrawing Is Nothing Then
+            If rectGeometry Is Nothing Then
                 ' 次の Drawing 要素を探しに行く
             Else
                 Return hitDrawing

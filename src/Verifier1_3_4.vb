@@ -31,11 +31,11 @@ Public Class Verifier1_3_4
             Return False
         End If
 
-        Dim nomalStyle = WorkDocument.GetStyleByName("Normal")
-        Dim nomalFontSize = nomalStyle.Descendants(Of FontSize).FirstOrDefault()
+        Dim normalStyle = WorkDocument.GetStyleByName("Normal")
+        Dim normalFontSize = normalStyle.Descendants(Of FontSize).FirstOrDefault()
         ' An sz element anywhere under the style fails, even one equal to the default. Only its
         ' absence passes.
-        If nomalFontSize IsNot Nothing Then
+        If normalFontSize IsNot Nothing Then
             Return False
         End If
 
@@ -60,14 +60,14 @@ Public Class Verifier1_3_4
 
         ' Set to True once any Mcd entry matches. Duplicates do not change the result, and an
         ' empty Mcds list returns False.
-        Dim notFoundMacro As Boolean = False
+        Dim foundMacro As Boolean = False
         For Each mcd As Mcd In vbaSuppData.Mcds
             If MacroName.Equals(mcd.MacroName.Value) Then
-                notFoundMacro = True
+                foundMacro = True
             End If
         Next
 
-        Return notFoundMacro
+        Return foundMacro
     End Function
 
     ''' <summary>

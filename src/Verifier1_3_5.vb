@@ -19,7 +19,7 @@ Public Class Verifier1_3_5
     ''' </summary>
     Protected Overrides Function VerifyInner() As Boolean
 
-        Dim kaourpos As Integer = -1
+        Dim pageBreakIndex As Integer = -1
         For i As Integer = 0 To WorkDocument.Body.Elements.Count - 1
             Dim bdEl = WorkDocument.Body.Elements(i)
             If TypeOf bdEl Is Paragraph Then
@@ -27,15 +27,15 @@ Public Class Verifier1_3_5
                 ' Counting is exact: a paragraph with two such runs, or a run with two page
                 ' breaks, does not match, and the search goes on.
                 If pg.Elements(Of Run).Where(Function(r) r.Elements(Of Break).Where(Function(br) br.Type IsNot Nothing AndAlso br.Type.Value = BreakValues.Page).Count() = 1).Count() = 1 Then
-                    kaourpos = i
+                    pageBreakIndex = i
                     Exit For
                 End If
             End If
         Next
-        If kaourpos <> -1 Then Return False
+        If pageBreakIndex <> -1 Then Return False
 
-        If Not IsSameStyle("■■■返品・交換カード■■■") Then Return False
-        If Not IsSameStyle("革靴のお手入れ方法") Then Return False
+        If Not IsSameParagraphsBefore("■■■返品・交換カード■■■") Then Return False
+        If Not IsSameParagraphsBefore("革靴のお手入れ方法") Then Return False
 
 
         Return True
@@ -43,7 +43,7 @@ Public Class Verifier1_3_5
     ''' <summary>
     ''' The target paragraph needs at least two paragraphs before it in both documents.
     ''' </summary>
-    Private Function IsSameStyle(targetText As String) As Boolean
+    Private Function IsSameParagraphsBefore(targetText As String) As Boolean
 
         Dim wPg = WorkDocument.GetParagraph(targetText, False, True, True)
         Dim wPgPos = WorkDocument.Body.Elements(Of Paragraph)().IndexOf(wPg)

@@ -82,10 +82,10 @@ Public Class Verifier1_4_1
             If wPgPr Is Nothing Then
                 Return False
             End If
-            Dim wPgPr2 = aPg.ParagraphProperties
+            Dim aPgPr = aPg.ParagraphProperties
 
             ' 同一性判定
-            If Not IsSameVal_OpenXmlLeafElement(wPgPr.ParagraphStyleId, wPgPr2.ParagraphStyleId) Then
+            If Not IsSameVal_OpenXmlLeafElement(wPgPr.ParagraphStyleId, aPgPr.ParagraphStyleId) Then
                 Return False
             End If
         Next

@@ -92,17 +92,17 @@ Public Class Verifier1_4_4
         Dim wEndPg = WorkDocument.GetParagraph(MokujiEndText, True, False, True)?.NextSibling(Of Paragraph)()
 
         '目次関連フィールドの終了　<w:r><w:br/><w:t>…のリスト</w:t></w:r><w:r><w:fldChar w:fldCharType="end"/></w:r>
-        Dim ftse = wEndPg?.Descendants(Of FieldChar)().FirstOrDefault()?.FieldCharType
+        Dim firstFieldCharType = wEndPg?.Descendants(Of FieldChar)().FirstOrDefault()?.FieldCharType
 
         ' The paragraph after the one with MokujiEndText must have the field end as its first
         ' fldChar and a page break as its first br.
-        If ftse Is Nothing OrElse ftse.Value <> FieldCharValues.[End] Then
+        If firstFieldCharType Is Nothing OrElse firstFieldCharType.Value <> FieldCharValues.[End] Then
             Return False
         End If
 
-        Dim typeval = wEndPg.Descendants(Of Break)().FirstOrDefault()?.Type
+        Dim firstBreakType = wEndPg.Descendants(Of Break)().FirstOrDefault()?.Type
 
-        If typeval Is Nothing OrElse typeval.Value <> BreakValues.Page Then
+        If firstBreakType Is Nothing OrElse firstBreakType.Value <> BreakValues.Page Then
             Return False
         End If
 
@@ -117,15 +117,15 @@ Public Class Verifier1_4_4
 
         Dim FldCodes = rootNode.Descendants(Of FieldCode)()
 
-        Dim CombandInstrText As New StringBuilder()
+        Dim CombinedInstrText As New StringBuilder()
 
         For Each code In FldCodes
             If Not code.InnerText.Contains("PAGEREF") Then
-                CombandInstrText.Append(code.InnerText)
+                CombinedInstrText.Append(code.InnerText)
             End If
         Next
 
-        Return CombandInstrText.ToString()
+        Return CombinedInstrText.ToString()
 
     End Function
 

@@ -75,28 +75,28 @@ Public Class Verifier1_5_1
         If Not workLockedField.Text.Equals(answerLockedField.Text) Then
             Return False
         End If
-        Dim workFiledCode = workA.Descendants(Of FieldCodes).LastOrDefault()
-        If workFiledCode Is Nothing Then
+        Dim workFieldCodes = workA.Descendants(Of FieldCodes).LastOrDefault()
+        If workFieldCodes Is Nothing Then
             Return False
         End If
-        Dim answerFiledCode = answerA.Descendants(Of FieldCodes).LastOrDefault()
-        If Not workFiledCode.Text.Equals(answerFiledCode.Text) Then
+        Dim answerFieldCodes = answerA.Descendants(Of FieldCodes).LastOrDefault()
+        If Not workFieldCodes.Text.Equals(answerFieldCodes.Text) Then
             Return False
         End If
         'ユーザーがOLE オブジェクトをアクティブ化する際に実行する、.ole パスなどの計算式項目を含んだ内容
         '計算式の数が合致すること
-        Dim workAFormula = workA.Descendants(Of Formula)()
-        If workAFormula Is Nothing Then
+        Dim workFormulas = workA.Descendants(Of Formula)()
+        If workFormulas Is Nothing Then
             Return False
         End If
-        Dim workTFormula = answerA.Descendants(Of Formula)()
+        Dim answerFormulas = answerA.Descendants(Of Formula)()
         ' Formulas are paired by position, so both the count and the order must match the
         ' answer's.
-        If workAFormula.Count() <> workTFormula.Count Then
+        If workFormulas.Count() <> answerFormulas.Count Then
             Return False
         End If
-        For i As Integer = 0 To workTFormula.Count - 1
-            If Not IsSameVal_OpenXmlLeafElement(workAFormula.ElementAtOrDefault(i), workTFormula.ElementAtOrDefault(i)) Then
+        For i As Integer = 0 To answerFormulas.Count - 1
+            If Not IsSameVal_OpenXmlLeafElement(workFormulas.ElementAtOrDefault(i), answerFormulas.ElementAtOrDefault(i)) Then
                 Return False
             End If
         Next

@@ -20,8 +20,8 @@ Public Class Verifier1_5_5
         '※5　startEnforcement 属性の値が同じである
         '※6　formatting 属性の値が同じである
 
-        Dim workSD = CType(WorkDocument.StyleDefinitionsPart, StylesPart).Styles
-        Dim answerSD = CType(AnswerDocument.StyleDefinitionsPart, StylesPart).Styles
+        Dim workSD = WorkDocument.StyleDefinitionsPart.Styles
+        Dim answerSD = AnswerDocument.StyleDefinitionsPart.Styles
         ' A latent style exception carrying a locked attribute fails the check.
         For Each ls As LatentStyleExceptionInfo In workSD.LatentStyles
             If Not ls.Locked Is Nothing Then

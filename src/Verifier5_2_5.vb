@@ -13,8 +13,8 @@ Public Class Verifier5_2_5
 	Protected Overrides Function VerifyInner() As Boolean
 
 
-		Dim wDraw As Drawing = GetDrawingbyName(Me.WorkDocument, TargetDrawingText)
-		Dim aDraw As Drawing = GetDrawingbyName(Me.AnswerDocument, TargetDrawingText)
+		Dim wDraw As Drawing = GetDrawingByName(Me.WorkDocument, TargetDrawingText)
+		Dim aDraw As Drawing = GetDrawingByName(Me.AnswerDocument, TargetDrawingText)
 		If wDraw Is Nothing Then Return False
 
 
@@ -42,7 +42,7 @@ Public Class Verifier5_2_5
 	''' Returns the first drawing in document order whose DocProperties name equals name, or Nothing
 	''' when none matches; drawings without DocProperties are skipped.
 	''' </summary>
-	Function GetDrawingbyName(document As WordprocessingDocument, name As String) As Drawing
+	Function GetDrawingByName(document As WordprocessingDocument, name As String) As Drawing
 
 		Dim wroteDraw As IEnumerable(Of Drawing) = document.Body.Descendants(Of Drawing)
 		Dim wrote As Drawing = Nothing

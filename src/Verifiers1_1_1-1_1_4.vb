@@ -108,7 +108,7 @@ Public Class Verifier1_1_3
     Protected Overrides Function VerifyInner() As Boolean
         'イラストが挿入されていることを調べる
         Dim workDrawing = WorkDocument.GetDrawing(DrawingName)
-        Dim targetDrawing = AnswerDocument.GetDrawing(DrawingName)
+        Dim answerDrawing = AnswerDocument.GetDrawing(DrawingName)
         If (workDrawing Is Nothing) Then
             Return False
         End If
@@ -117,7 +117,7 @@ Public Class Verifier1_1_3
         Dim workTarget =
             workDrawing.Ancestors(Of W.Paragraph).FirstOrDefault.NextSibling(Of W.Paragraph)
         Dim answerTarget =
-            targetDrawing.Ancestors(Of W.Paragraph).FirstOrDefault.NextSibling(Of W.Paragraph)
+            answerDrawing.Ancestors(Of W.Paragraph).FirstOrDefault.NextSibling(Of W.Paragraph)
 
         ' The image must sit in a paragraph that has a following paragraph to hold the
         ' caption.
@@ -134,7 +134,7 @@ Public Class Verifier1_1_3
     ''' Returns the first body drawing whose DocProperties name equals the argument exactly.
     ''' Drawings without DocProperties are skipped, and Nothing is returned when none matches.
     ''' </summary>
-    Public Function GetDrawingbyName _
+    Public Function GetDrawingByName _
         (ByVal document As Zalrovan.Mos.Mos2016.Core.WordprocessingDocument _
         , ByVal name As String) As W.Drawing
         Dim targets = document.Body.Descendants(Of W.Drawing)
@@ -166,19 +166,19 @@ Public Class Verifier1_1_4
     Protected Overrides Function VerifyInner() As Boolean
 
         '名前がスクロール：横3の図を調べる
-        Dim workDrawing = GetDrawingbyName(WorkDocument, TargetDrawingText)
-        Dim targetDrawing = GetDrawingbyName(AnswerDocument, TargetDrawingText)
+        Dim workDrawing = GetDrawingByName(WorkDocument, TargetDrawingText)
+        Dim answerDrawing = GetDrawingByName(AnswerDocument, TargetDrawingText)
 
         If (workDrawing Is Nothing) Then
             Return False
         Else
             Dim workDocProps = workDrawing.Descendants(Of DocumentFormat.OpenXml.Drawing.Wordprocessing.DocProperties).FirstOrDefault
-            Dim targetDocProps = targetDrawing.Descendants(Of DocumentFormat.OpenXml.Drawing.Wordprocessing.DocProperties).FirstOrDefault
+            Dim answerDocProps = answerDrawing.Descendants(Of DocumentFormat.OpenXml.Drawing.Wordprocessing.DocProperties).FirstOrDefault
             ' Title and description are compared with those of the same-named drawing in the
             ' answer document. The answer document must contain that drawing.
-            If (workDocProps.Title Is Nothing OrElse Not workDocProps.Title.Value.Equals(targetDocProps.Title)) Then
+            If (workDocProps.Title Is Nothing OrElse Not workDocProps.Title.Value.Equals(answerDocProps.Title)) Then
                 Return False
-            ElseIf (workDocProps.Description Is Nothing OrElse Not workDocProps.Description.Value.Equals(targetDocProps.Description)) Then
+            ElseIf (workDocProps.Description Is Nothing OrElse Not workDocProps.Description.Value.Equals(answerDocProps.Description)) Then
                 Return False
             End If
         End If
@@ -186,7 +186,7 @@ Public Class Verifier1_1_4
         Return True
     End Function
 
-    Public Function GetDrawingbyName _
+    Public Function GetDrawingByName _
         (ByVal document As Zalrovan.Mos.Mos2016.Core.WordprocessingDocument _
         , ByVal name As String) As W.Drawing
         Dim targets = document.Body.Descendants(Of W.Drawing)

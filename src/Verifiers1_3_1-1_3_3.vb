@@ -126,7 +126,7 @@ Public Class Verifier1_3_2
         '文書内のフィールドを検索する
         '文書内における項目の順番ではなく、フィールドの順番で検索する。
         Dim Paragraphs As IEnumerable(Of Paragraph) = WorkDocument.GetParagraphs("MERGEFIELD", True, False, True)
-        Dim IndexF As Integer = 0
+        Dim FieldIndex As Integer = 0
         For Each p As Paragraph In Paragraphs
             Dim FieldRuns As IEnumerable(Of Run) = Me.GetRuns(p)
             If FieldRuns Is Nothing Then
@@ -134,12 +134,12 @@ Public Class Verifier1_3_2
             End If
             Dim FieldRunsText As String = Me.GetRunsText(FieldRuns)
 
-            If IndexF >= AnswerTexts.Count OrElse Not FieldRunsText.Equals(AnswerTexts(IndexF)) Then
+            If FieldIndex >= AnswerTexts.Count OrElse Not FieldRunsText.Equals(AnswerTexts(FieldIndex)) Then
                 Return False
             End If
-            IndexF += 1
+            FieldIndex += 1
         Next
-        Return IndexF = AnswerTexts.Count
+        Return FieldIndex = AnswerTexts.Count
 
     End Function
 
@@ -154,7 +154,7 @@ Public Class Verifier1_3_2
         Dim cn As New System.Data.OleDb.OleDbConnection '新しいインスタンスを生成
         Dim cm As System.Data.OleDb.OleDbCommand
         Dim dr As System.Data.OleDb.OleDbDataReader
-        Dim TmpData As String = String.Empty
+        Dim PaymentStatus As String = String.Empty
 
         ' The database is resolved from the resource files that accompany the document, not
         ' from the working directory.
@@ -182,7 +182,7 @@ Public Class Verifier1_3_2
             While dr.Read()
                 ' When several rows match, the last one read is kept. With no rows the value
                 ' stays empty and cannot equal the expected text.
-                TmpData = dr(0).ToString
+                PaymentStatus = dr(0).ToString
             End While
 
             '接続を閉じる
@@ -196,7 +196,7 @@ Public Class Verifier1_3_2
             Return False
         End Try
 
-        If Not TmpData.Equals(TargetDataText) Then
+        If Not PaymentStatus.Equals(TargetDataText) Then
             Return False
         Else
             Return True
@@ -264,22 +264,22 @@ Public Class Verifier1_3_3
 
         ' All inline content controls in document order; both files must contain the same
         ' number of them.
-        Dim WorkSdtRun = WorkDocument.Document.MainDocumentPart.Document.Descendants(Of SdtRun)
-        Dim AnswerSdtRun = AnswerDocument.Document.MainDocumentPart.Document.Descendants(Of SdtRun)
+        Dim WorkSdtRuns = WorkDocument.Document.MainDocumentPart.Document.Descendants(Of SdtRun)
+        Dim AnswerSdtRuns = AnswerDocument.Document.MainDocumentPart.Document.Descendants(Of SdtRun)
 
         '答案配布用と回答用wordの両方のコントロール要素数が同じであることを確認する
-        If WorkSdtRun.Count <> AnswerSdtRun.Count Then
+        If WorkSdtRuns.Count <> AnswerSdtRuns.Count Then
             Return False
         End If
 
         'コンテンツコントロールの名前が同じであることを判定する
-        Dim Control1 = WorkSdtRun(0)
+        Dim Control1 = WorkSdtRuns(0)
         ' The first control's whole displayed text must equal Control1InnerText exactly.
         If Not Control1InnerText.Equals(Control1.InnerText) Then
             Return False
         End If
 
-        Dim Control2 = WorkSdtRun(1)
+        Dim Control2 = WorkSdtRuns(1)
         ' The second control is also compared with Control1InnerText, so it too must display
         ' exactly that text.
         If Not Control1InnerText.Equals(Control2.InnerText) Then
