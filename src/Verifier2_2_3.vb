@@ -28,12 +28,12 @@ Public Class Verifier2_2_3
 
         ' GetRuns returns Nothing when the paragraph has no begin or no end field character, and
         ' then the check fails.
-        Dim CorrectRuns = GetRuns(workParagraph)
-        If CorrectRuns Is Nothing Then Return False
+        Dim fieldRuns = GetRuns(workParagraph)
+        If fieldRuns Is Nothing Then Return False
 
-        If CorrectRuns IsNot Nothing AndAlso Not CorrectRuns Is Nothing Then
+        If fieldRuns IsNot Nothing AndAlso Not fieldRuns Is Nothing Then
 
-            Dim text = GetRunsText(CorrectRuns)
+            Dim text = GetRunsText(fieldRuns)
             If text.Equals(answerText) = False Then
                 Return False
 
@@ -50,7 +50,7 @@ Public Class Verifier2_2_3
     ''' the text holds both the instruction and the displayed result.
     ''' </summary>
     Private Function GetRuns(paragraph As Paragraph) As IEnumerable(Of Run)
-        Dim begin As Integer
+        Dim beginIndex As Integer
         Dim iAllRuns = paragraph.Descendants(Of Run)()
 
         Dim iBeginRun = paragraph.Descendants(Of Run)().FirstOrDefault(Function(r)
@@ -62,9 +62,9 @@ Public Class Verifier2_2_3
             Return Nothing
         End If
 
-        begin = iAllRuns.IndexOf(iBeginRun)
+        beginIndex = iAllRuns.IndexOf(iBeginRun)
 
-        Dim end1 As Integer
+        Dim endIndex As Integer
         Dim endRun = paragraph.Descendants(Of Run)().FirstOrDefault(Function(r)
                                                                         Return Not r.Descendants(Of FieldChar)().FirstOrDefault Is Nothing AndAlso r.Descendants(Of FieldChar)().FirstOrDefault.FieldCharType.Value = FieldCharValues.End
                                                                     End Function)
@@ -73,10 +73,10 @@ Public Class Verifier2_2_3
             Return Nothing
         End If
 
-        end1 = iAllRuns.IndexOf(endRun)
+        endIndex = iAllRuns.IndexOf(endRun)
 
         Return iAllRuns.Where(Function(r)
-                                              Return begin < iAllRuns.IndexOf(r) AndAlso iAllRuns.IndexOf(r) < end1
+                                              Return beginIndex < iAllRuns.IndexOf(r) AndAlso iAllRuns.IndexOf(r) < endIndex
                                           End Function)
 
     End Function

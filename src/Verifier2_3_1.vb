@@ -10,20 +10,20 @@ Public Class Verifier2_3_1
 
         ' The first AlternateContent in the body is taken as the container of the subtitle content
         ' control.
-        Dim iSdtContentRun = Me.WorkDocument.Body.Descendants(Of AlternateContent).FirstOrDefault
+        Dim iAlternateContent = Me.WorkDocument.Body.Descendants(Of AlternateContent).FirstOrDefault
 
-        If iSdtContentRun Is Nothing Then
+        If iAlternateContent Is Nothing Then
             Return False
         End If
 
 
-        Dim SdtPropertiesList = iSdtContentRun.Descendants(Of SdtProperties)
+        Dim SdtPropertiesList = iAlternateContent.Descendants(Of SdtProperties)
 
         ' The second SdtProperties (index 1) must carry the SubTitleText alias and also hold a
         ' recorded formatting change.
-        Dim iSdtPropertiesSdtAliase = SdtPropertiesList(1).Descendants(Of SdtAlias)
+        Dim iSdtAliases = SdtPropertiesList(1).Descendants(Of SdtAlias)
 
-        If iSdtPropertiesSdtAliase.FirstOrDefault.Val.Value.Equals(SubTitleText) = False Then
+        If iSdtAliases.FirstOrDefault.Val.Value.Equals(SubTitleText) = False Then
             Return False
         End If
 
@@ -37,19 +37,19 @@ Public Class Verifier2_3_1
 
         ' Takes the run whose first Text equals TargetText exactly, in the first paragraph
         ' containing it. That run must carry its own RunPropertiesChange.
-        Dim iParagraph = iSdtContentRun.Descendants(Of Paragraph).Where(Function(p) p.InnerText.Contains(TargetText)).FirstOrDefault
+        Dim iParagraph = iAlternateContent.Descendants(Of Paragraph).Where(Function(p) p.InnerText.Contains(TargetText)).FirstOrDefault
 
         If iParagraph Is Nothing Then
             Return False
         End If
 
-        Dim iRuns = iParagraph.Elements(Of Run).Where(Function(r) If(r.Elements(Of Text).FirstOrDefault IsNot Nothing, TargetText.Equals(r.Elements(Of Text).FirstOrDefault.Text), False)).FirstOrDefault
+        Dim iRun = iParagraph.Elements(Of Run).Where(Function(r) If(r.Elements(Of Text).FirstOrDefault IsNot Nothing, TargetText.Equals(r.Elements(Of Text).FirstOrDefault.Text), False)).FirstOrDefault
 
-        If iRuns Is Nothing Then
+        If iRun Is Nothing Then
             Return False
         End If
 
-        Dim iRunPropertiesChangeRun = iRuns.Descendants(Of RunPropertiesChange).FirstOrDefault
+        Dim iRunPropertiesChangeRun = iRun.Descendants(Of RunPropertiesChange).FirstOrDefault
 
         If iRunPropertiesChangeRun Is Nothing Then
             Return False

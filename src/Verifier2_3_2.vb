@@ -13,7 +13,7 @@ Public Class Verifier2_3_2
 
     Protected Overrides Function VerifyInner() As Boolean
         Dim workStartParagraph, answerStartParagraph As Paragraph
-        ' Starts one paragraph past the heading. GetSakuinParagraphs moves one more paragraph
+        ' Starts one paragraph past the heading. GetMokujiParagraphs moves one more paragraph
         ' before collecting, so entries begin two paragraphs after the heading.
         workStartParagraph = Me.WorkDocument.GetParagraph(MokujiText, True, False, True).NextSibling(Of Paragraph)
         answerStartParagraph = Me.AnswerDocument.GetParagraph(MokujiText, True, False, True).NextSibling(Of Paragraph)
@@ -22,29 +22,29 @@ Public Class Verifier2_3_2
             Return False
         End If
 
-        Dim workSakuinParagraphs, answerSakuinParagraphs As IEnumerable(Of Paragraph)
+        Dim workMokujiParagraphs, answerMokujiParagraphs As IEnumerable(Of Paragraph)
 
-        workSakuinParagraphs = GetSakuinParagraphs(workStartParagraph)
-        answerSakuinParagraphs = GetSakuinParagraphs(answerStartParagraph)
+        workMokujiParagraphs = GetMokujiParagraphs(workStartParagraph)
+        answerMokujiParagraphs = GetMokujiParagraphs(answerStartParagraph)
 
-        If workSakuinParagraphs.Count = 0 Then
+        If workMokujiParagraphs.Count = 0 Then
             Return False
         End If
 
         ' Entry counts must match, so an added or missing entry fails before any per-entry
         ' comparison.
-        If workSakuinParagraphs.Count <> answerSakuinParagraphs.Count Then
+        If workMokujiParagraphs.Count <> answerMokujiParagraphs.Count Then
             Return False
         End If
 
 
-        For i = 0 To workSakuinParagraphs.Count - 1
-            Dim workSakuinParagraph = workSakuinParagraphs(i)
-            Dim workParagraphProperties = workSakuinParagraph.ParagraphProperties
+        For i = 0 To workMokujiParagraphs.Count - 1
+            Dim workMokujiParagraph = workMokujiParagraphs(i)
+            Dim workParagraphProperties = workMokujiParagraph.ParagraphProperties
             Dim workParagraphMarkRunProperties = workParagraphProperties.ParagraphMarkRunProperties
 
-            Dim answerSakuinParagraph = answerSakuinParagraphs(i)
-            Dim answerParagraphProperties = answerSakuinParagraph.ParagraphProperties
+            Dim answerMokujiParagraph = answerMokujiParagraphs(i)
+            Dim answerParagraphProperties = answerMokujiParagraph.ParagraphProperties
             Dim answerParagraphMarkRunProperties = answerParagraphProperties.ParagraphMarkRunProperties
 
             If Not Me.IsSameVal_OpenXmlLeafElement(Of Bold)(workParagraphMarkRunProperties.GetFirstChild(Of Bold)(), answerParagraphMarkRunProperties.GetFirstChild(Of Bold)()) Then
@@ -71,7 +71,7 @@ Public Class Verifier2_3_2
                 Return False
             End If
             ' Text is compared ordinally, so case and spacing must match exactly.
-            If Not String.Equals(Me.GetText(workSakuinParagraph), Me.GetText(answerSakuinParagraph)) Then
+            If Not String.Equals(Me.GetText(workMokujiParagraph), Me.GetText(answerMokujiParagraph)) Then
                 Return False
             End If
         Next
@@ -84,17 +84,17 @@ Public Class Verifier2_3_2
     ''' first FieldChar, or up to the last paragraph. That stopping paragraph is left out. An empty
     ''' paragraph right after the start gives zero entries.
     ''' </summary>
-    Private Function GetSakuinParagraphs(startParagraph As Paragraph) As IEnumerable(Of Paragraph)
+    Private Function GetMokujiParagraphs(startParagraph As Paragraph) As IEnumerable(Of Paragraph)
         Dim paragraphs As New List(Of Paragraph)
-        Dim workParagraph As Paragraph
+        Dim targetParagraph As Paragraph
 
-        workParagraph = startParagraph
-        workParagraph = workParagraph.NextSibling(Of Paragraph)
+        targetParagraph = startParagraph
+        targetParagraph = targetParagraph.NextSibling(Of Paragraph)
         ' A paragraph whose first FieldChar is a begin or separate marker stays in the list.
-        Do Until workParagraph Is Nothing OrElse workParagraph.Descendants(Of Text).FirstOrDefault Is Nothing OrElse If(workParagraph.Descendants(Of FieldChar).FirstOrDefault IsNot Nothing AndAlso workParagraph.Descendants(Of FieldChar).FirstOrDefault.FieldCharType.Value = FieldCharValues.End, True, False)
-            paragraphs.Add(workParagraph)
+        Do Until targetParagraph Is Nothing OrElse targetParagraph.Descendants(Of Text).FirstOrDefault Is Nothing OrElse If(targetParagraph.Descendants(Of FieldChar).FirstOrDefault IsNot Nothing AndAlso targetParagraph.Descendants(Of FieldChar).FirstOrDefault.FieldCharType.Value = FieldCharValues.End, True, False)
+            paragraphs.Add(targetParagraph)
 
-            workParagraph = workParagraph.NextSibling(Of Paragraph)
+            targetParagraph = targetParagraph.NextSibling(Of Paragraph)
         Loop
 
         Return paragraphs

@@ -65,13 +65,13 @@ Public Class Verifier2_4_1
 
         Dim workTargetParagraph = WorkDocument.GetParagraph(TargetText, True, False, True)
 
-        Dim workTargetRunTexts = GetRuns(workTargetParagraph, TargetText)
+        Dim workTargetRuns = GetRuns(workTargetParagraph, TargetText)
 
-        If workTargetRunTexts Is Nothing Then
+        If workTargetRuns Is Nothing Then
             Return False
         End If
 
-        Dim workTextString = GetRunsText(workTargetRunTexts)
+        Dim workTextString = GetRunsText(workTargetRuns)
 
         ' Runs are joined without separators, so how the text is split across runs does not
         ' matter, but spacing inside them does.

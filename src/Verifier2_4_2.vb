@@ -16,9 +16,7 @@ Public Class Verifier2_4_2
             Return False
         End If
 
-        Dim workCommentEx = workCommentExPart.CommentsEx
-
-        For Each workComment As CommentEx In workCommentEx
+        For Each workComment As CommentEx In workCommentExPart.CommentsEx
             If workComment.Done Is Nothing OrElse workComment.Done.Value = False Then
                 Return False
             End If

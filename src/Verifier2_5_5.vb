@@ -12,10 +12,10 @@ Public Class Verifier2_5_5
     Protected Overrides Function VerifyInner() As Boolean
         ' Any insertion or deletion still left in the body fails, because all of them must be
         ' accepted.
-        Dim works = WorkDocument.Body.Descendants(Of InsertedRun)
-        If works.Count <> 0 Then Return False
-        Dim workd = WorkDocument.Body.Descendants(Of DeletedRun)
-        If workd.Count <> 0 Then Return False
+        Dim workInsertedRuns = WorkDocument.Body.Descendants(Of InsertedRun)
+        If workInsertedRuns.Count <> 0 Then Return False
+        Dim workDeletedRuns = WorkDocument.Body.Descendants(Of DeletedRun)
+        If workDeletedRuns.Count <> 0 Then Return False
 
         Dim workrpcs = WorkDocument.Body.Descendants(Of RunPropertiesChange)
         Dim ansrpcs = AnswerDocument.Body.Descendants(Of RunPropertiesChange)

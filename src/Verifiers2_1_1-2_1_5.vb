@@ -292,19 +292,19 @@ Public Class Verifier2_1_1
         Dim names As Dictionary(Of String, String) = LastStatus.MacroNamesAndBody
 
         ' No macro recorded with this name gives Nothing, which fails below.
-        Dim macros As String() = If(names.ContainsKey(MacroName), Split(names(MacroName), vbCrLf), Nothing)
+        Dim macroLines As String() = If(names.ContainsKey(MacroName), Split(names(MacroName), vbCrLf), Nothing)
 
-        If macros Is Nothing Then Return False
+        If macroLines Is Nothing Then Return False
 
         ' A trailing CRLF adds an empty last element, e.g. 42 listing lines plus a final line
         ' break split into 43 and fail against AnswerMacroCode_a.
-        If Not macros.Count = AnswerMacroCode.Count Then
+        If Not macroLines.Count = AnswerMacroCode.Count Then
             Return False
         End If
 
         For i As Integer = 0 To AnswerMacroCode.Count - 1
 
-            If Not AnswerMacroCode(i).Equals(macros(i)) Then
+            If Not AnswerMacroCode(i).Equals(macroLines(i)) Then
                 Return False
             End If
 
@@ -520,17 +520,17 @@ Public Class Verifier2_1_5
 
         End If
 
-        Dim workTabCount As IEnumerable(Of TabStop) = work.Elements(Of TabStop)
-        Dim answerTabCount As IEnumerable(Of TabStop) = answer.Elements(Of TabStop)
+        Dim workTabStops As IEnumerable(Of TabStop) = work.Elements(Of TabStop)
+        Dim answerTabStops As IEnumerable(Of TabStop) = answer.Elements(Of TabStop)
 
-        If Not workTabCount.Count = answerTabCount.Count Then
+        If Not workTabStops.Count = answerTabStops.Count Then
             Return False
         End If
 
-        For i As Integer = 0 To workTabCount.Count - 1
+        For i As Integer = 0 To workTabStops.Count - 1
 
-            Dim workTab As TabStop = workTabCount(i)
-            Dim answerTab As TabStop = answerTabCount(i)
+            Dim workTab As TabStop = workTabStops(i)
+            Dim answerTab As TabStop = answerTabStops(i)
 
             ' Per tab stop only Val and Leader are compared; the Position attribute takes no
             ' part in the match.

@@ -49,10 +49,10 @@ Public Class Verifier2_2_1
         End If
 
         'スタイルが適用されているか
-        Dim p As IEnumerable(Of Paragraph) = Me.WorkDocument.GetParagraphs(TargetText, False, False, True)
+        Dim targetParagraphs As IEnumerable(Of Paragraph) = Me.WorkDocument.GetParagraphs(TargetText, False, False, True)
         ' Index 1 is the second matching paragraph; the text must occur at least twice and the
         ' first occurrence is not checked.
-        Dim targetPp As ParagraphProperties = p(1).ParagraphProperties
+        Dim targetPp As ParagraphProperties = targetParagraphs(1).ParagraphProperties
 
         If targetPp Is Nothing OrElse targetPp.ParagraphStyleId Is Nothing Then Return False
 

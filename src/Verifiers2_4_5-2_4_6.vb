@@ -42,37 +42,37 @@ Public Class Verifier2_4_5
         Dim ansEO = ansPar2.Descendants(Of EmbeddedObject)().LastOrDefault()
 
         'リンク
-        Dim workO As LinkType = workEO.Descendants(Of LinkType)().LastOrDefault()
-        If workO Is Nothing Then Return False
-        Dim ansO As LinkType = ansEO.Descendants(Of LinkType)().LastOrDefault()
+        Dim workLinkType As LinkType = workEO.Descendants(Of LinkType)().LastOrDefault()
+        If workLinkType Is Nothing Then Return False
+        Dim ansLinkType As LinkType = ansEO.Descendants(Of LinkType)().LastOrDefault()
 
-        If Not workO.Text.Equals(ansO.Text) Then Return False
+        If Not workLinkType.Text.Equals(ansLinkType.Text) Then Return False
 
-        Dim workO_2 As LockedField = workEO.Descendants(Of LockedField)().LastOrDefault()
-        If workO_2 Is Nothing Then Return False
-        Dim ansO_2 As LockedField = ansEO.Descendants(Of LockedField)().LastOrDefault()
+        Dim workLockedField As LockedField = workEO.Descendants(Of LockedField)().LastOrDefault()
+        If workLockedField Is Nothing Then Return False
+        Dim ansLockedField As LockedField = ansEO.Descendants(Of LockedField)().LastOrDefault()
         'セルを保護
-        If Not workO_2.Text.Equals(ansO_2.Text) Then Return False
+        If Not workLockedField.Text.Equals(ansLockedField.Text) Then Return False
 
-        Dim workO_3 As FieldCodes = workEO.Descendants(Of FieldCodes)().LastOrDefault()
-        If workO_3 Is Nothing Then Return False
+        Dim workFieldCodes As FieldCodes = workEO.Descendants(Of FieldCodes)().LastOrDefault()
+        If workFieldCodes Is Nothing Then Return False
 
         '基準値
-        Dim ansO_3 As FieldCodes = ansEO.Descendants(Of FieldCodes)().LastOrDefault()
+        Dim ansFieldCodes As FieldCodes = ansEO.Descendants(Of FieldCodes)().LastOrDefault()
 
-        If Not workO_3.Text.Equals(ansO_3.Text) Then Return False
+        If Not workFieldCodes.Text.Equals(ansFieldCodes.Text) Then Return False
 
         '数式
-        Dim workO_4 = workEO.Descendants(Of Formula)()
-        If workO_4 Is Nothing Then Return False
+        Dim workFormulas = workEO.Descendants(Of Formula)()
+        If workFormulas Is Nothing Then Return False
 
-        Dim ansO_4 = ansEO.Descendants(Of Formula)()
+        Dim ansFormulas = ansEO.Descendants(Of Formula)()
 
         ' Formulas are matched by position, so the work must have the same number of formulas
         ' in the same document order as the answer.
-        If ansO_4.Count <> workO_4.Count Then Return False
-        For i = 0 To ansO_4.Count - 1
-            If Not Me.IsSameVal_OpenXmlLeafElement(workO_4(i), ansO_4(i)) Then Return False
+        If ansFormulas.Count <> workFormulas.Count Then Return False
+        For i = 0 To ansFormulas.Count - 1
+            If Not Me.IsSameVal_OpenXmlLeafElement(workFormulas(i), ansFormulas(i)) Then Return False
         Next
 
         Return True
@@ -103,22 +103,22 @@ Public Class Verifier2_4_6
         Dim ansDWTheme = AnswerDocument.Document.MainDocumentPart.ThemePart.Theme
         Dim ansTE = ansDWTheme.ThemeElements
 
-        Dim workFso = workTE.FontScheme
-        Dim ansFso = ansTE.FontScheme
+        Dim workFontScheme = workTE.FontScheme
+        Dim ansFontScheme = ansTE.FontScheme
 
         ' The font scheme name must match before the individual typefaces are compared.
-        If Not Me.IsSameVal_OpenXmlSimpleType(workFso.Name, ansFso.Name, Nothing) Then Return False
+        If Not Me.IsSameVal_OpenXmlSimpleType(workFontScheme.Name, ansFontScheme.Name, Nothing) Then Return False
 
-        Dim workMajorFont = workFso.MajorFont
-        Dim ansMajorFont = ansFso.MajorFont
+        Dim workMajorFont = workFontScheme.MajorFont
+        Dim ansMajorFont = ansFontScheme.MajorFont
         If workMajorFont Is Nothing Then Return False
         ' Only the Latin and East Asian typefaces of the heading fonts are compared;
         ' complex-script and per-script font entries are not checked.
         If Not Me.IsSameValue(workMajorFont.LatinFont.Typeface, ansMajorFont.LatinFont.Typeface) Then Return False
         If Not Me.IsSameValue(workMajorFont.EastAsianFont.Typeface, ansMajorFont.EastAsianFont.Typeface) Then Return False
 
-        Dim workMinorFont = workFso.MinorFont
-        Dim ansMinorFont = ansFso.MinorFont
+        Dim workMinorFont = workFontScheme.MinorFont
+        Dim ansMinorFont = ansFontScheme.MinorFont
         ' The body fonts get the same two checks as the heading fonts.
         If workMinorFont Is Nothing Then Return False
         If Not Me.IsSameValue(workMinorFont.LatinFont.Typeface, ansMinorFont.LatinFont.Typeface) Then Return False

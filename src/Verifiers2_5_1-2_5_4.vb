@@ -26,31 +26,31 @@ Public Class Verifier2_5_1
     ''' <remarks></remarks>
     Protected Overrides Function VerifyInner() As Boolean
         'docDefaults > rPrDefault > rPr の順番でワークとアンサーを比較
-        Dim latentSty = WorkDocument.Document.MainDocumentPart.StyleDefinitionsPart.Styles
+        Dim workStyles = WorkDocument.Document.MainDocumentPart.StyleDefinitionsPart.Styles
         ' The document default run properties must exist in the work; without them the
         ' document cannot match the answer's defaults.
-        Dim shoudRunPropD = latentSty.DocDefaults.RunPropertiesDefault
-        If shoudRunPropD Is Nothing Then Return False
-        Dim shoudRunProp = shoudRunPropD.RunPropertiesBaseStyle
+        Dim workRunPropD = workStyles.DocDefaults.RunPropertiesDefault
+        If workRunPropD Is Nothing Then Return False
+        Dim workRunProp = workRunPropD.RunPropertiesBaseStyle
         ' The East Asian default must be an explicit font name. The other scripts are compared
         ' by theme reference below.
-        If shoudRunProp.RunFonts.EastAsia Is Nothing Then Return False
+        If workRunProp.RunFonts.EastAsia Is Nothing Then Return False
 
-        Dim latentSty_a = AnswerDocument.Document.MainDocumentPart.StyleDefinitionsPart.Styles
-        Dim runPropD_a = latentSty_a.DocDefaults.RunPropertiesDefault
+        Dim answerStyles = AnswerDocument.Document.MainDocumentPart.StyleDefinitionsPart.Styles
+        Dim runPropD_a = answerStyles.DocDefaults.RunPropertiesDefault
         Dim runProp_a = runPropD_a.RunPropertiesBaseStyle
 
-        If Not Me.IsSameVal_OpenXmlSimpleType(shoudRunProp.RunFonts.AsciiTheme, runProp_a.RunFonts.AsciiTheme, Nothing) Then Return False
-        If Not Me.IsSameVal_OpenXmlSimpleType(shoudRunProp.RunFonts.EastAsia, runProp_a.RunFonts.EastAsia, Nothing) Then Return False
-        If Not Me.IsSameVal_OpenXmlSimpleType(shoudRunProp.RunFonts.HighAnsiTheme, runProp_a.RunFonts.HighAnsiTheme, Nothing) Then Return False
-        If Not Me.IsSameVal_OpenXmlSimpleType(shoudRunProp.RunFonts.ComplexScriptTheme, runProp_a.RunFonts.ComplexScriptTheme, Nothing) Then Return False
+        If Not Me.IsSameVal_OpenXmlSimpleType(workRunProp.RunFonts.AsciiTheme, runProp_a.RunFonts.AsciiTheme, Nothing) Then Return False
+        If Not Me.IsSameVal_OpenXmlSimpleType(workRunProp.RunFonts.EastAsia, runProp_a.RunFonts.EastAsia, Nothing) Then Return False
+        If Not Me.IsSameVal_OpenXmlSimpleType(workRunProp.RunFonts.HighAnsiTheme, runProp_a.RunFonts.HighAnsiTheme, Nothing) Then Return False
+        If Not Me.IsSameVal_OpenXmlSimpleType(workRunProp.RunFonts.ComplexScriptTheme, runProp_a.RunFonts.ComplexScriptTheme, Nothing) Then Return False
         ' Sizes are half-points as strings, so "21" means 10.5 pt, and the text must match
         ' exactly.
-        If Not Me.IsSameVal_OpenXmlSimpleType(shoudRunProp.FontSize.Val, runProp_a.FontSize.Val, Nothing) Then Return False
-        If Not Me.IsSameVal_OpenXmlSimpleType(shoudRunProp.FontSizeComplexScript.Val, runProp_a.FontSizeComplexScript.Val, Nothing) Then Return False
+        If Not Me.IsSameVal_OpenXmlSimpleType(workRunProp.FontSize.Val, runProp_a.FontSize.Val, Nothing) Then Return False
+        If Not Me.IsSameVal_OpenXmlSimpleType(workRunProp.FontSizeComplexScript.Val, runProp_a.FontSizeComplexScript.Val, Nothing) Then Return False
 
         ' Any italic element in the defaults fails, even one that turns italic off.
-        If shoudRunProp.Italic IsNot Nothing Then Return False
+        If workRunProp.Italic IsNot Nothing Then Return False
 
         '標準テンプレート(Normal.dotm)にHGSｺﾞｼｯｸMがないことを確認
         If Not SettingsWorkerBase.GetNormalDotmInfo().Exists Then Return False
@@ -137,10 +137,10 @@ Public Class Verifier2_5_3
     ''' <remarks></remarks>
     Protected Overrides Function VerifyInner() As Boolean
         Dim workProtection = WorkDocument.Settings.DocumentProtection
-        Dim latentSty = WorkDocument.StyleDefinitionsPart.Styles
+        Dim workStyles = WorkDocument.StyleDefinitionsPart.Styles
 
         '<w:latentStyles>
-        For Each e In latentSty.LatentStyles
+        For Each e In workStyles.LatentStyles
             ' Any latent style exception that has a locked attribute fails, whether the
             ' attribute is true or false.
             Dim las As LatentStyleExceptionInfo = CType(e, LatentStyleExceptionInfo)
@@ -189,11 +189,11 @@ Public Class Verifier2_5_4
 
         Dim pageField = header.Elements(Of Paragraph).FirstOrDefault.Elements(Of SimpleField).FirstOrDefault
 
-        Dim defhSdPar = header.Elements(Of Paragraph).FirstOrDefault
-        Dim reDate = defhSdPar.Descendants(Of SimpleField).FirstOrDefault
+        Dim firstHeaderParagraph = header.Elements(Of Paragraph).FirstOrDefault
+        Dim reDate = firstHeaderParagraph.Descendants(Of SimpleField).FirstOrDefault
 
         '1つめ段落中の全てのRunを取得
-        Dim runs = defhSdPar.Descendants(Of Run)
+        Dim runs = firstHeaderParagraph.Descendants(Of Run)
         If runs IsNot Nothing Then
             '結合したRunのテキスト
             Dim text = GetRunsText(runs)
@@ -215,14 +215,14 @@ Public Class Verifier2_5_4
     ''' <remarks></remarks>
     Private Function GetRuns(ByVal paragraph As Paragraph) As IEnumerable(Of Run)
         Dim runs = paragraph.Descendants(Of Run)
-        Dim fieldMetItem = paragraph.Descendants(Of Run).FirstOrDefault(
+        Dim fieldBeginItem = paragraph.Descendants(Of Run).FirstOrDefault(
         Function(r)
             Return r.Descendants(Of FieldChar).FirstOrDefault IsNot Nothing AndAlso r.Descendants(Of FieldChar).FirstOrDefault.FieldCharType.Value = FieldCharValues.Begin
         End Function)
 
-        If fieldMetItem Is Nothing Then Return Nothing
+        If fieldBeginItem Is Nothing Then Return Nothing
 
-        Dim idxBegin As Integer = runs.IndexOf(fieldMetItem)
+        Dim idxBegin As Integer = runs.IndexOf(fieldBeginItem)
 
         Dim fieldEndItem = paragraph.Descendants(Of Run).FirstOrDefault(
         Function(r)
