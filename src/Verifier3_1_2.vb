@@ -49,16 +49,16 @@ Public Class Verifier3_1_2
             Return False
         End If
         If IsSameVal_OpenXmlSimpleType( _
-                        CType(WorkStyle.StyleParagraphProperties.ParagraphBorders.TopBorder, BorderType).Color, _
-                        CType(AnswerStyle.StyleParagraphProperties.ParagraphBorders.TopBorder, BorderType).Color, _
+                        WorkStyle.StyleParagraphProperties.ParagraphBorders.TopBorder.Color, _
+                        AnswerStyle.StyleParagraphProperties.ParagraphBorders.TopBorder.Color, _
                         Nothing) = False Then
             Return False
         End If
         ' The answer's top and bottom border elements, and the paragraph properties holding them,
         ' must exist for these casts and Color reads.
         If IsSameVal_OpenXmlSimpleType( _
-                        CType(WorkStyle.StyleParagraphProperties.ParagraphBorders.BottomBorder, BorderType).Color, _
-                        CType(AnswerStyle.StyleParagraphProperties.ParagraphBorders.BottomBorder, BorderType).Color, _
+                        WorkStyle.StyleParagraphProperties.ParagraphBorders.BottomBorder.Color, _
+                        AnswerStyle.StyleParagraphProperties.ParagraphBorders.BottomBorder.Color, _
                         Nothing) = False Then
             Return False
         End If

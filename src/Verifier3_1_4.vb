@@ -28,36 +28,36 @@ Public Class Verifier3_1_4
         End If
 
         ' Opened read-only so grading never writes to the user's template.
-        Using TmpDoc As WordprocessingDocument = WordprocessingDocument.Open(info.FullName, False)
-            If TmpDoc Is Nothing Then
+        Using buildingBlocksDoc As WordprocessingDocument = WordprocessingDocument.Open(info.FullName, False)
+            If buildingBlocksDoc Is Nothing Then
                 Return False
             End If
-            If TmpDoc.MainDocumentPart Is Nothing Then
+            If buildingBlocksDoc.MainDocumentPart Is Nothing Then
                 Return False
             End If
-            If TmpDoc.MainDocumentPart.GlossaryDocumentPart Is Nothing Then
+            If buildingBlocksDoc.MainDocumentPart.GlossaryDocumentPart Is Nothing Then
                 Return False
             End If
-            If TmpDoc.MainDocumentPart.GlossaryDocumentPart.RootElement Is Nothing Then
+            If buildingBlocksDoc.MainDocumentPart.GlossaryDocumentPart.RootElement Is Nothing Then
                 Return False
             End If
 
-            If TmpDoc Is Nothing Then
+            If buildingBlocksDoc Is Nothing Then
                 Return False
             End If
-            If TmpDoc.MainDocumentPart Is Nothing Then
+            If buildingBlocksDoc.MainDocumentPart Is Nothing Then
                 Return False
             End If
-            If TmpDoc.MainDocumentPart.GlossaryDocumentPart Is Nothing Then
+            If buildingBlocksDoc.MainDocumentPart.GlossaryDocumentPart Is Nothing Then
                 Return False
             End If
-            If TmpDoc.MainDocumentPart.GlossaryDocumentPart.RootElement Is Nothing Then
+            If buildingBlocksDoc.MainDocumentPart.GlossaryDocumentPart.RootElement Is Nothing Then
                 Return False
             End If
 
             ' Only the first entry with this name is examined, and entries without a name
             ' value are skipped.
-            Dim foundPartName = TmpDoc.MainDocumentPart.GlossaryDocumentPart.RootElement.Descendants(Of DocPartName).
+            Dim foundPartName = buildingBlocksDoc.MainDocumentPart.GlossaryDocumentPart.RootElement.Descendants(Of DocPartName).
                 Where(Function(n) n.Val IsNot Nothing AndAlso n.Val.Value = "囲み枠").FirstOrDefault
             If foundPartName Is Nothing Then
                 Return False

@@ -23,19 +23,19 @@ Public Class Verifier3_1_5
 
   Protected Function VerifyMdbData(ByVal Sql As String) As Boolean
 
-    Dim Degitcount As Integer
-    Dim Degitcount_Syaku As Integer
+    Dim RowCount As Integer
+    Dim TargetRowCount As Integer
     Dim Result As Boolean
     Dim targetConnection As New System.Data.OleDb.OleDbConnection
     Dim targetCommand As System.Data.OleDb.OleDbCommand
     Dim targetSet As System.Data.OleDb.OleDbDataReader
 
-    Degitcount = 0
-    Degitcount_Syaku = 0
+    RowCount = 0
+    TargetRowCount = 0
     Result = False
 
     ' 課題ファイルの名前を変更し、回答フォルダに置き換え
-    Dim answerFile As IO.FileInfo = FileUtility.ResourceFileInDocument(New IO.FileInfo(ListFileName))
+    Dim listFile As IO.FileInfo = FileUtility.ResourceFileInDocument(New IO.FileInfo(ListFileName))
 
     ' データベース接続設定
     Try
@@ -43,7 +43,7 @@ Public Class Verifier3_1_5
         ' The Jet 4.0 provider reads .mdb files and is available only to 32-bit processes.
         .ConnectionString = _
             "Provider=Microsoft.Jet.OLEDB.4.0;" & _
-            "Data Source=" & answerFile.FullName & ";"
+            "Data Source=" & listFile.FullName & ";"
       End With
 
       ' SQL文実行設定
@@ -59,11 +59,11 @@ Public Class Verifier3_1_5
       Do While targetSet.Read()
         ' If SUM returns Null, its string is empty and Parse throws, which the handler below
         ' turns into a failed check.
-        Degitcount = Integer.Parse(targetSet.Item(0).ToString())
-        Degitcount_Syaku = Integer.Parse(targetSet.Item(1).ToString())
+        RowCount = Integer.Parse(targetSet.Item(0).ToString())
+        TargetRowCount = Integer.Parse(targetSet.Item(1).ToString())
 
         ' 検証
-        If Degitcount = 13 And Degitcount_Syaku = 0 Then
+        If RowCount = 13 And TargetRowCount = 0 Then
           Result = True
         End If
       Loop

@@ -4,21 +4,21 @@ Imports DocumentFormat.OpenXml.Wordprocessing
 Public Class Verifier3_2_1
     Inherits AbstractWordprocessingDocumentVerifier
 
-    Private Const TextText As String = "アイテムを選択してください。"
+    Private Const TargetText As String = "アイテムを選択してください。"
 
     Protected Overrides Function VerifyInner() As Boolean
 
         ' Finds the paragraph by the content control's placeholder text.
-        Dim wtp = WorkDocument.GetParagraph(TextText, True, False, True)
+        Dim wtp = WorkDocument.GetParagraph(TargetText, True, False, True)
         If wtp Is Nothing Then
             Return False
         End If
 
-        Dim wsetp = wtp.Descendants(Of SdtRun).FirstOrDefault
-        If wsetp Is Nothing Then
+        Dim wSdtRun = wtp.Descendants(Of SdtRun).FirstOrDefault
+        If wSdtRun Is Nothing Then
             Return False
         End If
-        Dim wsp = wsetp.SdtProperties
+        Dim wsp = wSdtRun.SdtProperties
         Dim wl = wsp.Elements(Of Lock).FirstOrDefault
 
         If wl Is Nothing Then

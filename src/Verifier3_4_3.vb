@@ -24,17 +24,17 @@ Public Class Verifier3_4_3
 
         ' Entries start at the paragraph after the "内容" heading, so the heading itself is never
         ' compared.
-        Dim sampleMokujiTitle As Paragraph = WorkDocument.GetParagraph(MokujiText, False, False, True).NextSibling(Of Paragraph)()
-        Dim answerMokujiTitle As Paragraph = AnswerDocument.GetParagraph(MokujiText, False, False, True).NextSibling(Of Paragraph)()
+        Dim sampleMokujiParagraph As Paragraph = WorkDocument.GetParagraph(MokujiText, False, False, True).NextSibling(Of Paragraph)()
+        Dim answerMokujiParagraph As Paragraph = AnswerDocument.GetParagraph(MokujiText, False, False, True).NextSibling(Of Paragraph)()
 
         ' A candidate document with no paragraph after the heading fails here, before any entry is
         ' walked.
-        If sampleMokujiTitle Is Nothing Then
+        If sampleMokujiParagraph Is Nothing Then
             Return False
         End If
 
-        Dim sampleMokujiParaList As IEnumerable(Of Paragraph) = GetMokujiParagraphs(sampleMokujiTitle)
-        Dim answerMokujiParaList As IEnumerable(Of Paragraph) = GetMokujiParagraphs(answerMokujiTitle)
+        Dim sampleMokujiParaList As IEnumerable(Of Paragraph) = GetMokujiParagraphs(sampleMokujiParagraph)
+        Dim answerMokujiParaList As IEnumerable(Of Paragraph) = GetMokujiParagraphs(answerMokujiParagraph)
 
         ' Entry counts must match before the loop, so indexing both lists by the same position
         ' stays in range.
@@ -45,41 +45,41 @@ Public Class Verifier3_4_3
         ' Entries are compared by position: the i-th candidate entry against the i-th model entry,
         ' so their order matters.
         For i As Integer = 0 To sampleMokujiParaList.Count() - 1
-            Dim parapara As Paragraph = sampleMokujiParaList(i)
-            Dim parapprPr As ParagraphProperties = parapara.ParagraphProperties
-            If parapprPr Is Nothing OrElse parapprPr.ParagraphMarkRunProperties Is Nothing Then
+            Dim sampleEntry As Paragraph = sampleMokujiParaList(i)
+            Dim sampleEntryPr As ParagraphProperties = sampleEntry.ParagraphProperties
+            If sampleEntryPr Is Nothing OrElse sampleEntryPr.ParagraphMarkRunProperties Is Nothing Then
                 Return False
             End If
-            Dim parapprMarkRPr As ParagraphMarkRunProperties = parapprPr.ParagraphMarkRunProperties
+            Dim sampleMarkRPr As ParagraphMarkRunProperties = sampleEntryPr.ParagraphMarkRunProperties
 
-            Dim paraansp As Paragraph = answerMokujiParaList(i)
-            Dim paraansPr As ParagraphProperties = paraansp.ParagraphProperties
-            Dim paraansMarkRPr As ParagraphMarkRunProperties = paraansPr.ParagraphMarkRunProperties
+            Dim answerEntry As Paragraph = answerMokujiParaList(i)
+            Dim answerEntryPr As ParagraphProperties = answerEntry.ParagraphProperties
+            Dim answerMarkRPr As ParagraphMarkRunProperties = answerEntryPr.ParagraphMarkRunProperties
 
             '変更前も変更後も変わっていないことをチェック
-            If Not IsSameVal_OpenXmlLeafElement(Of Bold)(parapprMarkRPr.GetFirstChild(Of Bold)(), paraansMarkRPr.GetFirstChild(Of Bold)()) Then
+            If Not IsSameVal_OpenXmlLeafElement(Of Bold)(sampleMarkRPr.GetFirstChild(Of Bold)(), answerMarkRPr.GetFirstChild(Of Bold)()) Then
                 Return False
             End If
 
-            If Not IsSameVal_OpenXmlLeafElement(Of BoldComplexScript)(parapprMarkRPr.GetFirstChild(Of BoldComplexScript)(), paraansMarkRPr.GetFirstChild(Of BoldComplexScript)()) Then
+            If Not IsSameVal_OpenXmlLeafElement(Of BoldComplexScript)(sampleMarkRPr.GetFirstChild(Of BoldComplexScript)(), answerMarkRPr.GetFirstChild(Of BoldComplexScript)()) Then
                 Return False
             End If
 
-            If Not IsSameVal_OpenXmlLeafElement(Of Caps)(parapprMarkRPr.GetFirstChild(Of Caps)(), paraansMarkRPr.GetFirstChild(Of Caps)()) Then
+            If Not IsSameVal_OpenXmlLeafElement(Of Caps)(sampleMarkRPr.GetFirstChild(Of Caps)(), answerMarkRPr.GetFirstChild(Of Caps)()) Then
                 Return False
             End If
 
-            If Not IsSameVal_OpenXmlLeafElement(Of SmallCaps)(parapprMarkRPr.GetFirstChild(Of SmallCaps)(), paraansMarkRPr.GetFirstChild(Of SmallCaps)()) Then
+            If Not IsSameVal_OpenXmlLeafElement(Of SmallCaps)(sampleMarkRPr.GetFirstChild(Of SmallCaps)(), answerMarkRPr.GetFirstChild(Of SmallCaps)()) Then
                 Return False
             End If
 
 
-            If Not IsSameVal_OpenXmlLeafElement(Of FontSize)(parapprMarkRPr.GetFirstChild(Of FontSize)(), paraansMarkRPr.GetFirstChild(Of FontSize)()) Then
+            If Not IsSameVal_OpenXmlLeafElement(Of FontSize)(sampleMarkRPr.GetFirstChild(Of FontSize)(), answerMarkRPr.GetFirstChild(Of FontSize)()) Then
                 Return False
             End If
 
-            Dim sampleRunFonts As RunFonts = parapprMarkRPr.Elements(Of RunFonts)().FirstOrDefault()
-            Dim answerRunFonts As RunFonts = paraansMarkRPr.Elements(Of RunFonts)().FirstOrDefault()
+            Dim sampleRunFonts As RunFonts = sampleMarkRPr.Elements(Of RunFonts)().FirstOrDefault()
+            Dim answerRunFonts As RunFonts = answerMarkRPr.Elements(Of RunFonts)().FirstOrDefault()
             If sampleRunFonts Is Nothing Then
                 Return False
             End If
@@ -99,13 +99,13 @@ Public Class Verifier3_4_3
             End If
 
             ' Tab stops are compared by type and leader only, not by position.
-            If Not IsSameTabs(parapprPr.Tabs, paraansPr.Tabs) Then
+            If Not IsSameTabs(sampleEntryPr.Tabs, answerEntryPr.Tabs) Then
                 Return False
             End If
 
             '段落ごとのハイパーリンクテキスト
-            Dim stbHyperLink As String = GetText(parapara.GetFirstChild(Of Hyperlink)())
-            Dim stbAnsHyperLink As String = GetText(paraansp.GetFirstChild(Of Hyperlink)())
+            Dim stbHyperLink As String = GetText(sampleEntry.GetFirstChild(Of Hyperlink)())
+            Dim stbAnsHyperLink As String = GetText(answerEntry.GetFirstChild(Of Hyperlink)())
             'テキスト比較
             If Not stbHyperLink.Equals(stbAnsHyperLink) Then
                 Return False
@@ -122,18 +122,18 @@ Public Class Verifier3_4_3
     ''' <returns></returns>
     ''' <remarks></remarks>
     Private Function GetMokujiParagraphs(ByVal startParagraph As Paragraph) As IEnumerable(Of Paragraph)
-        Dim babbaPraList As New List(Of Paragraph)
+        Dim entryParagraphs As New List(Of Paragraph)
 
         '目次段落列挙
         Dim currentPar As Paragraph = startParagraph
         ' Collection stops at the first paragraph without a direct hyperlink child, or after the
         ' last paragraph of the container, so entries that are not hyperlinked give an empty list.
         Do While currentPar IsNot Nothing AndAlso currentPar.GetFirstChild(Of Hyperlink)() IsNot Nothing
-            babbaPraList.Add(currentPar)
+            entryParagraphs.Add(currentPar)
             currentPar = currentPar.NextSibling(Of Paragraph)()
         Loop
 
-        Return babbaPraList
+        Return entryParagraphs
     End Function
 
     ''' <summary>
@@ -148,18 +148,18 @@ Public Class Verifier3_4_3
         If work Is Nothing AndAlso answer Is Nothing Then Return True
         If work Is Nothing OrElse answer Is Nothing Then Return False
 
-        Dim babTabs As IEnumerable(Of TabStop) = work.Elements(Of TabStop)()
+        Dim workTabs As IEnumerable(Of TabStop) = work.Elements(Of TabStop)()
         Dim ansTabs As IEnumerable(Of TabStop) = answer.Elements(Of TabStop)()
 
         ' An extra or missing tab stop fails before the pairwise loop.
-        If babTabs.Count <> ansTabs.Count Then Return False
+        If workTabs.Count <> ansTabs.Count Then Return False
 
-        For i As Integer = 0 To babTabs.Count - 1
-            Dim babTab As TabStop = babTabs(i)
+        For i As Integer = 0 To workTabs.Count - 1
+            Dim workTab As TabStop = workTabs(i)
             Dim ansTab As TabStop = ansTabs(i)
 
-            If Not IsSameVal_OpenXmlSimpleType(Of EnumValue(Of TabStopValues))(babTab.Val, ansTab.Val, Nothing) Then Return False
-            If Not IsSameVal_OpenXmlSimpleType(Of EnumValue(Of TabStopLeaderCharValues))(babTab.Leader, ansTab.Leader, Nothing) Then Return False
+            If Not IsSameVal_OpenXmlSimpleType(Of EnumValue(Of TabStopValues))(workTab.Val, ansTab.Val, Nothing) Then Return False
+            If Not IsSameVal_OpenXmlSimpleType(Of EnumValue(Of TabStopLeaderCharValues))(workTab.Leader, ansTab.Leader, Nothing) Then Return False
         Next
 
         Return True

@@ -103,41 +103,41 @@ Public Class Verifier3_4_4
 
         ' Entries are compared by position, so their order matters.
         For i As Integer = 0 To sampleMokujiParaList.Count() - 1
-            Dim parapara As Paragraph = sampleMokujiParaList(i)
-            Dim parapprPr As ParagraphProperties = parapara.ParagraphProperties
-            If parapprPr Is Nothing OrElse parapprPr.ParagraphMarkRunProperties Is Nothing Then
+            Dim sampleEntry As Paragraph = sampleMokujiParaList(i)
+            Dim sampleEntryPr As ParagraphProperties = sampleEntry.ParagraphProperties
+            If sampleEntryPr Is Nothing OrElse sampleEntryPr.ParagraphMarkRunProperties Is Nothing Then
                 Return False
             End If
-            Dim parapprMarkRPr As ParagraphMarkRunProperties = parapprPr.ParagraphMarkRunProperties
+            Dim sampleMarkRPr As ParagraphMarkRunProperties = sampleEntryPr.ParagraphMarkRunProperties
 
-            Dim paraansp As Paragraph = answerMokujiParaList(i)
-            Dim paraansPr As ParagraphProperties = paraansp.ParagraphProperties
-            Dim paraansMarkRPr As ParagraphMarkRunProperties = paraansPr.ParagraphMarkRunProperties
+            Dim answerEntry As Paragraph = answerMokujiParaList(i)
+            Dim answerEntryPr As ParagraphProperties = answerEntry.ParagraphProperties
+            Dim answerMarkRPr As ParagraphMarkRunProperties = answerEntryPr.ParagraphMarkRunProperties
 
             '変更前も変更後も変わっていないことをチェック
-            If Not IsSameVal_OpenXmlLeafElement(Of Bold)(parapprMarkRPr.GetFirstChild(Of Bold)(), paraansMarkRPr.GetFirstChild(Of Bold)()) Then
+            If Not IsSameVal_OpenXmlLeafElement(Of Bold)(sampleMarkRPr.GetFirstChild(Of Bold)(), answerMarkRPr.GetFirstChild(Of Bold)()) Then
                 Return False
             End If
 
-            If Not IsSameVal_OpenXmlLeafElement(Of BoldComplexScript)(parapprMarkRPr.GetFirstChild(Of BoldComplexScript)(), paraansMarkRPr.GetFirstChild(Of BoldComplexScript)()) Then
+            If Not IsSameVal_OpenXmlLeafElement(Of BoldComplexScript)(sampleMarkRPr.GetFirstChild(Of BoldComplexScript)(), answerMarkRPr.GetFirstChild(Of BoldComplexScript)()) Then
                 Return False
             End If
 
-            If Not IsSameVal_OpenXmlLeafElement(Of Caps)(parapprMarkRPr.GetFirstChild(Of Caps)(), paraansMarkRPr.GetFirstChild(Of Caps)()) Then
+            If Not IsSameVal_OpenXmlLeafElement(Of Caps)(sampleMarkRPr.GetFirstChild(Of Caps)(), answerMarkRPr.GetFirstChild(Of Caps)()) Then
                 Return False
             End If
 
-            If Not IsSameVal_OpenXmlLeafElement(Of SmallCaps)(parapprMarkRPr.GetFirstChild(Of SmallCaps)(), paraansMarkRPr.GetFirstChild(Of SmallCaps)()) Then
+            If Not IsSameVal_OpenXmlLeafElement(Of SmallCaps)(sampleMarkRPr.GetFirstChild(Of SmallCaps)(), answerMarkRPr.GetFirstChild(Of SmallCaps)()) Then
                 Return False
             End If
 
 
-            If Not IsSameVal_OpenXmlLeafElement(Of FontSize)(parapprMarkRPr.GetFirstChild(Of FontSize)(), paraansMarkRPr.GetFirstChild(Of FontSize)()) Then
+            If Not IsSameVal_OpenXmlLeafElement(Of FontSize)(sampleMarkRPr.GetFirstChild(Of FontSize)(), answerMarkRPr.GetFirstChild(Of FontSize)()) Then
                 Return False
             End If
 
-            Dim sampleRunFonts As DocumentFormat.OpenXml.Wordprocessing.RunFonts = parapprMarkRPr.GetFirstChild(Of DocumentFormat.OpenXml.Wordprocessing.RunFonts)()
-            Dim answerRunFonts As DocumentFormat.OpenXml.Wordprocessing.RunFonts = paraansMarkRPr.GetFirstChild(Of DocumentFormat.OpenXml.Wordprocessing.RunFonts)()
+            Dim sampleRunFonts As DocumentFormat.OpenXml.Wordprocessing.RunFonts = sampleMarkRPr.GetFirstChild(Of DocumentFormat.OpenXml.Wordprocessing.RunFonts)()
+            Dim answerRunFonts As DocumentFormat.OpenXml.Wordprocessing.RunFonts = answerMarkRPr.GetFirstChild(Of DocumentFormat.OpenXml.Wordprocessing.RunFonts)()
 
             ' Font names and theme fonts are checked whenever either side has run fonts, and run
             ' fonts on one side only are a mismatch.
@@ -166,13 +166,13 @@ Public Class Verifier3_4_4
                 End If
             End If
             ' Tab stops are compared by type and leader, not by position.
-            If Not IsSameTabs(parapprPr.Tabs, paraansPr.Tabs) Then
+            If Not IsSameTabs(sampleEntryPr.Tabs, answerEntryPr.Tabs) Then
                 Return False
             End If
 
             '段落ごとのハイパーリンクテキスト
-            Dim stbHyperLink As String = GetText(parapara.GetFirstChild(Of Hyperlink)())
-            Dim stbAnsHyperLink As String = GetText(paraansp.GetFirstChild(Of Hyperlink)())
+            Dim stbHyperLink As String = GetText(sampleEntry.GetFirstChild(Of Hyperlink)())
+            Dim stbAnsHyperLink As String = GetText(answerEntry.GetFirstChild(Of Hyperlink)())
             'テキスト比較
             If Not stbHyperLink.Equals(stbAnsHyperLink) Then
                 Return False
@@ -242,18 +242,18 @@ Public Class Verifier3_4_4
     ''' <returns></returns>
     ''' <remarks></remarks>
     Private Function GetMokujiParagraphs(ByVal startParagraph As Paragraph) As IEnumerable(Of Paragraph)
-        Dim babbaPraList As New List(Of Paragraph)
+        Dim entryParagraphs As New List(Of Paragraph)
 
         '目次段落列挙
         Dim currentPar As Paragraph = startParagraph
         ' Collection stops at the first paragraph without a direct hyperlink child, or after the
         ' last paragraph of the container.
         Do While currentPar IsNot Nothing AndAlso currentPar.GetFirstChild(Of Hyperlink)() IsNot Nothing
-            babbaPraList.Add(currentPar)
+            entryParagraphs.Add(currentPar)
             currentPar = currentPar.NextSibling(Of Paragraph)()
         Loop
 
-        Return babbaPraList
+        Return entryParagraphs
     End Function
 
     ''' <summary>
@@ -268,18 +268,18 @@ Public Class Verifier3_4_4
         If work Is Nothing AndAlso answer Is Nothing Then Return True
         If work Is Nothing OrElse answer Is Nothing Then Return False
 
-        Dim babTabs As IEnumerable(Of TabStop) = work.Elements(Of TabStop)()
+        Dim workTabs As IEnumerable(Of TabStop) = work.Elements(Of TabStop)()
         Dim ansTabs As IEnumerable(Of TabStop) = answer.Elements(Of TabStop)()
 
         ' An extra or missing tab stop fails before the pairwise loop.
-        If babTabs.Count <> ansTabs.Count Then Return False
+        If workTabs.Count <> ansTabs.Count Then Return False
 
-        For i As Integer = 0 To babTabs.Count - 1
-            Dim babTab As TabStop = babTabs(i)
+        For i As Integer = 0 To workTabs.Count - 1
+            Dim workTab As TabStop = workTabs(i)
             Dim ansTab As TabStop = ansTabs(i)
 
-            If Not IsSameVal_OpenXmlSimpleType(Of EnumValue(Of TabStopValues))(babTab.Val, ansTab.Val, Nothing) Then Return False
-            If Not IsSameVal_OpenXmlSimpleType(Of EnumValue(Of TabStopLeaderCharValues))(babTab.Leader, ansTab.Leader, Nothing) Then Return False
+            If Not IsSameVal_OpenXmlSimpleType(Of EnumValue(Of TabStopValues))(workTab.Val, ansTab.Val, Nothing) Then Return False
+            If Not IsSameVal_OpenXmlSimpleType(Of EnumValue(Of TabStopLeaderCharValues))(workTab.Leader, ansTab.Leader, Nothing) Then Return False
         Next
 
         Return True

@@ -45,7 +45,7 @@ Public Class Verifier3_4_5
 
             ' Spaces are removed on both sides first, so spacing in the field code does not
             ' matter, but the quotes, the switch and the reading must match.
-            If Not TargetFieldCode.Replace(" ", String.Empty).Equals(GetInsetText(par).Replace(" ", String.Empty)) Then
+            If Not TargetFieldCode.Replace(" ", String.Empty).Equals(GetFieldCodeText(par).Replace(" ", String.Empty)) Then
                 Return False
             End If
         Next
@@ -60,7 +60,7 @@ Public Class Verifier3_4_5
     ''' <param name="paragraph"></param>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Private Function GetInsetText(ByVal paragraph As Paragraph) As String
+    Private Function GetFieldCodeText(ByVal paragraph As Paragraph) As String
         Dim stbFieldCode As New System.Text.StringBuilder()
 
         ' All field code pieces in the paragraph are joined in document order, since Word can

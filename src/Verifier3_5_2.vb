@@ -7,8 +7,8 @@ Imports Zalrovan.Mos.Mos2016.Core
 ''' </summary>
 Public Class Verifier3_5_2 : Inherits AbstractWordprocessingDocumentVerifier
 
-  Private Const BeforeParagraphText1 As String = "用土の種類"
-  Private Const BeforeParagraphText2 As String = "肥料の種類"
+  Private Const CaptionText1 As String = "用土の種類"
+  Private Const CaptionText2 As String = "肥料の種類"
 
   ''' <summary>
   ''' 検証の本体を実行します。
@@ -23,11 +23,11 @@ Public Class Verifier3_5_2 : Inherits AbstractWordprocessingDocumentVerifier
     Dim caption1 = tables(1).Descendants(Of TableCaption)().FirstOrDefault()
     If caption1 Is Nothing Then Return False
     ' The caption must equal the constant exactly. Extra spaces or other text make it fail.
-    If Not caption1.Val.Value.Equals(BeforeParagraphText1) Then Return False
+    If Not caption1.Val.Value.Equals(CaptionText1) Then Return False
 
     Dim caption2 = tables(2).Descendants(Of TableCaption)().FirstOrDefault()
     If caption2 Is Nothing Then Return False
-    If Not caption2.Val.Value.Equals(BeforeParagraphText2) Then Return False
+    If Not caption2.Val.Value.Equals(CaptionText2) Then Return False
 
     Return True
   End Function

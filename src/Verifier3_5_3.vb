@@ -22,8 +22,8 @@ Public Class Verifier3_5_3 : Inherits AbstractWordprocessingDocumentVerifier
   ''' <returns>検証結果がOKの場合に true、検証結果がNGの場合は false を返します。</returns>
   Protected Overrides Function VerifyInner() As Boolean
 
-    Dim quatedRuns As New List(Of Run)
-    Dim putInCounter As Boolean = False
+    Dim quotedRuns As New List(Of Run)
+    Dim inQuote As Boolean = False
     For Each run In WorkDocument.Document.MainDocumentPart.Document.Descendants(Of Run)()
       Dim firstText = run.Elements(Of Text)().FirstOrDefault
       If firstText Is Nothing Then
@@ -33,25 +33,25 @@ Public Class Verifier3_5_3 : Inherits AbstractWordprocessingDocumentVerifier
       ' Only the first Text of each run is read. The whole-pair test comes first, so a run
       ' holding both brackets never opens a span.
       If Regex.IsMatch(firstText.Text, SingleFormat) Then
-        quatedRuns.Add(run)
+        quotedRuns.Add(run)
       ElseIf Regex.IsMatch(firstText.Text, StartFormat) Then
         ' Runs are collected until one whose text ends with 』, so a quote split over several
         ' runs is covered.
-        putInCounter = True
-        quatedRuns.Add(run)
-      ElseIf putInCounter Then
+        inQuote = True
+        quotedRuns.Add(run)
+      ElseIf inQuote Then
         If Regex.IsMatch(firstText.Text, EndFormat) Then
-          putInCounter = False
+          inQuote = False
         End If
-        quatedRuns.Add(run)
+        quotedRuns.Add(run)
       End If
 
     Next
-    If quatedRuns.Count = 0 Then
+    If quotedRuns.Count = 0 Then
       Return False
     End If
 
-    For Each objRun In quatedRuns
+    For Each objRun In quotedRuns
       Dim runProperty = objRun.RunProperties
       If runProperty Is Nothing Then
         Return False

@@ -16,13 +16,13 @@ Public Class Verifier3_5_5 : Inherits AbstractWordprocessingDocumentVerifier
   ''' <returns>検証結果がOKの場合に true、検証結果がNGの場合は false を返します。</returns>
   Protected Overrides Function VerifyInner() As Boolean
 
-    Dim paraText = WorkDocument.GetParagraph(MokujiText, False, False, True)
+    Dim headingParagraph = WorkDocument.GetParagraph(MokujiText, False, False, True)
 
-    Dim answerParaText = AnswerDocument.GetParagraph(MokujiText, False, False, True)
+    Dim answerHeadingParagraph = AnswerDocument.GetParagraph(MokujiText, False, False, True)
 
     ' In both documents, the entries start at the paragraph right after the heading text.
-    Dim paragraph = paraText.NextSibling(Of Paragraph)()
-    Dim answerParagraph = answerParaText.NextSibling(Of Paragraph)()
+    Dim paragraph = headingParagraph.NextSibling(Of Paragraph)()
+    Dim answerParagraph = answerHeadingParagraph.NextSibling(Of Paragraph)()
     If paragraph Is Nothing Then
       Return False
     End If

@@ -32,8 +32,8 @@ Public Class Verifier3_5_6 : Inherits AbstractWordprocessingDocumentVerifier
     ' of the same name. All others are skipped.
     Dim latents = styles.LatentStyles.Descendants(Of LatentStyleExceptionInfo)()
     Dim answerLatents = answerStyles.LatentStyles.Descendants(Of LatentStyleExceptionInfo)()
-    For count = 0 To latents.Count - 1
-      Dim latentName As String = CStr(latents(count).Name)
+    For index = 0 To latents.Count - 1
+      Dim latentName As String = CStr(latents(index).Name)
       Dim answerLatent = answerLatents.Where(Function(n) latentName.Equals(CStr(n.Name))).FirstOrDefault()
       If answerLatent Is Nothing Then
         Continue For
@@ -69,23 +69,23 @@ Public Class Verifier3_5_6 : Inherits AbstractWordprocessingDocumentVerifier
           "Revision",
           "List Paragraph",
           "Subtle Emphasis"
-          If latents(count).Locked Is Nothing OrElse Not latents(count).Locked.HasValue Then
+          If latents(index).Locked Is Nothing OrElse Not latents(index).Locked.HasValue Then
             Return False
           End If
         Case "Balloon Text"
           ' Balloon Text needs a locked value only in test mode Ver_1000. In every other mode it
           ' must have none, as in the default case.
           If TestManager.Instance.CurrentTestContent.TestMode = TestMode.Ver_1000 Then
-            If latents(count).Locked Is Nothing OrElse Not latents(count).Locked.HasValue Then
+            If latents(index).Locked Is Nothing OrElse Not latents(index).Locked.HasValue Then
               Return False
             End If
           Else
-            If latents(count).Locked IsNot Nothing Then
+            If latents(index).Locked IsNot Nothing Then
               Return False
             End If
           End If
         Case Else
-          If latents(count).Locked IsNot Nothing Then
+          If latents(index).Locked IsNot Nothing Then
             Return False
           End If
       End Select
@@ -103,54 +103,50 @@ Public Class Verifier3_5_6 : Inherits AbstractWordprocessingDocumentVerifier
     ' The learner's settings must not set AutoFormatOverride, StyleLockThemesPart or
     ' StyleLockStylesPart. Protection must also set no edit type, so only formatting is
     ' restricted.
-    Dim other1 = WorkDocument.Settings.AutoFormatOverride
-    If other1 IsNot Nothing Then
+    If WorkDocument.Settings.AutoFormatOverride IsNot Nothing Then
       Return False
     End If
 
-    Dim other2 = WorkDocument.Settings.StyleLockThemesPart
-    If other2 IsNot Nothing Then
+    If WorkDocument.Settings.StyleLockThemesPart IsNot Nothing Then
       Return False
     End If
 
-    Dim other3 = WorkDocument.Settings.StyleLockStylesPart
-    If other3 IsNot Nothing Then
+    If WorkDocument.Settings.StyleLockStylesPart IsNot Nothing Then
       Return False
     End If
 
-    Dim other4 = WorkDocument.Settings.DocumentProtection.Edit
-    If other4 IsNot Nothing Then
+    If WorkDocument.Settings.DocumentProtection.Edit IsNot Nothing Then
       Return False
     End If
 
-    Dim check As Paragraph = WorkDocument.GetParagraph(TargetText, True, False, True)
-    If check Is Nothing Then
+    Dim workParagraph As Paragraph = WorkDocument.GetParagraph(TargetText, True, False, True)
+    If workParagraph Is Nothing Then
       Return False
     End If
 
-    Dim answer As Paragraph = AnswerDocument.GetParagraph(TargetText, True, False, True)
+    Dim answerParagraph As Paragraph = AnswerDocument.GetParagraph(TargetText, True, False, True)
 
     ' The target paragraph must have as many runs as the answer's. Font size and complex-script
     ' font size are then compared run by run.
-    Dim checkRuns = check.Elements(Of Run)()
-    If checkRuns Is Nothing Then
+    Dim workRuns = workParagraph.Elements(Of Run)()
+    If workRuns Is Nothing Then
       Return False
     End If
 
-    Dim answerRuns = answer.Elements(Of Run)()
+    Dim answerRuns = answerParagraph.Elements(Of Run)()
 
-    If checkRuns.Count <> answerRuns.Count Then
+    If workRuns.Count <> answerRuns.Count Then
       Return False
     End If
 
     For index = 0 To answerRuns.Count - 1
-      Dim checkRunProperty = checkRuns(index).RunProperties
+      Dim workRunProperty = workRuns(index).RunProperties
       Dim answerRunProperty = answerRuns(index).RunProperties
 
-      If Not IsSameVal_OpenXmlLeafElement(checkRunProperty?.GetFirstChild(Of FontSize), answerRunProperty.GetFirstChild(Of FontSize)) Then
+      If Not IsSameVal_OpenXmlLeafElement(workRunProperty?.GetFirstChild(Of FontSize), answerRunProperty.GetFirstChild(Of FontSize)) Then
         Return False
       End If
-      If Not IsSameVal_OpenXmlLeafElement(checkRunProperty?.GetFirstChild(Of FontSizeComplexScript), answerRunProperty.GetFirstChild(Of FontSizeComplexScript)) Then
+      If Not IsSameVal_OpenXmlLeafElement(workRunProperty?.GetFirstChild(Of FontSizeComplexScript), answerRunProperty.GetFirstChild(Of FontSizeComplexScript)) Then
         Return False
       End If
     Next

@@ -28,14 +28,14 @@ Public Class Verifier3_2_4
         End If
 
         Dim aRefParagraph = AnswerDocument.GetParagraph(AfterParagraphText, False, True, True)
-        Dim aToParagraph = AnswerDocument.GetParagraphs.ElementAtOrDefault(AnswerDocument.GetParagraphs.IndexOf(aRefParagraph) + 1)
+        Dim aFromParagraph = AnswerDocument.GetParagraphs.ElementAtOrDefault(AnswerDocument.GetParagraphs.IndexOf(aRefParagraph) + 1)
 
         ' The work document's paragraph two after the heading must have the same text as the
         ' answer's paragraph two after the heading. So the inserted content has to fit in exactly
         ' one paragraph.
         Dim wToParagraph = WorkDocument.GetParagraphs.ElementAtOrDefault(WorkDocument.GetParagraphs.IndexOf(wFromParagraph) + 1)
-        Dim aFromParagraph = AnswerDocument.GetParagraphs.ElementAtOrDefault(AnswerDocument.GetParagraphs.IndexOf(aToParagraph) + 1)
-        If wToParagraph.InnerText.Equals(aFromParagraph.InnerText) = False Then
+        Dim aToParagraph = AnswerDocument.GetParagraphs.ElementAtOrDefault(AnswerDocument.GetParagraphs.IndexOf(aFromParagraph) + 1)
+        If wToParagraph.InnerText.Equals(aToParagraph.InnerText) = False Then
             Return False
         End If
 
@@ -59,7 +59,7 @@ Public Class Verifier3_2_4
             Return False
         End If
 
-        Dim aEmbeddedObject = aToParagraph.Descendants(Of EmbeddedObject)().LastOrDefault()
+        Dim aEmbeddedObject = aFromParagraph.Descendants(Of EmbeddedObject)().LastOrDefault()
         Dim wLinkType As LinkType = wEmbeddedObject.Descendants(Of LinkType)().LastOrDefault()
         If wLinkType Is Nothing Then
             Return False
@@ -355,20 +355,20 @@ Public Class Verifier3_3_3
         ' For example, start 1 and end 4 gives elements 1 to 3. The start marker has to come
         ' before the end marker.
         Dim wListRange = wFirstParagraph.Elements().ToList.GetRange(wStartIndex, wEndIndex - wStartIndex)
-        Dim wFirstRuns = wListRange.Where(Function(x) TypeOf x Is Run)
-        If wFirstRuns Is Nothing OrElse wFirstRuns.Count = 0 Then
+        Dim wRangeRuns = wListRange.Where(Function(x) TypeOf x Is Run)
+        If wRangeRuns Is Nothing OrElse wRangeRuns.Count = 0 Then
             Return False
         End If
 
         ' The check passes if any run inside the range contains a drawing, meaning the comment is
         ' anchored on an image.
-        Dim wEqualsImageQuery = False
-        For Each wRun As Run In wFirstRuns.Where(Function(x) TypeOf x Is Run)
+        Dim wHasDrawing = False
+        For Each wRun As Run In wRangeRuns.Where(Function(x) TypeOf x Is Run)
             If wRun.Descendants(Of DocumentFormat.OpenXml.Wordprocessing.Drawing)().Any() Then
-                wEqualsImageQuery = True
+                wHasDrawing = True
             End If
         Next
-        Return wEqualsImageQuery
+        Return wHasDrawing
 
     End Function
 
@@ -433,12 +433,12 @@ End Class
 Public Class Verifier3_4_2
     Inherits AbstractWordprocessingDocumentVerifier
 
-    Private Const SubDocFileName As String = "卒業論文.thmx"
+    Private Const ThemeFileName As String = "卒業論文.thmx"
 
     Protected Overrides Function VerifyInner() As Boolean
         ' The check passes as soon as the theme file exists where ResourceFileInDocument resolves
         ' it; its contents are not checked.
-        Dim wFile = FileUtility.ResourceFileInDocument(New FileInfo(SubDocFileName))
+        Dim wFile = FileUtility.ResourceFileInDocument(New FileInfo(ThemeFileName))
         If wFile.Exists = False Then
             Return False
         End If
