@@ -42,37 +42,37 @@ Public Class Verifier4_1_2
             Return False
         End If
 
-        ' 1段落目の図形: roundRectangle
-        Dim roundRectangle1 As RoundRectangle = _
-            alternateContents(1).Descendants(Of RoundRectangle)().FirstOrDefault()
-
         ' 2段落目の図形: roundRectangle
         Dim roundRectangle2 As RoundRectangle = _
+            alternateContents(1).Descendants(Of RoundRectangle)().FirstOrDefault()
+
+        ' 1段落目の図形: roundRectangle
+        Dim roundRectangle1 As RoundRectangle = _
             alternateContents(0).Descendants(Of RoundRectangle)().FirstOrDefault()
 
         ' The VML fallback of the box holding the text (the second shape, whose text-box id the
         ' first shape links to) must name the first shape's id as its next text box.
-        Dim roundRectangle1ID As String = roundRectangle1.Id.Value
+        Dim roundRectangle2ID As String = roundRectangle2.Id.Value
 
-        ' roundrect1のtextboxを取得する
-        Dim roundRectangle1TextBox As DocumentFormat.OpenXml.Vml.TextBox = _
-            roundRectangle1.Elements(Of DocumentFormat.OpenXml.Vml.TextBox)().FirstOrDefault()
+        ' roundrect2のtextboxを取得する
+        Dim roundRectangle2TextBox As DocumentFormat.OpenXml.Vml.TextBox = _
+            roundRectangle2.Elements(Of DocumentFormat.OpenXml.Vml.TextBox)().FirstOrDefault()
 
-        ' roundrect1のtextboxが取得できない場合、不正解
-        If roundRectangle1TextBox Is Nothing Then
+        ' roundrect2のtextboxが取得できない場合、不正解
+        If roundRectangle2TextBox Is Nothing Then
             Return False
         End If
 
-        Dim roundRectangle1TextBoxStyle As String = roundRectangle1TextBox.Style.Value
+        Dim roundRectangle2TextBoxStyle As String = roundRectangle2TextBox.Style.Value
 
         ' mso-next-textboxの値を取得する
-        Dim m As Match = Regex.Match(roundRectangle1TextBoxStyle, "mso-next-textbox:#(?<msonexttextbox>[^;]*)[;]?")
+        Dim m As Match = Regex.Match(roundRectangle2TextBoxStyle, "mso-next-textbox:#(?<msonexttextbox>[^;]*)[;]?")
         Dim nextTextBoxStyleID As String = m.Groups("msonexttextbox").Value
 
-        Dim roundRectangle2ID As String = roundRectangle2.Id.Value
+        Dim roundRectangle1ID As String = roundRectangle1.Id.Value
 
         ' Ordinal, case-sensitive comparison with the id of the shape that follows.
-        If Not nextTextBoxStyleID.Equals(roundRectangle2ID) Then
+        If Not nextTextBoxStyleID.Equals(roundRectangle1ID) Then
             Return False
         End If
 

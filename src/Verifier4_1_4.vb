@@ -20,18 +20,18 @@ Public Class Verifier4_1_4
     Protected Overrides Function VerifyInner() As Boolean
 
         '本文を検索
-        Dim parahraphs As IEnumerable(Of Paragraph) = Me.WorkDocument.GetParagraphs(TargetText, True, False, True)
+        Dim paragraphs As IEnumerable(Of Paragraph) = Me.WorkDocument.GetParagraphs(TargetText, True, False, True)
         ' At least two paragraphs containing the term are expected: the first must hold
         ' exactly this field, the second must not.
-        If parahraphs Is Nothing Then
+        If paragraphs Is Nothing Then
             Return False
         End If
 
         '本文中の索引項目にこれがはいっているか確認
-        If Not AnswerText.Equals(Me.GetFieldCodeText(parahraphs(0))) Then
+        If Not AnswerText.Equals(Me.GetFieldCodeText(paragraphs(0))) Then
             Return False
         End If
-        If AnswerText.Equals(Me.GetFieldCodeText(parahraphs(1))) Then
+        If AnswerText.Equals(Me.GetFieldCodeText(paragraphs(1))) Then
             Return False
         End If
 
@@ -58,10 +58,10 @@ Public Class Verifier4_1_4
 
         ' Entries are compared by position, so the same entries in a different order fail.
         For index As Integer = 0 To workParagraphs.Count - 1
-            Dim workRunProperties As Paragraph = workParagraphs(index)
-            Dim answerRunProperties As Paragraph = answerParagraphs(index)
+            Dim workParagraph As Paragraph = workParagraphs(index)
+            Dim answerParagraph As Paragraph = answerParagraphs(index)
 
-            If Not String.Equals(Me.GetText(workRunProperties), Me.GetText(answerRunProperties)) Then
+            If Not String.Equals(Me.GetText(workParagraph), Me.GetText(answerParagraph)) Then
                 Return False
             End If
         Next

@@ -15,26 +15,26 @@ Public Class Verifier4_2_1
     Protected Overrides Function VerifyInner() As Boolean
 
         For Each targetText As String In TargetTexts
-            Dim runDefaults As IEnumerable(Of RunStyle) = WorkDocument.GetParagraph( _
+            Dim workRunStyles As IEnumerable(Of RunStyle) = WorkDocument.GetParagraph( _
                 targetText, True, False, True).Descendants(Of RunStyle)()
 
-            If runDefaults Is Nothing Then
+            If workRunStyles Is Nothing Then
                 Return False
             End If
 
-            Dim answerRunDefaultList As IEnumerable(Of RunStyle) = AnswerDocument.GetParagraph( _
+            Dim answerRunStyles As IEnumerable(Of RunStyle) = AnswerDocument.GetParagraph( _
                 targetText, True, False, True).Descendants(Of RunStyle)()
 
             ' Differing counts fail, e.g. one styled run where the answer has two.
-            If runDefaults.Count <> answerRunDefaultList.Count Then
+            If workRunStyles.Count <> answerRunStyles.Count Then
                 Return False
             End If
 
-            For index As Integer = 0 To answerRunDefaultList.Count - 1
-                If answerRunDefaultList IsNot Nothing Then
+            For index As Integer = 0 To answerRunStyles.Count - 1
+                If answerRunStyles IsNot Nothing Then
                     ' Styles are compared run by run in document order, so the same style
                     ' split over different runs fails.
-                    If Not IsSameVal_OpenXmlSimpleType(runDefaults(index).Val, answerRunDefaultList(index).Val, Nothing) Then
+                    If Not IsSameVal_OpenXmlSimpleType(workRunStyles(index).Val, answerRunStyles(index).Val, Nothing) Then
                         Return False
                     End If
                 End If

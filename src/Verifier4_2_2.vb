@@ -55,7 +55,7 @@ Public Class Verifier4_2_2
     ''' </summary>
     Private Function GetRuns(ByVal targetParagraph As Paragraph) As IEnumerable(Of Run)
         Dim beginIndex As Integer
-        Dim endIndex As Integer
+        Dim separateIndex As Integer
 
         Dim runs As IEnumerable(Of Run) = targetParagraph.Descendants(Of Run)()
         Dim beginRun As Run = targetParagraph.Descendants(Of Run)().FirstOrDefault(Function(r) r.Descendants(Of FieldChar)().FirstOrDefault() IsNot Nothing AndAlso r.Descendants(Of FieldChar)().FirstOrDefault().FieldCharType.Value = FieldCharValues.Begin)
@@ -63,15 +63,15 @@ Public Class Verifier4_2_2
             Return Nothing
         End If
         beginIndex = runs.IndexOf(beginRun)
-        Dim endRun As Run = targetParagraph.Descendants(Of Run)().FirstOrDefault(Function(r) r.Descendants(Of FieldChar).FirstOrDefault IsNot Nothing AndAlso r.Descendants(Of FieldChar)().FirstOrDefault().FieldCharType.Value = FieldCharValues.Separate)
-        If endRun Is Nothing Then
+        Dim separateRun As Run = targetParagraph.Descendants(Of Run)().FirstOrDefault(Function(r) r.Descendants(Of FieldChar).FirstOrDefault IsNot Nothing AndAlso r.Descendants(Of FieldChar)().FirstOrDefault().FieldCharType.Value = FieldCharValues.Separate)
+        If separateRun Is Nothing Then
             Return Nothing
         End If
-        endIndex = runs.IndexOf(endRun)
+        separateIndex = runs.IndexOf(separateRun)
 
         ' E.g. runs [begin, " MERGEFIELD 年度 ", separate, result, end] give indexes 0 and 2, so
         ' only the run at index 1 is returned.
-        Return runs.Where(Function(r) beginIndex < runs.IndexOf(r) AndAlso runs.IndexOf(r) < endIndex)
+        Return runs.Where(Function(r) beginIndex < runs.IndexOf(r) AndAlso runs.IndexOf(r) < separateIndex)
     End Function
 
     Private Function GetRunsText(ByVal Runs As IEnumerable(Of Run)) As String

@@ -28,22 +28,22 @@ Public Class Verifier4_2_4
         If Not Me.IsSameVal_OpenXmlSimpleType(workThemeElement.ColorScheme.Name, answerThemeElement.ColorScheme.Name, Nothing) Then Return False
         ' Dark 1 must not be stored as an RGB hex value; any other colour form, such as a
         ' system colour, passes without comparing to the answer.
-        If DirectCast(workThemeElement.ColorScheme.Dark1Color, Color2Type).RgbColorModelHex IsNot Nothing Then Return False
-        If Not Me.IsSameVal_OpenXmlSimpleType(DirectCast(workThemeElement.ColorScheme.Dark2Color, Color2Type).RgbColorModelHex.Val, DirectCast(answerThemeElement.ColorScheme.Dark2Color, Color2Type).RgbColorModelHex.Val, Nothing) Then Return False
+        If workThemeElement.ColorScheme.Dark1Color.RgbColorModelHex IsNot Nothing Then Return False
+        If Not Me.IsSameVal_OpenXmlSimpleType(workThemeElement.ColorScheme.Dark2Color.RgbColorModelHex.Val, answerThemeElement.ColorScheme.Dark2Color.RgbColorModelHex.Val, Nothing) Then Return False
         ' Light 1 is compared by its system colour value, not by hex, so both themes are read
         ' as defining it that way.
-        If Not Me.IsSameVal_OpenXmlSimpleType(DirectCast(workThemeElement.ColorScheme.Light1Color, Color2Type).SystemColor.Val, DirectCast(answerThemeElement.ColorScheme.Light1Color, Color2Type).SystemColor.Val, Nothing) Then Return False
+        If Not Me.IsSameVal_OpenXmlSimpleType(workThemeElement.ColorScheme.Light1Color.SystemColor.Val, answerThemeElement.ColorScheme.Light1Color.SystemColor.Val, Nothing) Then Return False
         ' Each remaining scheme slot is compared by its RGB hex value only; the scheme name
         ' was already compared above.
-        If Not Me.IsSameVal_OpenXmlSimpleType(DirectCast(workThemeElement.ColorScheme.Light2Color, Color2Type).RgbColorModelHex.Val, DirectCast(answerThemeElement.ColorScheme.Light2Color, Color2Type).RgbColorModelHex.Val, Nothing) Then Return False
-        If Not Me.IsSameVal_OpenXmlSimpleType(DirectCast(workThemeElement.ColorScheme.Accent1Color, Color2Type).RgbColorModelHex.Val, DirectCast(answerThemeElement.ColorScheme.Accent1Color, Color2Type).RgbColorModelHex.Val, Nothing) Then Return False
-        If Not Me.IsSameVal_OpenXmlSimpleType(DirectCast(workThemeElement.ColorScheme.Accent2Color, Color2Type).RgbColorModelHex.Val, DirectCast(answerThemeElement.ColorScheme.Accent2Color, Color2Type).RgbColorModelHex.Val, Nothing) Then Return False
-        If Not Me.IsSameVal_OpenXmlSimpleType(DirectCast(workThemeElement.ColorScheme.Accent3Color, Color2Type).RgbColorModelHex.Val, DirectCast(answerThemeElement.ColorScheme.Accent3Color, Color2Type).RgbColorModelHex.Val, Nothing) Then Return False
-        If Not Me.IsSameVal_OpenXmlSimpleType(DirectCast(workThemeElement.ColorScheme.Accent4Color, Color2Type).RgbColorModelHex.Val, DirectCast(answerThemeElement.ColorScheme.Accent4Color, Color2Type).RgbColorModelHex.Val, Nothing) Then Return False
-        If Not Me.IsSameVal_OpenXmlSimpleType(DirectCast(workThemeElement.ColorScheme.Accent5Color, Color2Type).RgbColorModelHex.Val, DirectCast(answerThemeElement.ColorScheme.Accent5Color, Color2Type).RgbColorModelHex.Val, Nothing) Then Return False
-        If Not Me.IsSameVal_OpenXmlSimpleType(DirectCast(workThemeElement.ColorScheme.Accent6Color, Color2Type).RgbColorModelHex.Val, DirectCast(answerThemeElement.ColorScheme.Accent6Color, Color2Type).RgbColorModelHex.Val, Nothing) Then Return False
-        If Not Me.IsSameVal_OpenXmlSimpleType(DirectCast(workThemeElement.ColorScheme.Hyperlink, Color2Type).RgbColorModelHex.Val, DirectCast(answerThemeElement.ColorScheme.Hyperlink, Color2Type).RgbColorModelHex.Val, Nothing) Then Return False
-        If Not Me.IsSameVal_OpenXmlSimpleType(DirectCast(workThemeElement.ColorScheme.FollowedHyperlinkColor, Color2Type).RgbColorModelHex.Val, DirectCast(answerThemeElement.ColorScheme.FollowedHyperlinkColor, Color2Type).RgbColorModelHex.Val, Nothing) Then Return False
+        If Not Me.IsSameVal_OpenXmlSimpleType(workThemeElement.ColorScheme.Light2Color.RgbColorModelHex.Val, answerThemeElement.ColorScheme.Light2Color.RgbColorModelHex.Val, Nothing) Then Return False
+        If Not Me.IsSameVal_OpenXmlSimpleType(workThemeElement.ColorScheme.Accent1Color.RgbColorModelHex.Val, answerThemeElement.ColorScheme.Accent1Color.RgbColorModelHex.Val, Nothing) Then Return False
+        If Not Me.IsSameVal_OpenXmlSimpleType(workThemeElement.ColorScheme.Accent2Color.RgbColorModelHex.Val, answerThemeElement.ColorScheme.Accent2Color.RgbColorModelHex.Val, Nothing) Then Return False
+        If Not Me.IsSameVal_OpenXmlSimpleType(workThemeElement.ColorScheme.Accent3Color.RgbColorModelHex.Val, answerThemeElement.ColorScheme.Accent3Color.RgbColorModelHex.Val, Nothing) Then Return False
+        If Not Me.IsSameVal_OpenXmlSimpleType(workThemeElement.ColorScheme.Accent4Color.RgbColorModelHex.Val, answerThemeElement.ColorScheme.Accent4Color.RgbColorModelHex.Val, Nothing) Then Return False
+        If Not Me.IsSameVal_OpenXmlSimpleType(workThemeElement.ColorScheme.Accent5Color.RgbColorModelHex.Val, answerThemeElement.ColorScheme.Accent5Color.RgbColorModelHex.Val, Nothing) Then Return False
+        If Not Me.IsSameVal_OpenXmlSimpleType(workThemeElement.ColorScheme.Accent6Color.RgbColorModelHex.Val, answerThemeElement.ColorScheme.Accent6Color.RgbColorModelHex.Val, Nothing) Then Return False
+        If Not Me.IsSameVal_OpenXmlSimpleType(workThemeElement.ColorScheme.Hyperlink.RgbColorModelHex.Val, answerThemeElement.ColorScheme.Hyperlink.RgbColorModelHex.Val, Nothing) Then Return False
+        If Not Me.IsSameVal_OpenXmlSimpleType(workThemeElement.ColorScheme.FollowedHyperlinkColor.RgbColorModelHex.Val, answerThemeElement.ColorScheme.FollowedHyperlinkColor.RgbColorModelHex.Val, Nothing) Then Return False
 
         ' ページ罫線
         Dim workBorders = Me.WorkDocument.Body.Descendants(Of DocumentFormat.OpenXml.Wordprocessing.SectionProperties)().FirstOrDefault().Descendants(Of DocumentFormat.OpenXml.Wordprocessing.PageBorders)().FirstOrDefault()

@@ -7,9 +7,9 @@ Public Class Verifier4_3_2
 
         ' This reads the Word environment rather than the document and passes only when the
         ' DeveloperTools registry value is 1.
-        Dim infoAsk = WordRegistry(Of Integer).DeveloperTools.GetRegistoryInfo()
+        Dim developerToolsInfo = WordRegistry(Of Integer).DeveloperTools.GetRegistoryInfo()
 
-        If infoAsk.Value <> 1 Then Return False
+        If developerToolsInfo.Value <> 1 Then Return False
 
         Return True
 

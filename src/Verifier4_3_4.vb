@@ -19,14 +19,14 @@ Public Class Verifier4_3_4
         Dim workContentBlock As SdtContentBlock = workContentControl.Elements(Of SdtContentBlock)().FirstOrDefault()
         If workContentBlock Is Nothing Then Return False
         ' Only the first run style inside the control's content is compared with the answer.
-        Dim workRunStylleName As RunStyle = workContentBlock.Descendants(Of RunStyle)().FirstOrDefault()
+        Dim workRunStyle As RunStyle = workContentBlock.Descendants(Of RunStyle)().FirstOrDefault()
 
         '解説書
-        Dim answerContentBlocks As SdtContentBlock = answerContentControl.Elements(Of SdtContentBlock)().FirstOrDefault()
+        Dim answerContentBlock As SdtContentBlock = answerContentControl.Elements(Of SdtContentBlock)().FirstOrDefault()
         If workContentBlock Is Nothing Then Return False
-        Dim answerRunStylleName As RunStyle = answerContentBlocks.Descendants(Of RunStyle)().FirstOrDefault()
+        Dim answerRunStyle As RunStyle = answerContentBlock.Descendants(Of RunStyle)().FirstOrDefault()
         ' Style ids are compared, not the style definitions.
-        If Not Me.IsSameVal_OpenXmlSimpleType(workRunStylleName.Val, answerRunStylleName.Val, Nothing) Then Return False
+        If Not Me.IsSameVal_OpenXmlSimpleType(workRunStyle.Val, answerRunStyle.Val, Nothing) Then Return False
 
         Return True
     End Function

@@ -15,11 +15,11 @@ Public Class Verifier4_3_5
 
         If workDocumentProtection Is Nothing Then Return False
         Dim answerDocumentProtection As DocumentProtection = Me.AnswerDocument.Settings.DocumentProtection
-        Dim ow = Me.WorkDocument.StyleDefinitionsPart.Styles
-        Dim oa = Me.AnswerDocument.StyleDefinitionsPart.Styles
+        Dim workStyles = Me.WorkDocument.StyleDefinitionsPart.Styles
+        Dim answerStyles = Me.AnswerDocument.StyleDefinitionsPart.Styles
 
         'ロックされたスタイルが残されていない
-        For Each latentStyle As OpenXmlElement In ow.LatentStyles
+        For Each latentStyle As OpenXmlElement In workStyles.LatentStyles
             ' Any latent style exception that carries a Locked attribute, whatever its value,
             ' fails the check.
             If (CType(latentStyle, LatentStyleExceptionInfo)).Locked IsNot Nothing Then

@@ -77,7 +77,7 @@ Public Class Verifier5_1_1
     Private Const BeforeParagraphText As String = "食物摂取の目安となる「○○kcal」（キロカロリー）という単位は、たんぱく質、脂質、糖質の3大栄要素のエネルギー総量を指します。"
     Private Const TargetParagraphText As String = "一日に必要なカロリー量は、年齢、性別、生活パターンによって異なりますが、ここでは割り出し方の一例を紹介します。"
 
-    Private Const TargePasteText As String = "一日に必要なカロリー量を計算する"
+    Private Const TargetPasteText As String = "一日に必要なカロリー量を計算する"
     Private Const TargetPasteBeforeParagraphText As String = "生活パターンから体重1kgあたりに必要なカロリー値を確認する"
 
     Protected Overrides Function VerifyInner() As Boolean
@@ -90,7 +90,7 @@ Public Class Verifier5_1_1
         Dim targetPasteBefore As Paragraph = Me.WorkDocument.GetParagraph(TargetPasteBeforeParagraphText, False, False, True)
         Dim targetPaste As Paragraph = targetPasteBefore.NextSibling(Of Paragraph)
 
-        If targetPaste.InnerText.Equals(TargePasteText) = False Then Return False
+        If targetPaste.InnerText.Equals(TargetPasteText) = False Then Return False
         ' The pasted paragraph must carry the same paragraph style as the heading above it.
         If Me.IsSameVal_OpenXmlSimpleType(targetPasteBefore.ParagraphProperties.ParagraphStyleId.Val, targetPaste.ParagraphProperties.ParagraphStyleId.Val) = False Then Return False
 
@@ -126,21 +126,21 @@ Public Class Verifier5_1_2
     Protected Overrides Function VerifyInner() As Boolean
 
         Dim AfterParagraphText As String = ""
-        Dim SkipToText As String = ""
+        Dim AnswerAfterParagraphText As String = ""
 
         ' Test mode and practice mode use different documents. In test mode the heading has a
         ' space after the bullet; in practice mode it does not.
         If TestManager.Instance.CurrentTestContent.TestMode = TestMode.Test Then
             AfterParagraphText = AfterParagraphText1
-            SkipToText = AfterParagraphText1
+            AnswerAfterParagraphText = AfterParagraphText1
         Else
             AfterParagraphText = AfterParagraphText2
-            SkipToText = AfterParagraphText2
+            AnswerAfterParagraphText = AfterParagraphText2
         End If
 
         Dim targetParagraphBefore As Paragraph = Me.WorkDocument.GetParagraph(AfterParagraphText, True, True, True)
 
-        Dim SkiptoBefore As Paragraph = Me.AnswerDocument.GetParagraph(SkipToText, True, True, True)
+        Dim answerParagraphBefore As Paragraph = Me.AnswerDocument.GetParagraph(AnswerAfterParagraphText, True, True, True)
 
         Dim targetParagraph As Paragraph = Me.WorkDocument.GetParagraph(AfterParagraphText, True, True, True).NextSibling(Of Paragraph)
 
@@ -148,42 +148,42 @@ Public Class Verifier5_1_2
             Return False
         End If
 
-        Dim Skipto As Paragraph = Me.AnswerDocument.GetParagraph(SkipToText, True, True, True).NextSibling(Of Paragraph)
+        Dim answerParagraph As Paragraph = Me.AnswerDocument.GetParagraph(AnswerAfterParagraphText, True, True, True).NextSibling(Of Paragraph)
 
         ' Only the last embedded object in the paragraph after the heading is examined.
         Dim obj As EmbeddedObject = targetParagraph.Descendants(Of EmbeddedObject).LastOrDefault
         If obj Is Nothing Then
             Return False
         End If
-        Dim Skipobj As EmbeddedObject = Skipto.Descendants(Of EmbeddedObject).LastOrDefault
+        Dim answerObj As EmbeddedObject = answerParagraph.Descendants(Of EmbeddedObject).LastOrDefault
 
         ' A VML LinkType element is present only on a linked OLE object. Without it, the paste
         ' was not a link paste.
-        Dim objList As LinkType = obj.Descendants(Of LinkType).LastOrDefault
+        Dim workLinkType As LinkType = obj.Descendants(Of LinkType).LastOrDefault
 
-        If objList Is Nothing Then
+        If workLinkType Is Nothing Then
             Return False
         End If
-        Dim ObjListSkip As LinkType = Skipobj.Descendants(Of LinkType).LastOrDefault
-        If Not objList.Text.Equals(ObjListSkip.Text) Then
-            Return False
-        End If
-
-        Dim objd As LockedField = obj.Descendants(Of LockedField).LastOrDefault
-        If objd Is Nothing Then
-            Return False
-        End If
-        Dim objdSkip As LockedField = Skipobj.Descendants(Of LockedField).LastOrDefault
-        If Not objd.Text.Equals(objdSkip.Text) Then
+        Dim answerLinkType As LinkType = answerObj.Descendants(Of LinkType).LastOrDefault
+        If Not workLinkType.Text.Equals(answerLinkType.Text) Then
             Return False
         End If
 
-        Dim objf As FieldCodes = obj.Descendants(Of FieldCodes).LastOrDefault
-        If objf Is Nothing Then
+        Dim workLockedField As LockedField = obj.Descendants(Of LockedField).LastOrDefault
+        If workLockedField Is Nothing Then
             Return False
         End If
-        Dim objfSkip As FieldCodes = Skipobj.Descendants(Of FieldCodes).LastOrDefault
-        If Not objf.Text.Equals(objfSkip.Text) Then
+        Dim answerLockedField As LockedField = answerObj.Descendants(Of LockedField).LastOrDefault
+        If Not workLockedField.Text.Equals(answerLockedField.Text) Then
+            Return False
+        End If
+
+        Dim workFieldCodes As FieldCodes = obj.Descendants(Of FieldCodes).LastOrDefault
+        If workFieldCodes Is Nothing Then
+            Return False
+        End If
+        Dim answerFieldCodes As FieldCodes = answerObj.Descendants(Of FieldCodes).LastOrDefault
+        If Not workFieldCodes.Text.Equals(answerFieldCodes.Text) Then
             Return False
         End If
 
@@ -192,16 +192,16 @@ Public Class Verifier5_1_2
             Return False
         End If
 
-        Dim SkipFormulas = Skipobj.Descendants(Of Formula)
+        Dim answerFormulas = answerObj.Descendants(Of Formula)
         ' The object's VML shape formulas must match the answer's in number. The loop then
         ' compares them one by one, in document order.
-        If objFormulas.Count <> SkipFormulas.Count Then
+        If objFormulas.Count <> answerFormulas.Count Then
             Return False
         End If
 
-        Dim cnt As Integer = SkipFormulas.Count - 1
+        Dim cnt As Integer = answerFormulas.Count - 1
         For i As Integer = 0 To cnt
-            If Me.IsSameVal_OpenXmlLeafElement(objFormulas.ElementAtOrDefault(i), SkipFormulas.ElementAtOrDefault(i)) = False Then
+            If Me.IsSameVal_OpenXmlLeafElement(objFormulas.ElementAtOrDefault(i), answerFormulas.ElementAtOrDefault(i)) = False Then
                 Return False
             End If
         Next
@@ -223,8 +223,8 @@ Public Class Verifier5_1_3
 
     Protected Overrides Function VerifyInner() As Boolean
 
-        Dim workStyle As Styles = Me.WorkDocument.Document.MainDocumentPart.StyleDefinitionsPart.Styles
-        Dim workDefault As DocDefaults = workStyle.DocDefaults
+        Dim workStyles As Styles = Me.WorkDocument.Document.MainDocumentPart.StyleDefinitionsPart.Styles
+        Dim workDefault As DocDefaults = workStyles.DocDefaults
         Dim workDefRunProp As RunPropertiesDefault = workDefault.RunPropertiesDefault
         If workDefRunProp Is Nothing Then
             Return False
@@ -238,8 +238,8 @@ Public Class Verifier5_1_3
             Return False
         End If
 
-        Dim ansStyle As Styles = Me.AnswerDocument.Document.MainDocumentPart.StyleDefinitionsPart.Styles
-        Dim ansDefault As DocDefaults = ansStyle.DocDefaults
+        Dim ansStyles As Styles = Me.AnswerDocument.Document.MainDocumentPart.StyleDefinitionsPart.Styles
+        Dim ansDefault As DocDefaults = ansStyles.DocDefaults
         Dim ansDefRunProp As RunPropertiesDefault = ansDefault.RunPropertiesDefault
         Dim ansDefBaseStyle As RunPropertiesBaseStyle = ansDefRunProp.RunPropertiesBaseStyle
 
@@ -268,31 +268,31 @@ Public Class Verifier5_1_3
         If SettingsWorkerBase.GetNormalDotmInfo.Exists = False Then Return False
 
         ' The template is opened read-only, so grading never alters it.
-        Using nomalDoc As WordprocessingDocument = WordprocessingDocument.Open(SettingsWorkerBase.GetNormalDotmInfo.FullName, False)
-            If nomalDoc Is Nothing Then
+        Using normalDoc As WordprocessingDocument = WordprocessingDocument.Open(SettingsWorkerBase.GetNormalDotmInfo.FullName, False)
+            If normalDoc Is Nothing Then
                 Return False
             End If
 
-            If nomalDoc.MainDocumentPart Is Nothing Then
+            If normalDoc.MainDocumentPart Is Nothing Then
                 Return False
             End If
 
-            Dim nomalStyle As Styles = nomalDoc.MainDocumentPart.StyleDefinitionsPart.Styles
-            Dim nomalDefault As DocDefaults = nomalStyle.DocDefaults
-            Dim nomalDefRunProp As RunPropertiesDefault = nomalDefault.RunPropertiesDefault
-            Dim nomalDefBaseStyle As RunPropertiesBaseStyle = nomalDefRunProp.RunPropertiesBaseStyle
+            Dim normalStyles As Styles = normalDoc.MainDocumentPart.StyleDefinitionsPart.Styles
+            Dim normalDefault As DocDefaults = normalStyles.DocDefaults
+            Dim normalDefRunProp As RunPropertiesDefault = normalDefault.RunPropertiesDefault
+            Dim normalDefBaseStyle As RunPropertiesBaseStyle = normalDefRunProp.RunPropertiesBaseStyle
 
             ' Any colour left in the template's default run properties fails the task.
-            If nomalDefBaseStyle.Color IsNot Nothing Then
+            If normalDefBaseStyle.Color IsNot Nothing Then
                 Return False
             End If
-            If nomalDefBaseStyle.FontSize IsNot Nothing Then
-                If nomalDefBaseStyle.FontSize.Val.Value.Equals("21") Then
+            If normalDefBaseStyle.FontSize IsNot Nothing Then
+                If normalDefBaseStyle.FontSize.Val.Value.Equals("21") Then
                     Return False
                 End If
             End If
-            If nomalDefBaseStyle.FontSizeComplexScript IsNot Nothing Then
-                If nomalDefBaseStyle.FontSizeComplexScript.Val.Value.Equals("22") Then
+            If normalDefBaseStyle.FontSizeComplexScript IsNot Nothing Then
+                If normalDefBaseStyle.FontSizeComplexScript.Val.Value.Equals("22") Then
                     Return False
                 End If
             End If
