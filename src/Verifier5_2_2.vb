@@ -12,14 +12,14 @@ Public Class Verifier5_2_2
 		Dim wTheme As DocumentFormat.OpenXml.Drawing.Theme = Me.WorkDocument.Document.MainDocumentPart.ThemePart.Theme
 		If wTheme Is Nothing Then Return False
 
-		Dim wThe As DocumentFormat.OpenXml.Drawing.ThemeElements = wTheme.ThemeElements
-		If wThe Is Nothing Then Return False
+		Dim wThemeElements As DocumentFormat.OpenXml.Drawing.ThemeElements = wTheme.ThemeElements
+		If wThemeElements Is Nothing Then Return False
 
 		Dim aTheme As DocumentFormat.OpenXml.Drawing.Theme = Me.AnswerDocument.Document.MainDocumentPart.ThemePart.Theme
-		Dim aThe As DocumentFormat.OpenXml.Drawing.ThemeElements = aTheme.ThemeElements
+		Dim aThemeElements As DocumentFormat.OpenXml.Drawing.ThemeElements = aTheme.ThemeElements
 
-		Dim wfS As DocumentFormat.OpenXml.Drawing.FontScheme = wThe.FontScheme
-		Dim afS As DocumentFormat.OpenXml.Drawing.FontScheme = aThe.FontScheme
+		Dim wfS As DocumentFormat.OpenXml.Drawing.FontScheme = wThemeElements.FontScheme
+		Dim afS As DocumentFormat.OpenXml.Drawing.FontScheme = aThemeElements.FontScheme
 
 		' The scheme name must match too, so a scheme with identical fonts but another name fails.
 		If Not (IsSameVal_OpenXmlSimpleType(Of DocumentFormat.OpenXml.StringValue)(wfS.Name, afS.Name, Nothing)) Then Return False
@@ -34,7 +34,7 @@ Public Class Verifier5_2_2
 		If Not IsSameValue(wMajF.EastAsianFont.Typeface, aMajF.EastAsianFont.Typeface) Then Return False
 
 		Dim wMinF As DocumentFormat.OpenXml.Drawing.MinorFont = wfS.MinorFont
-		Dim aMinF As DocumentFormat.OpenXml.Drawing.MinorFont = aThe.FontScheme.MinorFont
+		Dim aMinF As DocumentFormat.OpenXml.Drawing.MinorFont = aThemeElements.FontScheme.MinorFont
 
 		If wMinF Is Nothing Then Return False
 		If Not IsSameValue(wMinF.LatinFont.Typeface, aMinF.LatinFont.Typeface) Then Return False

@@ -12,8 +12,7 @@ Public Class Verifier5_2_3
 	Protected Overrides Function VerifyInner() As Boolean
 
 		'テーマファイルの存在を確認する
-		Dim sub_doc As New FileInfo(SubDocFileName)
-		Dim resFile As FileInfo = FileUtility.ResourceFileInDocument(sub_doc)
+		Dim resFile As FileInfo = FileUtility.ResourceFileInDocument(New FileInfo(SubDocFileName))
 		If Not resFile.Exists Then Return False
 
 

@@ -14,10 +14,10 @@ Public Class Verifier5_2_4
 
 
 		'スタイル指定での保護されないすべての変更の制限 を確認
-		Dim style = Me.WorkDocument.StyleDefinitionsPart.Styles
+		Dim styles = Me.WorkDocument.StyleDefinitionsPart.Styles
 		' Any exception carrying a Locked attribute fails, whatever its value.
-		For Each par As LatentStyleExceptionInfo In style.LatentStyles
-			If Not par.Locked Is Nothing Then
+		For Each lsdException As LatentStyleExceptionInfo In styles.LatentStyles
+			If Not lsdException.Locked Is Nothing Then
 				Return False
 			End If
 		Next

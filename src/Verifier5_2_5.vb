@@ -44,22 +44,22 @@ Public Class Verifier5_2_5
 	''' </summary>
 	Function GetDrawingByName(document As WordprocessingDocument, name As String) As Drawing
 
-		Dim wroteDraw As IEnumerable(Of Drawing) = document.Body.Descendants(Of Drawing)
-		Dim wrote As Drawing = Nothing
+		Dim drawings As IEnumerable(Of Drawing) = document.Body.Descendants(Of Drawing)
+		Dim targetDrawing As Drawing = Nothing
 
-		For Each Draw In wroteDraw
-			Dim wDocP = Draw.Descendants(Of doc.DocProperties).FirstOrDefault
-			If wDocP Is Nothing Then
+		For Each Draw In drawings
+			Dim docPr = Draw.Descendants(Of doc.DocProperties).FirstOrDefault
+			If docPr Is Nothing Then
 				Continue For
 			End If
 
-			If name.Equals(CStr(wDocP.Name)) Then
-				wrote = Draw
+			If name.Equals(CStr(docPr.Name)) Then
+				targetDrawing = Draw
 				Exit For
 			End If
 
 		Next
 
-		Return wrote
+		Return targetDrawing
 	End Function
 End Class

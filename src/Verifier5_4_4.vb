@@ -127,13 +127,13 @@ Public Class Verifier5_4_4
         '2017/10/6目次以降の内容に応じて、対象とする段落を変化するようにする
         Dim result As New List(Of Paragraph)
 
-        Dim work As Paragraph = startParagraph
+        Dim targetParagraph As Paragraph = startParagraph
 
-        work = work.NextSibling(Of Paragraph)
-        While work IsNot Nothing AndAlso Not ((work.Descendants(Of Text).FirstOrDefault Is Nothing) OrElse
-                (work.Descendants(Of FieldChar).FirstOrDefault IsNot Nothing AndAlso work.Descendants(Of FieldChar).FirstOrDefault.FieldCharType.Value = FieldCharValues.[End]))
-            result.Add(work)
-            work = work.NextSibling(Of Paragraph)
+        targetParagraph = targetParagraph.NextSibling(Of Paragraph)
+        While targetParagraph IsNot Nothing AndAlso Not ((targetParagraph.Descendants(Of Text).FirstOrDefault Is Nothing) OrElse
+                (targetParagraph.Descendants(Of FieldChar).FirstOrDefault IsNot Nothing AndAlso targetParagraph.Descendants(Of FieldChar).FirstOrDefault.FieldCharType.Value = FieldCharValues.[End]))
+            result.Add(targetParagraph)
+            targetParagraph = targetParagraph.NextSibling(Of Paragraph)
         End While
 
 

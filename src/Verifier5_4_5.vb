@@ -88,8 +88,7 @@ Public Class Verifier5_4_5
             Return False
         End If
 
-        Dim templateCommandGroup As OpenXmlElement = customizationPart.RootElement
-        Dim tcg As TemplateCommandGroup = CType(templateCommandGroup, TemplateCommandGroup)
+        Dim tcg As TemplateCommandGroup = CType(customizationPart.RootElement, TemplateCommandGroup)
 
         'ショートカットキー
         Dim KeyMapCustomizations As KeyMapCustomizations = tcg.Elements(Of KeyMapCustomizations)().FirstOrDefault
@@ -123,9 +122,8 @@ Public Class Verifier5_4_5
 
         ' Only the presence of Underline and Shading elements counts, not their values. The
         ' formatting must have been removed again, so any run holding both elements fails.
-        Dim work As IEnumerable(Of RunProperties) = WorkDocument.Body.Descendants(Of RunProperties)
         'フォントの網かけは外されているかを確認する
-        For Each runp As RunProperties In work
+        For Each runp As RunProperties In WorkDocument.Body.Descendants(Of RunProperties)
             If runp.Underline IsNot Nothing And runp.Shading IsNot Nothing Then
                 Return False
             End If
@@ -145,8 +143,7 @@ Public Class Verifier5_4_5
             Return False
         End If
 
-        Dim templateCommandGroup As OpenXmlElement = customizationPart.RootElement
-        Dim tcg As TemplateCommandGroup = CType(templateCommandGroup, TemplateCommandGroup)
+        Dim tcg As TemplateCommandGroup = CType(customizationPart.RootElement, TemplateCommandGroup)
 
         'ショートカットキー
         Dim KeyMapCustomizations As KeyMapCustomizations = tcg.Elements(Of KeyMapCustomizations)().FirstOrDefault
@@ -178,9 +175,8 @@ Public Class Verifier5_4_5
         End If
 
 
-        Dim work As IEnumerable(Of RunProperties) = WorkDocument.Body.Descendants(Of RunProperties)
         'フォントの網かけは外されているかを確認する
-        For Each runp As RunProperties In work
+        For Each runp As RunProperties In WorkDocument.Body.Descendants(Of RunProperties)
             If runp.Underline IsNot Nothing And runp.Shading IsNot Nothing Then
                 Return False
             End If
@@ -224,22 +220,22 @@ Public Class Verifier5_4_5
     Private Function IsSameMacro(LastStatus As Word16Manager.Word15Status, MacroName As String, AnswerMacroCode As List(Of String)) As Boolean
 
         Dim MacroNamesAndBody As Dictionary(Of String, String) = LastStatus.MacroNamesAndBody
-        Dim SplitByMacroName() As String
+        Dim macroLines() As String
         If Not MacroNamesAndBody.ContainsKey(MacroName) Then
             Return False
         End If
-        SplitByMacroName = Split(MacroNamesAndBody.Item(MacroName), vbCrLf, , vbBinaryCompare)
+        macroLines = Split(MacroNamesAndBody.Item(MacroName), vbCrLf, , vbBinaryCompare)
 
-        If SplitByMacroName Is Nothing Then
+        If macroLines Is Nothing Then
             Return False
         End If
 
-        If SplitByMacroName.Count <> AnswerMacroCode.Count Then
+        If macroLines.Count <> AnswerMacroCode.Count Then
             Return False
         End If
 
         For i As Integer = 0 To AnswerMacroCode.Count - 1
-            If Not AnswerMacroCode(i).Equals(SplitByMacroName(i))
+            If Not AnswerMacroCode(i).Equals(macroLines(i))
                 Return False
             End If
         Next

@@ -34,27 +34,27 @@ Public Class Verifier5_4_6
             Return False
         End If
         '2017/10/6目次以降の内容に応じて、対象とする段落を変化するようにする
-        Dim targetSakuinParagraphs = GetSakuinParagraphs(targetAnchor)
-        Dim answerSakuinParagraphs = GetSakuinParagraphs(answerAnchor)
+        Dim targetMokujiParagraphs = GetMokujiParagraphs(targetAnchor)
+        Dim answerMokujiParagraphs = GetMokujiParagraphs(answerAnchor)
 
         ' An empty list fails, so a work document with nothing after the anchor cannot pass by
         ' matching an empty answer.
-        If targetSakuinParagraphs.Count = 0 Then
+        If targetMokujiParagraphs.Count = 0 Then
             Return False
         End If
 
-        If targetSakuinParagraphs.Count <> answerSakuinParagraphs.Count Then
+        If targetMokujiParagraphs.Count <> answerMokujiParagraphs.Count Then
             Return False
         End If
 
         ' Paragraphs are paired by position. Each pair must match on five paragraph-mark run
         ' properties, on tabs, and exactly on text.
-        For i = 0 To targetSakuinParagraphs.Count - 1
-            Dim tp = targetSakuinParagraphs(i)
+        For i = 0 To targetMokujiParagraphs.Count - 1
+            Dim tp = targetMokujiParagraphs(i)
             Dim tpp = tp.ParagraphProperties
             Dim tpmrpp = tpp?.ParagraphMarkRunProperties
 
-            Dim ap = answerSakuinParagraphs(i)
+            Dim ap = answerMokujiParagraphs(i)
             Dim app = ap.ParagraphProperties
             Dim apmrpp = app?.ParagraphMarkRunProperties
 
@@ -94,17 +94,17 @@ Public Class Verifier5_4_6
     ''' A paragraph is taken while it has Text and its first field character does not end a
     ''' field. The first other paragraph stops the walk and is left out.
     ''' </summary>
-    Private Function GetSakuinParagraphs(startParagraph As Paragraph) As IEnumerable(Of Paragraph)
+    Private Function GetMokujiParagraphs(startParagraph As Paragraph) As IEnumerable(Of Paragraph)
         '2017/10/6目次以降の内容に応じて、対象とする段落を変化するようにする
         Dim result As New List(Of Paragraph)
 
-        Dim work As Paragraph = startParagraph
+        Dim targetParagraph As Paragraph = startParagraph
 
-        work = work.NextSibling(Of Paragraph)
-        While work IsNot Nothing AndAlso Not ((work.Descendants(Of Text).FirstOrDefault Is Nothing) OrElse
-                (work.Descendants(Of FieldChar).FirstOrDefault IsNot Nothing AndAlso work.Descendants(Of FieldChar).FirstOrDefault.FieldCharType.Value = FieldCharValues.[End]))
-            result.Add(work)
-            work = work.NextSibling(Of Paragraph)
+        targetParagraph = targetParagraph.NextSibling(Of Paragraph)
+        While targetParagraph IsNot Nothing AndAlso Not ((targetParagraph.Descendants(Of Text).FirstOrDefault Is Nothing) OrElse
+                (targetParagraph.Descendants(Of FieldChar).FirstOrDefault IsNot Nothing AndAlso targetParagraph.Descendants(Of FieldChar).FirstOrDefault.FieldCharType.Value = FieldCharValues.[End]))
+            result.Add(targetParagraph)
+            targetParagraph = targetParagraph.NextSibling(Of Paragraph)
         End While
 
 

@@ -47,17 +47,17 @@ Public Class Verifier5_5_2
       Dim AnswerCommentRangeEnd As CommentRangeEnd = AnswerPara.Descendants(Of CommentRangeEnd).FirstOrDefault()
       ' These are child indexes within the paragraph. Matching both the start and end indexes
       ' ties the range to the same runs as the answer, not just to the same paragraph.
-      Dim worksindex As Integer = WorkPara.IndexOf(WorkCommentRangeStart)
-      Dim workeindex As Integer = WorkPara.IndexOf(WorkCommentRangeEnd)
-      Dim answersindex As Integer = AnswerPara.IndexOf(AnswerCommentRangeStart)
-      Dim answereindex As Integer = AnswerPara.IndexOf(AnswerCommentRangeEnd)
+      Dim workStartIndex As Integer = WorkPara.IndexOf(WorkCommentRangeStart)
+      Dim workEndIndex As Integer = WorkPara.IndexOf(WorkCommentRangeEnd)
+      Dim answerStartIndex As Integer = AnswerPara.IndexOf(AnswerCommentRangeStart)
+      Dim answerEndIndex As Integer = AnswerPara.IndexOf(AnswerCommentRangeEnd)
 
-      If worksindex.Equals(answersindex) = False Then
+      If workStartIndex.Equals(answerStartIndex) = False Then
 
          Return False
       End If
 
-      If workeindex.Equals(answereindex) = False Then
+      If workEndIndex.Equals(answerEndIndex) = False Then
 
          Return False
       End If

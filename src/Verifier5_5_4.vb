@@ -46,14 +46,14 @@ Public Class Verifier5_5_4
           Regex.Match(WorkConnectString, "Data Source=(?<DataSource>[^;]*);")
 
       '宛先データの存在確認
-      Dim workaddress As String = WorkMatch.Groups("DataSource").Value
+      Dim workDataSourcePath As String = WorkMatch.Groups("DataSource").Value
 
-      If String.IsNullOrEmpty(workaddress) Then
+      If String.IsNullOrEmpty(workDataSourcePath) Then
          Return False
       End If
 
       ' ファイルの存在確認
-      Dim workfile As New FileInfo(workaddress)
+      Dim workfile As New FileInfo(workDataSourcePath)
       If workfile.Exists = False Then
          Return False
       End If

@@ -44,44 +44,44 @@ Public Class Verifier5_5_5
       Dim Runs As IEnumerable(Of Run) = paragraph.Descendants(Of Run)()
 
       '変換対象のテキストが含まれるかを判定
-      Dim WorkFirstRun As Run = _
+      Dim WorkBeginRun As Run = _
       paragraph.Descendants(Of Run)(). _
       FirstOrDefault(Function(r) ( _
                                              r.Descendants(Of FieldChar)().FirstOrDefault IsNot Nothing AndAlso _
                                              r.Descendants(Of FieldChar)().FirstOrDefault().FieldCharType.Value = FieldCharValues.Begin))
 
-      If WorkFirstRun Is Nothing Then
+      If WorkBeginRun Is Nothing Then
          Return Nothing
       End If
-      Dim WorkFirstRunIndex As Integer = Runs.IndexOf(WorkFirstRun)
+      Dim WorkBeginRunIndex As Integer = Runs.IndexOf(WorkBeginRun)
 
       ' 同様にフィールドコードの区切り
-      Dim WorkLastRun As Run = _
+      Dim WorkSeparateRun As Run = _
       paragraph.Descendants(Of Run)(). _
       FirstOrDefault(Function(r) ( _
                                    r.Descendants(Of FieldChar)().FirstOrDefault IsNot Nothing AndAlso _
                                    r.Descendants(Of FieldChar)().FirstOrDefault().FieldCharType.Value = FieldCharValues.Separate))
 
-      If WorkLastRun Is Nothing Then
+      If WorkSeparateRun Is Nothing Then
          Return Nothing
 
       Else
-         Dim WorkLastRunIndex As Integer = Runs.IndexOf(WorkLastRun)
+         Dim WorkSeparateRunIndex As Integer = Runs.IndexOf(WorkSeparateRun)
          '開始フィールドコードと区切りフィールドコードの間がフィールドコード全体
          Return Runs.Where(Function(r) ( _
-                                                        WorkFirstRunIndex < Runs.IndexOf(r) AndAlso Runs.IndexOf(r) < WorkLastRunIndex))
+                                                        WorkBeginRunIndex < Runs.IndexOf(r) AndAlso Runs.IndexOf(r) < WorkSeparateRunIndex))
       End If
    End Function
    ' ランの文字列を取得
    Private Function GetRunsText(ByVal Runs As IEnumerable(Of Run)) As String
-      Dim WorkTextOfParams As New StringBuilder()
+      Dim runsText As New StringBuilder()
       For Each WorkRun As Run In Runs
          Dim WorkText As String = WorkRun.InnerText
          If WorkText IsNot Nothing Then
-            WorkTextOfParams.Append(WorkText)
+            runsText.Append(WorkText)
          End If
       Next
-      Return WorkTextOfParams.ToString()
+      Return runsText.ToString()
    End Function
 
 End Class

@@ -17,16 +17,16 @@ Public Class Verifier5_3_3
         Dim verifyResult As Boolean = False
         ' The table of figures starts on the paragraph right after the "表の一覧" line, in both
         ' the work and the answer document.
-        Dim workMokujiStartParagaph As Paragraph = WorkDocument.GetParagraph(MokujiText, False, False, True).NextSibling(Of Paragraph)  ' 「表の一覧」の次の行が目次部分
-        Dim answerMokujiStartParagaph As Paragraph = AnswerDocument.GetParagraph(MokujiText, False, False, True).NextSibling(Of Paragraph)
+        Dim workMokujiStartParagraph As Paragraph = WorkDocument.GetParagraph(MokujiText, False, False, True).NextSibling(Of Paragraph)  ' 「表の一覧」の次の行が目次部分
+        Dim answerMokujiStartParagraph As Paragraph = AnswerDocument.GetParagraph(MokujiText, False, False, True).NextSibling(Of Paragraph)
         '_結果ファイルの目次
-        If workMokujiStartParagaph Is Nothing Then Return False
+        If workMokujiStartParagraph Is Nothing Then Return False
         '目次が入っているもの
         '_目次_DoNotTrack対象
         If TestManager.Instance.CurrentTestContent.TestMode = TestMode.DoNotTrack Then
-            If IsSame_DoNotTrackFormatting(workMokujiStartParagaph, answerMokujiStartParagaph) = False Then Return False
+            If IsSame_DoNotTrackFormatting(workMokujiStartParagraph, answerMokujiStartParagraph) = False Then Return False
         Else
-            If IsSame_nomal(workMokujiStartParagaph) = False Then Return False
+            If IsSame_normal(workMokujiStartParagraph) = False Then Return False
         End If
 
         ' Without a settings part the tracking state cannot be read, so the answer fails.
@@ -42,9 +42,9 @@ Public Class Verifier5_3_3
         Return True
     End Function
 
-    Private Function IsSame_DoNotTrackFormatting(workMokujiStartParagaph As Paragraph, answerMokujiStartParagaph As Paragraph) As Boolean
-        Dim workMokujiParagraphs As IEnumerable(Of Paragraph) = GetMokujiParagraphs_DoNotTrack(workMokujiStartParagaph)
-        Dim answerMokujiParagraphs As IEnumerable(Of Paragraph) = GetMokujiParagraphs_DoNotTrack(answerMokujiStartParagaph)
+    Private Function IsSame_DoNotTrackFormatting(workMokujiStartParagraph As Paragraph, answerMokujiStartParagraph As Paragraph) As Boolean
+        Dim workMokujiParagraphs As IEnumerable(Of Paragraph) = GetMokujiParagraphs_DoNotTrack(workMokujiStartParagraph)
+        Dim answerMokujiParagraphs As IEnumerable(Of Paragraph) = GetMokujiParagraphs_DoNotTrack(answerMokujiStartParagraph)
         ' The work table must have exactly as many entries as the answer's, because entries
         ' are then paired by position.
         If Not (workMokujiParagraphs.Count = answerMokujiParagraphs.Count) Then Return False
@@ -91,8 +91,8 @@ Public Class Verifier5_3_3
         Return True
     End Function
 
-    Private Function IsSame_nomal(workMokujiStartParagaph As Paragraph) As Boolean
-        Dim workMokujiParagraphs As IEnumerable(Of Paragraph) = GetMokujiParagraphs_nomal(workMokujiStartParagaph)
+    Private Function IsSame_normal(workMokujiStartParagraph As Paragraph) As Boolean
+        Dim workMokujiParagraphs As IEnumerable(Of Paragraph) = GetMokujiParagraphs_normal(workMokujiStartParagraph)
         ' Without an answer to compare against, the normal mode requires exactly two entries.
         If Not (workMokujiParagraphs.Count = 2) Then Return False
 
@@ -103,7 +103,7 @@ Public Class Verifier5_3_3
             If workParagraphMarkRunProperties Is Nothing Then Return False
 
             Dim BoldRPr As Bold = workParagraphMarkRunProperties.Descendants(Of Bold).FirstOrDefault
-            Dim ComplexScriptRPr As BoldComplexScript = workParagraphMarkRunProperties.Descendants(Of BoldComplexScript).FirstOrDefault
+            Dim BoldComplexScriptRPr As BoldComplexScript = workParagraphMarkRunProperties.Descendants(Of BoldComplexScript).FirstOrDefault
             Dim CapsRPr As Caps = workParagraphMarkRunProperties.Descendants(Of Caps).FirstOrDefault
             Dim smallCapsRPr As SmallCaps = workParagraphMarkRunProperties.Descendants(Of SmallCaps).FirstOrDefault
             ' FontSize is held in half-points, so the expected "21" below is 10.5pt.
@@ -112,7 +112,7 @@ Public Class Verifier5_3_3
             '太字
             If BoldRPr Is Nothing Then Return False
             'すべて太字
-            If ComplexScriptRPr Is Nothing Then Return False
+            If BoldComplexScriptRPr Is Nothing Then Return False
             '大文字
             If CapsRPr IsNot Nothing Then Return False
             '小文字
@@ -140,7 +140,7 @@ Public Class Verifier5_3_3
     ''' walk stops at the first paragraph without one, so the table is the unbroken run of such
     ''' paragraphs.
     ''' </summary>
-    Private Function GetMokujiParagraphs_nomal(startParagraph As Paragraph) As IEnumerable(Of Paragraph)
+    Private Function GetMokujiParagraphs_normal(startParagraph As Paragraph) As IEnumerable(Of Paragraph)
         Dim results As New List(Of Paragraph)
 
         Dim currentParagraph As Paragraph = startParagraph
@@ -173,17 +173,17 @@ Public Class Verifier5_3_3
         If work Is Nothing AndAlso answer Is Nothing Then Return True
         If work Is Nothing OrElse answer Is Nothing Then Return False
 
-        Dim tabStop_work = work.Elements(Of TabStop)
-        Dim tabStop_answer = answer.Elements(Of TabStop)
+        Dim workTabStops = work.Elements(Of TabStop)
+        Dim answerTabStops = answer.Elements(Of TabStop)
         ' Tab stops are paired by position, so the same stops in another order fail. Only
         ' alignment and leader are compared, not the stop position.
-        If Not (tabStop_work.Count = tabStop_answer.Count) Then Return False
-        For i As Integer = 0 To tabStop_work.Count - 1
-            Dim work1 As TabStop = tabStop_work(i)
-            Dim answer1 As TabStop = tabStop_answer(i)
+        If Not (workTabStops.Count = answerTabStops.Count) Then Return False
+        For i As Integer = 0 To workTabStops.Count - 1
+            Dim workTabStop As TabStop = workTabStops(i)
+            Dim answerTabStop As TabStop = answerTabStops(i)
 
-            If Not IsSameVal_OpenXmlSimpleType(Of EnumValue(Of TabStopValues))(work1.Val, answer1.Val, Nothing) Then Return False
-            If Not IsSameVal_OpenXmlSimpleType(Of EnumValue(Of TabStopLeaderCharValues))(work1.Leader, answer1.Leader, Nothing) Then Return False
+            If Not IsSameVal_OpenXmlSimpleType(Of EnumValue(Of TabStopValues))(workTabStop.Val, answerTabStop.Val, Nothing) Then Return False
+            If Not IsSameVal_OpenXmlSimpleType(Of EnumValue(Of TabStopLeaderCharValues))(workTabStop.Leader, answerTabStop.Leader, Nothing) Then Return False
         Next
 
         Return True
@@ -267,8 +267,8 @@ Public Class Verifier5_4_1
 
         ' Every comment must be marked done. A document whose extended comments part lists no
         ' comments passes.
-        Dim commentsExPart As Office2013.Word.CommentsEx = WorkDocument.Document.MainDocumentPart.WordprocessingCommentsExPart.CommentsEx
-        For Each child As Office2013.Word.CommentEx In commentsExPart
+        Dim commentsEx As Office2013.Word.CommentsEx = WorkDocument.Document.MainDocumentPart.WordprocessingCommentsExPart.CommentsEx
+        For Each child As Office2013.Word.CommentEx In commentsEx
             doneVal = child.Done.Value
             If Not doneVal Then
                 Return False
